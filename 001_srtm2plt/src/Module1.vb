@@ -156,6 +156,7 @@ Sub Main()
                             Next
                             If Path Then
                                 ' This is a path to be output.
+                                m = m + 1
                                 For ii = 1 To n ' For each node in the path.
                                     ' A 1 in the third field starts a new track, so each contour
                                     ' way becomes its own track.
@@ -164,7 +165,7 @@ Sub Main()
                                     ' Format and the text conversion of Single follow the current
                                     ' culture, so commas are changed to points. The altitude is
                                     ' metres converted to feet, so ele = 100 gives "0328.10".
-                                    PrintLine(filenop, Replace(nlat(np(jj)), ",", ".") & "," & Replace(nlon(np(jj)), ",", ".") & "," & plt & "," & Replace(Format(ele * 3.281, "0000.00"), ",", ".") & ",40255.89436,18/03/10,21:27:52")
+                                    PrintLine(filenop, Replace(Format(nlat(np(jj)), "0.0######"), ",", ".") & "," & Replace(Format(nlon(np(jj)), "0.0######"), ",", ".") & "," & plt & "," & Replace(Format(ele * 3.281, "0000.00"), ",", ".") & ",40255.89436,18/03/10,21:27:52")
                                 Next
                             End If
                             done = True

@@ -102,31 +102,31 @@ Partial Friend Class Form1
             IO.Directory.Delete(vpath, True)
         End If
         IO.Directory.CreateDirectory(vpath)
-        vmh = ihigh : vmw = iwide
+        VMImage.vmh = ihigh : VMImage.vmw = iwide
         ldisptt("height " & ihigh)
         ldisptt("wide " & iwide)
         ' Ceiling division minus one gives the last tile index. For a width of 1000 and a tile
         ' size of 256, this is 3, so tiles run from 0 to 3.
-        ntilex = (iwide + vmTilesize - 1) \ vmTilesize - 1
-        ldisptt("ntilex=" & ntilex + 1)
-        ntiley = (ihigh + vmTilesize - 1) \ vmTilesize - 1
-        ldisptt("ntiley=" & ntiley + 1)
-        ntiley1 = ntiley + 1
+        VMImage.ntilex = (iwide + vmTilesize - 1) \ vmTilesize - 1
+        ldisptt("ntilex=" & VMImage.ntilex + 1)
+        VMImage.ntiley = (ihigh + vmTilesize - 1) \ vmTilesize - 1
+        ldisptt("ntiley=" & VMImage.ntiley + 1)
+        VMImage.ntiley1 = VMImage.ntiley + 1
 
-        notilestore = max(ntilex, ntiley) + 10
-        ReDim vmtileoff((ntilex + 1) * (ntiley + 1) - 1)
-        ReDim vmtilelen((ntilex + 1) * (ntiley + 1) - 1)
-        ReDim vmtiletime(notilestore)
-        ReDim vmtilemem(notilestore)
-        ReDim vmTileTable(notilestore, vmTilesize - 1, vmTilesize - 1)
-        ReDim vmtilemod(notilestore)
+        VMImage.notilestore = max(VMImage.ntilex, VMImage.ntiley) + 10
+        ReDim vmtileoff((VMImage.ntilex + 1) * (VMImage.ntiley + 1) - 1)
+        ReDim vmtilelen((VMImage.ntilex + 1) * (VMImage.ntiley + 1) - 1)
+        ReDim vmtiletime(VMImage.notilestore)
+        ReDim vmtilemem(VMImage.notilestore)
+        ReDim vmTileTable(VMImage.notilestore, vmTilesize - 1, vmTilesize - 1)
+        ReDim vmtilemod(VMImage.notilestore)
         For iy As Integer = 0 To UBound(vmtilemem)
             vmtilemem(iy) = -1
             vmtiletime(iy) = TimeOfDay
             vmtilemod(iy) = 0
         Next
-        last_tile = -1
-        rr = New Random()
+        VMImage.last_tile = -1
+        VMImage.rr = New Random()
     End Sub
     Private Sub buildklist(ByRef kfiles() As String, ByVal stem As String)
 

@@ -13,7 +13,7 @@ Imports BitMiracle.LibTiff.NET
 Partial Friend Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs)
+    Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         If mapchanged Then
             If MsgBox("Updated map not saved- OK to save - or Cancel ", MsgBoxStyle.OkCancel, ) = MsgBoxResult.Ok Then
                 write_cals()
@@ -52,7 +52,7 @@ Partial Friend Class Form1
         If form23exit = 2 Then Shell(form23file, 2)
 
     End Sub
-    Private Sub Form1_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
+    Private Sub Form1_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         Dim i As Integer = 0
         If e.KeyCode = Keys.F5 Then
             ConvertIMGToMobileAtlasToolStripMenuItem.Enabled = True
@@ -86,7 +86,7 @@ Partial Friend Class Form1
         End If
 
     End Sub
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim count As Integer
         Dim ts As String
         Dim ta(3) As String
@@ -188,6 +188,7 @@ Partial Friend Class Form1
         If Not Directory.Exists(cachepath) Then
             Directory.CreateDirectory(cachepath)
         End If
+        progver = My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor
         loaddatums()
         loadini()
 

@@ -89,6 +89,7 @@ Partial Friend Class Form1
         regok = False
         prefpoi = ""
         prefcountry = "GB"
+        prefgeonames = "http://api.geonames.org/search?username=demo"
         prefuf = 1
         prefhemis = False
         preftfx = 1
@@ -307,6 +308,7 @@ Partial Friend Class Form1
                 If setts(1) = "tilemargin" Then preftmargin = Val(setts(2))
                 If setts(1) = "southernhemisphere" Then prefhemis = (c = "true")
                 If setts(1) = "searchcountry" Then prefcountry = setts(2)
+                If setts(1) = "geonamesurl" Then prefgeonames = setts(2)
                 If setts(1) = "rmpprovider" Then prefrmpprov = setts(2)
                 If setts(1) = "rmpgroup" Then prefrmpgroup = setts(2)
                 If setts(1) = "rmppng" Then prefrmppng = (c = "true")
@@ -365,7 +367,7 @@ Partial Friend Class Form1
                     If InStr(googleapikey, ":") = 0 Then
                         mapsupp = "g"c
                     Else
-                        mapsupp = CChar(Left(googleapikey, 1))
+                        mapsupp = CChar(Strings.Left(googleapikey, 1))
                         googleapikey = Mid(googleapikey, 3)
                     End If
                 End If

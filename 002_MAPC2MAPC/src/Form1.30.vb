@@ -118,6 +118,7 @@ Partial Friend Class Form1
         PrintLine(fnum, "TileURL=" & prefturl)
         If lastsql <> "" Then PrintLine(fnum, "LastSQL=" & lastsql)
         PrintLine(fnum, "SearchCountry=" & prefcountry)
+        PrintLine(fnum, "GeoNamesURL=" & prefgeonames)
         PrintLine(fnum, "UnitsFeet=" & prefuf)
         PrintLine(fnum, "Overlay=" & prefover)
         PrintLine(fnum, "DotsperMetre=" & prefdpm)

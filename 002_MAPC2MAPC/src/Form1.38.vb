@@ -280,7 +280,7 @@ Partial Friend Class Form1
                     If i1 = 0 Then
                         st1 = xvalue(1) : xvalue(1) = ""
                     Else
-                        st1 = Left(xvalue(1), i1 - 1) : xvalue(1) = Mid(xvalue(1), i1 + 1)
+                        st1 = Strings.Left(xvalue(1), i1 - 1) : xvalue(1) = Mid(xvalue(1), i1 + 1)
                     End If
                     text_parse(st1, False, ",,,", wds)
                     ' At most 100 points are accepted.

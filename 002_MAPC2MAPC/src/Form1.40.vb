@@ -273,15 +273,15 @@ Partial Friend Class Form1
                 ' Degrees are scaled so that ±180 maps to ±&H7FFFFFFF, the signed 32-bit range. 90
                 ' degrees becomes about 1073741823.
                 tlat = westw / 180 * &H7FFFFFFF
-                writeint(jfn, tlat)
+                writeint(jfn, CInt(tlat))
                 tlat = norw / 180 * &H7FFFFFFF
-                writeint(jfn, tlat)
+                writeint(jfn, CInt(tlat))
 
                 xy2ll(0, highw, eastw, soutw, p2pw)
                 tlat = eastw / 180 * &H7FFFFFFF
-                writeint(jfn, tlat)
+                writeint(jfn, CInt(tlat))
                 tlat = soutw / 180 * &H7FFFFFFF
-                writeint(jfn, tlat)
+                writeint(jfn, CInt(tlat))
 
                 If prefjnxthumb Then
                     a = 2

@@ -71,7 +71,7 @@ Partial Friend Class Form1
         Dim sl As Int32
         ' The string is pre-filled to the file length because FileGet reads as many characters as
         ' the string holds.
-        b = StrDup(FileLen(My.Application.Info.DirectoryPath & "\template.msf"), "X")
+        b = StrDup(CInt(FileLen(My.Application.Info.DirectoryPath & "\template.msf")), "X")
         p = FreeFile()
         FileOpen(p, My.Application.Info.DirectoryPath & "\template.msf", OpenMode.Binary, OpenAccess.Read)
         FileGet(p, b)

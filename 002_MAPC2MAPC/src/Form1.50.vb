@@ -100,6 +100,7 @@ Partial Class Form1
     Private Sub rx6level(ttx As Integer, tty As Integer, l1 As Integer,
                          ByRef tc() As Integer, ByVal zpath As String, fr As Integer)
         Dim tc1, tc2 As Integer
+        Dim tx, ty As Integer
         Dim xa() As Integer = New Integer() _
             {0, 1, 0, 1}
         Dim ya() As Integer = New Integer() _
@@ -110,8 +111,6 @@ Partial Class Form1
         ' order. Tiles outside the level's atilex..btilex / atiley..btiley range are skipped, and
         ' their slot stays zero.
         For i = 0 To 3
-            ' tx and ty are not local, so the recursive call below overwrites them. They are
-            ' recomputed on every pass.
             tx = ttx * 2 + xa(i)
             ty = tty * 2 + ya(i)
             If tx >= atilex(l1 + 1) And tx <= btilex(l1 + 1) And ty >= atiley(l1 + 1) And ty <= btiley(l1 + 1) Then

@@ -17,7 +17,7 @@ Partial Friend Class Form1
         Dim fno As Integer
         Dim pts(20) As String
         If InStr(fstem, "mobac", CompareMethod.Text) <> 0 Then
-            If InStr(regname, "Marlowe", CompareMethod.Text) <> 0 Then setgrids(15)
+            If InStr(regname, "Marlowe", CompareMethod.Text) <> 0 Then tile2tiff169.setgrids(15)
         End If
         Dim mymsg As String
         mymsg = "Map name is " & fname : disptt(mymsg)
@@ -153,7 +153,7 @@ Partial Friend Class Form1
                         lon(jpts) = Val(pts(10)) + w1 * plus_sign(Val(pts(10)))
                         If pts(12) = "W" And lon(jpts) > 0 Then lon(jpts) = lon(jpts) * -1
                         If InStr(fstem, "mobac", CompareMethod.Text) <> 0 Then
-                            If InStr(regname, "Marlowe", CompareMethod.Text) <> 0 Then merc2nz(lat(jpts), lon(jpts), lat(jpts), lon(jpts))
+                            If InStr(regname, "Marlowe", CompareMethod.Text) <> 0 Then tile2tiff169.merc2nz(lat(jpts), lon(jpts), lat(jpts), lon(jpts))
                         End If
                         If Strings.Left(inproj, 5) = "(utm)" Then
                             If jpts = 1 Then

@@ -136,7 +136,7 @@ Partial Friend Class Form1
     Private cachold As Integer  ' number of files that are older than cache time limit
 
 
-    Private cachdays() As Integer
+    Private cachdays(10) As Integer
     Private jnxcrop As Boolean
     Private dirs() As String
     Private mpath As String
@@ -152,8 +152,8 @@ Partial Friend Class Form1
 
 
     Private croptrans As Boolean
-    Private menu_button() As String
-    Private menu_tip() As String
+    Private menu_button(100) As String
+    Private menu_tip(100) As String
     Private menustate As Integer
 
 #End Region
@@ -191,17 +191,17 @@ Partial Friend Class Form1
     Private unj As Integer
     Private unngw As Integer
     Private undati As Integer
-    Private unlat() As Double
-    Private unlon() As Double
+    Private unlat(200) As Double
+    Private unlon(200) As Double
     ' make pairs of locations (a,b) and (a,a)
     ' one data set is the location coords of a, another the location coords of b
     ' the other set is the pixelcoords of a and a.
 
-    Private unplat() As Double
+    Private unplat(200) As Double
 
-    Private unplon() As Double
-    Private unpix() As Integer
-    Private unpiy() As Integer
+    Private unplon(200) As Double
+    Private unpix(200) As Integer
+    Private unpiy(200) As Integer
     Private unll As geofunctions.world
 
 

@@ -160,7 +160,7 @@ Public Class Form51
 
         loopy = Len(ss) + 1
 
-        If Len(ss) > 22 Then x = InStr(Len(ss) / 1.9, ss, " ")
+        If Len(ss) > 22 Then x = InStr(CInt(Len(ss) / 1.9), ss, " ")
 
         ' With Int(a / 2) below, the point size equals spxx, e.g. 15 -> 30 -> 15.
         a = spxx * 2

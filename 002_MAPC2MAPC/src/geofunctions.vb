@@ -439,7 +439,7 @@ Module geofunctions
   End Sub
 
   'convert from local grid to WGS
-  Public Sub x2wgs(ByRef d As datum, ByRef lat As Double, ByRef lon As Double, ByRef h As Double)
+  Public Sub x2wgs(ByRef d As datum, ByRef lat As Double, ByRef lon As Double, Optional ByRef h As Double = 0)
     Dim a As Double
     Dim f As Double
     Dim x As Double
@@ -496,7 +496,7 @@ Module geofunctions
   End Sub
 
   'convert from WGS to local grid
-  Public Sub wgs2x(ByRef d As datum, ByRef lat As Double, ByRef lon As Double, ByRef h As Double)
+  Public Sub wgs2x(ByRef d As datum, ByRef lat As Double, ByRef lon As Double, Optional ByRef h As Double = 0)
     ' Reverse of x2wgs. The rotated case negates the terms and uses (1 - s), so a round trip
     ' matches only approximately when s or the rotations are nonzero.
     Dim a, f, x, y, z, wx, wy, wz, la, lf As Double

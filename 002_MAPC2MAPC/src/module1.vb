@@ -78,6 +78,7 @@ Module Module1
     Public form18ok As Boolean, prefkapcols As Integer, prefsrtm As String, prefpoi As String, prefwjpg As Boolean, prefsharp As Boolean, ticon As Boolean
     Public form9nomore As Boolean, prefhemis As Boolean, preftzl As Integer, preftmargin As Integer, prefturl As String, prefcountry As String
     Public form19OK As Boolean, form20OK As Boolean, nturl As Integer, utthresh As Integer
+    Friend prefgeonames As String
     Public ngw As Integer
     Public myFS As System.IO.FileStream
     Public myFW As System.IO.StreamWriter
@@ -338,7 +339,7 @@ Module Module1
         Else
             trans.rgbReserved = max(ta.rgbReserved, tb.rgbReserved)
         End If
-        If trans.rgbRed = preftransrgb.rgbRed And trans.rgbGreen = preftransrgb.rgbGreen And trans.rgbGreen = preftransrgb.rgbGreen And CType(trans And 16777215, UInteger) = tp0 And (x <> tp0 Or y <> tp0) Then trans = tp(1)
+        If trans.rgbRed = preftransrgb.rgbRed And trans.rgbGreen = preftransrgb.rgbGreen And trans.rgbGreen = preftransrgb.rgbGreen And CType(trans.uintValue And 16777215, UInteger) = tp0 And (x <> tp0 Or y <> tp0) Then trans = tp(1)
     End Function
 
     Function pixel_colour(dib As FreeImageAPI.FIBITMAP, xx As Integer, yy As Integer, ByRef pc As FreeImageAPI.RGBQUAD) As Boolean
@@ -922,7 +923,7 @@ Module Module1
 
     End Function
 
-    Public Sub unsharp(dib As FreeImageAPI.FIBITMAP, a As Single, bar As Boolean)
+    Public Sub unsharp(dib As FreeImageAPI.FIBITMAP, Optional a As Single = 0.6, Optional bar As Boolean = False)
         'unsharp a by sharpmult on dib
         'bar set to show progress bar
         'solid background needs to be removed before calling
@@ -1094,7 +1095,7 @@ Module Module1
             j = -1 'set to palette index of transcolour
             palecol = New FreeImageAPI.Palette(dib).AsArray
             For i = 0 To 255
-                If CType(palecol(i) And 16777215, UInteger) = ctr Then
+                If CType(palecol(i).uintValue And 16777215, UInteger) = ctr Then
                     If j = -1 Then j = i 'first(?) occurence on pallette
                     npal(i) = 255 'mark it as transparent
                 Else
@@ -1110,7 +1111,7 @@ Module Module1
                         If Not dd Then lmsgbox("MAketrans pixelindex1")
                         If npal(c) = 255 Then
                             dd = FreeImageAPI.FreeImage.GetPixelColor(dib24, x, y, clr)
-                            If CType(clr And 16777215, UInteger) <> ctr Then
+                            If CType(clr.uintValue And 16777215, UInteger) <> ctr Then
                                 dd = FreeImageAPI.FreeImage.SetPixelIndex(dib, x, y, CType(j + 1, Byte))
                             Else
                                 dd = FreeImageAPI.FreeImage.SetPixelIndex(dib, x, y, CType(j, Byte))

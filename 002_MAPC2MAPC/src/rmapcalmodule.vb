@@ -98,7 +98,7 @@ Module rmapcalmodule
                                     Exit Sub
                                 End If
                                 p2p.grid = grno
-                                add(inproj, grids(grno).grname)
+                                datummatch.add(inproj, grids(grno).grname)
                             Else
                                 grno = no
                             End If
