@@ -282,8 +282,67 @@ Partial Friend Class Form1
         pref7z = getfile("Locate 7-zip", "7z.exe", "Exe files (*.exe)|*.exe", prog_dir)
     End Sub
 
+    Private Sub GDALTranslateToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles GDALTranslateToolStripMenuItem.Click
+        prefgdal = getfile("Locate GDAL_Translate", "gdal_translate.exe", "Exe files (*.exe)|*.exe", prog_dir)
+    End Sub
+
+    Private Sub NavikeyConvertToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles NavikeyConvertToolStripMenuItem.Click
+        pref7wr = getfile("Locate Navikey 7 Ways Convertor", "7WaysConvC.exe", "Exe files (*.exe)|*.exe", prog_dir)
+    End Sub
+
     Private Sub RescaleMapToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RescaleMapToolStripMenuItem.Click
         do_rescale()
+    End Sub
+
+    Private Sub WarpMapToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles WarpMapToolStripMenuItem.Click
+        do_warp()
+    End Sub
+
+    Private Sub LoadTrackOverlayToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LoadTrackOverlayToolStripMenuItem.Click
+        If dont_edit(False) Then Exit Sub
+        disptt("---------- Load Track/Waypoints Overlay")
+        load_track()
+        mapchanged = True
+    End Sub
+
+    Private Sub CreateWaypointsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CreateWaypointsToolStripMenuItem.Click
+        If dont_edit(False) Then Exit Sub
+        disptt("---------- Create Waypoint Icons")
+        ' ttype 6 collects the GPX waypoints as icons shown on the viewer (Form10 offers it first).
+        ttype = 6
+        load_track()
+        disptt(ngw & " waypoint icons")
+    End Sub
+
+    Private Sub DarkenlightenImageToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DarkenlightenImageToolStripMenuItem.Click
+        do_darken()
+    End Sub
+
+    Private Sub LoadOrnamentsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LoadOrnamentsToolStripMenuItem.Click
+        Dim ofile As String
+        If dont_edit(False) Then Exit Sub
+        ofile = getfile("Load Ornaments", "", "Ornament files (*.plo)|*.plo|All files (*.*)|*.*", oth_dir)
+        If ofile = "" Then Exit Sub
+        disptt("---------- Load Ornaments")
+        load_ornaments(ofile)
+        mapchanged = True
+    End Sub
+
+    Private Sub ShiftMapCalibrationToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ShiftMapCalibrationToolStripMenuItem.Click
+        Dim sx, sy As Single
+        If dont_edit(False) Then Exit Sub
+        ' Only the change from the shift already held is applied to this map; calccal applies the
+        ' whole shift to maps loaded later.
+        sx = shiftx : sy = shifty
+        Form46.ShowDialog()
+        If Not form46ok Then Exit Sub
+        If shiftx = sx And shifty = sy Then Exit Sub
+        Form46.doshift(shiftx - sx, shifty - sy)
+        recalc_corners()
+        icons_xy()
+        calchanged = True
+        putini()
+        disptt("Calibration shifted " & lstr(shiftx - sx) & " metres east " & lstr(shifty - sy) & " metres north")
     End Sub
 
     Private Sub do_rescale()

@@ -575,4 +575,68 @@ End Sub
 Private Sub OpenCalibrationToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles OpenCalibrationToolStripMenuItem.Click
 open_calibration()
 End Sub
+
+Private Sub ToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles ToolStripMenuItem1.Click
+
+End Sub
+
+Private Sub FroemAFileOfPointsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles FroemAFileOfPointsToolStripMenuItem.Click
+calibrate_fileofpoints(True)
+End Sub
+
+Private Sub FromMapCoordinatesToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles FromMapCoordinatesToolStripMenuItem.Click
+calibrate_frommap(True)
+End Sub
+
+Private Sub FourCornersToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles FourCornersToolStripMenuItem.Click
+calibrate_fourpoints()
+End Sub
+
+Private Sub NorthSoutEastWestToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles NorthSoutEastWestToolStripMenuItem.Click
+calibrate_twopoints()
+End Sub
+
+Private Sub FromAnotherTIFFileToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles FromAnotherTIFFileToolStripMenuItem.Click
+If dont_load() Then Exit Sub
+calibrate_from_TIF()
+End Sub
+
+Private Sub WriteANDROZICMAPOZF2ToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles WriteANDROZICMAPOZF2ToolStripMenuItem.Click
+If query_icons() Then Exit Sub
+disptt("---------- Write Androzic/OZI MAP+OZF2")
+putandrozic()
+End Sub
+
+Private Sub WriteNavikey7wrToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles WriteNavikey7wrToolStripMenuItem.Click
+If query_icons() Then Exit Sub
+disptt("---------- Write Navikey 7 Ways")
+write_navikey()
+End Sub
+
+Private Sub LatitudeLongitudeToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles LatitudeLongitudeToolStripMenuItem.Click
+If dont_edit(False) Then Exit Sub
+If query_icons() Then Exit Sub
+disptt("---------- Write GEOTIFF Latitude/Longitude")
+putgeotiff(3)
+End Sub
+
+Private Sub MercatorToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles MercatorToolStripMenuItem.Click
+If dont_edit(False) Then Exit Sub
+If query_icons() Then Exit Sub
+disptt("---------- Write GEOTIFF Mercator")
+putgeotiff(4)
+End Sub
+
+Private Sub WebMercatorToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles WebMercatorToolStripMenuItem.Click
+If dont_edit(False) Then Exit Sub
+If query_icons() Then Exit Sub
+disptt("---------- Write GEOTIFF Web Mercator")
+putgeotiff(5)
+End Sub
+
+Private Sub WriteOpendataToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles WriteOpendataToolStripMenuItem.Click
+If query_icons() Then Exit Sub
+disptt("---------- Write Opendata")
+write_opendata_atlas()
+End Sub
 End Class

@@ -475,6 +475,18 @@ Partial Friend Class Form1
         mt_started = False
     End Sub
 
+    Private Sub RegisterToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RegisterToolStripMenuItem.Click
+        do_register()
+    End Sub
+
+    Private Sub CopyRegistrationKeyToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CopyRegistrationKeyToolStripMenuItem.Click
+        ' Only a registered key is copied.
+        If Not regok Then MsgBox("Not registered") : Exit Sub
+        Clipboard.Clear()
+        Clipboard.SetText(regkey)
+        disptt("Registration key copied to the clipboard")
+    End Sub
+
     Private Sub set_directory()
         FolderBrowserDialog1.Description = "Set folder for saving maps"
         ' Opens at the last chosen folder. Only OK changes fstem and prefsavedir; cancel keeps

@@ -137,6 +137,27 @@ Partial Class Form1
         load_tiles(1)
     End Sub
 
+    Private Sub DefineWithNorthsoutheastwestToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DefineWithNorthsoutheastwestToolStripMenuItem.Click
+        If dont_load() Then Exit Sub
+        If Not source_twopoints() Then Exit Sub
+        load_tiles(2)
+    End Sub
+
+    Private Sub OpenViaGDALToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OpenViaGDALToolStripMenuItem.Click
+        Dim gfile As String
+        If dont_load() Then Exit Sub
+        If no_gdal() Then Exit Sub
+        gfile = getfile("Open via GDAL", "", "Gdal Translate files incl GEOTIF|*.*", map_dir)
+        If gfile = "" Then Exit Sub
+        disptt("---------- Open via GDAL")
+        ' As batch does for .ecw: loadcal converts the file through gdal_translate and reads the
+        ' world file it writes.
+        gft = 2
+        loadcal(gfile)
+        If jpts = 0 Then Exit Sub
+        calccal(True)
+    End Sub
+
     Private Sub PreferencesToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles PreferencesToolStripMenuItem.Click
         Form26.ShowDialog()
         ' Preferences are applied and then saved, so a change takes effect before it is written to
@@ -359,12 +380,20 @@ Partial Class Form1
         crop_nsew()
     End Sub
 
+    Private Sub CropMapToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CropMapToolStripMenuItem.Click
+
+    End Sub
+
     Private Sub RemoveReprojectionArtefactsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RemoveReprojectionArtefactsToolStripMenuItem.Click
         If dont_edit(False) Then Exit Sub
         ' Only grid 0, -3 or -8 with tf2 equal to zero count as reprojected maps.
         If (p2p.grid <> 0 And p2p.grid <> -3 And p2p.grid <> -8) Or p2p.tf2 <> 0 Then lmsgbox("Only valid for reprojected maps")
         disptt("---------- Crop Map")
         crop_reproj()
+    End Sub
+
+    Private Sub WriteJNXFileToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles WriteJNXFileToolStripMenuItem.Click
+
     End Sub
 
     Private Sub FromWholeMapToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FromWholeMapToolStripMenuItem.Click

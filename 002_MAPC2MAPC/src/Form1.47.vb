@@ -155,7 +155,8 @@ Partial Friend Class Form1
         writeint(fi, 256)
         writeint(fi, 256)
         writeint(fi, 2004318071)
-        len = 1 : FilePut(fi, len)
+        ' Three zoom levels, whose percentages follow: 100, nxf and nyf.
+        len = 3 : FilePut(fi, len)
         lenf = 100 : FilePut(fi, lenf)
 
 
@@ -203,6 +204,8 @@ Partial Friend Class Form1
             ProgressBar1.Value = y
             Application.DoEvents()
             For x = 1 To nx
+                ' The pixel loops below use q for the pixel row, so the file position waits in c.
+                c = q
                 If ozmode = 1 Or ozmode = 3 Then
                     f = 0
                     If ozmode = 1 Then
@@ -343,6 +346,7 @@ Partial Friend Class Form1
                 End If
 
                 'now do the output.  bypass writetile
+                q = c
                 outcount = 5000
                 ' Each tile is 4096 bytes (64x64) compressed at level 9. outcount goes in as the
                 ' 5000-byte capacity and is used afterwards as the compressed length.

@@ -236,7 +236,7 @@ Partial Class Form1
             qmaps(fstem)
             End If
     End Sub
-    Private Sub EditToolStripMenuItem_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles EditToolStripMenuItem.MouseEnter
+    Private Sub EditToolStripMenuItem_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles EditToolStripMenuItem.MouseEnter, EditToolStripMenuItem.Click
         editvm()
     End Sub
     Private Sub ConvertIMGToMobileAtlasToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ConvertIMGToMobileAtlasToolStripMenuItem.Click

@@ -444,4 +444,18 @@ Partial Class Form1
         mbt2bitmap7(gfile, hfile)
         Cursor.Current = Cursors.Default
     End Sub
+
+    Private Sub ConvertSEAClearCalibrationsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ConvertSEAClearCalibrationsToolStripMenuItem.Click
+        Dim gfile As String
+        If dont_load() Then Exit Sub
+        ' Every SEAClear chart in the folder of the chosen file is converted.
+        gfile = getfile("Open a SEAClear chart in the folder to convert", "", "SEAClear charts (*.wci)|*.wci", map_dir)
+        If gfile = "" Then Exit Sub
+        seadir(gfile)
+    End Sub
+
+    Private Sub ConvertChartsToMapsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ConvertChartsToMapsToolStripMenuItem.Click
+        ' do_navipack asks for the .navipack itself.
+        donavi.do_navipack()
+    End Sub
 End Class

@@ -53,7 +53,7 @@ Partial Friend Class Form1
         ' while the .map is written.
         Dim sstem As String = fstem
         Dim sext As String = fext
-        fstem = Path.GetDirectoryName(pdftemp)
+        fstem = Microsoft.VisualBasic.Left(pdftemp, Len(pdftemp) - 1)
         fext = "jpg"
         putmap(fstem)
         fstem = sstem

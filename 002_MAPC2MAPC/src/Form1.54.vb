@@ -25,6 +25,9 @@ Partial Friend Class Form1
         Dim smax As Integer = mazmax
         Dim ntiles(20), tpos(20), order(20) As Integer
         Dim dpp(20) As Double
+        ' Coordinates are signed 32-bit fractions of 180 degrees; a Double factor keeps the
+        ' product out of Integer arithmetic.
+        Dim jscale As Double = 180 / (2 ^ 31 - 1)
 
         ' Each write_mobile_atlas call rebuilds these formats' whole output, so only the last tile
         ' would remain.
@@ -81,10 +84,10 @@ Partial Friend Class Form1
             If montype = 6 Then ii += 4
             ' A level's coarseness is its first tile's degrees of longitude per pixel.
             k = tpos(i)
-            tn = gettlong(fileno2, k, bimu) * 180 / (2 ^ 31 - 1)
-            te = gettlong(fileno2, k, bimu) * 180 / (2 ^ 31 - 1)
-            ts = gettlong(fileno2, k, bimu) * 180 / (2 ^ 31 - 1)
-            tw = gettlong(fileno2, k, bimu) * 180 / (2 ^ 31 - 1)
+            tn = gettlong(fileno2, k, bimu) * jscale
+            te = gettlong(fileno2, k, bimu) * jscale
+            ts = gettlong(fileno2, k, bimu) * jscale
+            tw = gettlong(fileno2, k, bimu) * jscale
             j = gettint(fileno2, k, bimu)
             If j > 0 Then dpp(i) = Math.Abs(te - tw) / j
             order(i) = i
@@ -103,10 +106,10 @@ Partial Friend Class Form1
             For ntl = 1 To ntiles(i)
                 Application.DoEvents()
                 ' Tile bounds are stored north, east, south, west.
-                tn = gettlong(fileno2, k, bimu) * 180 / (2 ^ 31 - 1)
-                te = gettlong(fileno2, k, bimu) * 180 / (2 ^ 31 - 1)
-                ts = gettlong(fileno2, k, bimu) * 180 / (2 ^ 31 - 1)
-                tw = gettlong(fileno2, k, bimu) * 180 / (2 ^ 31 - 1)
+                tn = gettlong(fileno2, k, bimu) * jscale
+                te = gettlong(fileno2, k, bimu) * jscale
+                ts = gettlong(fileno2, k, bimu) * jscale
+                tw = gettlong(fileno2, k, bimu) * jscale
                 gettint(fileno2, k, bimu)
                 gettint(fileno2, k, bimu)
                 tsize = gettlong(fileno2, k, bimu)

@@ -91,10 +91,11 @@ Partial Friend Class Form1
     ''' </summary>
     Private gj As UInt32
     Private u32 As UInt32
-    Private atilex() As Integer
-    Private atiley() As Integer
-    Private btilex() As Integer
-    Private btiley() As Integer
+    ' Tile ranges per zoom level, 0 to 32 as for the sqs* scan arrays.
+    Private atilex(32) As Integer
+    Private atiley(32) As Integer
+    Private btilex(32) As Integer
+    Private btiley(32) As Integer
 
 
     Private zl As Integer

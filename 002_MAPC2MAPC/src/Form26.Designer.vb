@@ -579,7 +579,7 @@ Partial Class Form26
         Me.CheckBox9.Location = New System.Drawing.Point(10, 10)
         Me.CheckBox9.Name = "CheckBox9"
         Me.CheckBox9.TabIndex = 37
-        Me.CheckBox9.Text = "Ignore MAP image size warnings"
+        Me.CheckBox9.Text = "Ignore MAP Image size warnings"
         Me.CheckBox9.UseVisualStyleBackColor = True
         '
         'CheckBox10
@@ -1315,7 +1315,7 @@ Partial Class Form26
         Me.CheckBox58.Location = New System.Drawing.Point(10, 10)
         Me.CheckBox58.Name = "CheckBox58"
         Me.CheckBox58.TabIndex = 114
-        Me.CheckBox58.Text = "Advanced Garmin tile control"
+        Me.CheckBox58.Text = "Advanced Garmin Tile Control"
         Me.CheckBox58.UseVisualStyleBackColor = True
         '
         'CheckBox59

@@ -275,7 +275,6 @@ Public Class Form26
         bwpercent = Val(Replace(TextBox53.Text, ",", "."))
         ' loadini copies the units preference the same way after reading it.
         unitsfeet = prefuf
-        prefchange = True
         Me.Close()
     End Sub
 

@@ -41,7 +41,7 @@ Module Module2
         proc.StartInfo.UseShellExecute = False
         proc.StartInfo.RedirectStandardOutput = True
         proc.StartInfo.RedirectStandardError = True
-        proc.StartInfo.FileName = cmd1
+        proc.StartInfo.FileName = Replace(cmd1, """", "")
         proc.StartInfo.Arguments = cmd2
         ' Quotes are stripped so a quoted program path still yields its folder as the working
         ' directory.

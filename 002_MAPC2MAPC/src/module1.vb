@@ -40,7 +40,11 @@ Module Module1
     Friend myfwlines As Integer = 0
     Friend track_select As Boolean = False, inpal(256) As FreeImageAPI.RGBQUAD
     Friend cname(100) As String, csel(100) As Byte
-    Friend Declare Function GetInputState Lib "user32" () As Integer
+    ' Stands in for user32's GetInputState, which cannot be loaded here: input is reported as
+    ' possibly waiting, so callers run DoEvents, which does nothing when none is.
+    Friend Function GetInputState() As Integer
+        Return 1
+    End Function
     Friend lastvcheck As DateTime, dtt As Date
     Friend dibtile As FreeImageAPI.FIBITMAP, dib520 As FreeImageAPI.FIBITMAP
     Friend form33OK As Boolean

@@ -213,9 +213,10 @@ Module tiff2vif
                             vmImage_fromTIF = False
                             GoTo 3
                         End If
-                        For j = 0 To tileh - 1
+                        ' A short last tile row fills only the tile's top rows (the last ones).
+                        For j = tileh - yinblock To tileh - 1
                             For k1 = 0 To tilew - 1
-                                counter1 = j
+                                counter1 = j - tileh + yinblock
                                 pixelx = tilerow * tilew + k1
                                 ' Tile columns running past the right edge of the image are
                                 ' dropped.
@@ -331,10 +332,8 @@ Module tiff2vif
     Public Sub buildswap()
         Dim i As Integer
         For i = 0 To &HFFFFFF
-            ' Keeps the top 5 bits of each byte and swaps the low and high bytes, so &H123456
-            ' becomes &H503010; dropping the low bits makes neighbouring pixels match more often
-            ' and lengthens runs.
-            clswap(i) = (i And &HF8) * &H10000 + (i And &HF800) + ((i And &HF80000) >> 16)
+            ' Swaps the low and high bytes, so &H123456 becomes &H563412.
+            clswap(i) = (i And &HFF) * &H10000 + (i And &HFF00) + ((i And &HFF0000) >> 16)
         Next
     End Sub
 

@@ -1,8 +1,9 @@
-' Stand-in for gdal_translate.exe, which MAPC2MAPC runs as an outside program. It hands its arguments on to
-' Debian's /usr/bin/gdal_translate (package gdal-bin) and returns that program's exit code; the tool writes to the
-' same console, so the caller reads its output as before. The caller builds Windows command lines,
-' so each argument is first made fit for Linux: "\" becomes "/", and spaces or a stray quote at
-' the end are dropped (Windows drops them from file names).
+' Stand-in for gdal_translate.exe, an outside program MAPC2MAPC runs. It stands in the folder set as
+' prefgdal (GDAL=), with gdalinfo.exe beside it. It hands its arguments on to Debian's
+' /usr/bin/gdal_translate (package gdal-bin) and returns that program's exit code; the tool writes
+' to the same console, so the caller reads its output as before. The caller builds Windows command
+' lines, so each argument is first made fit for Linux: "\" becomes "/", and spaces or a stray quote
+' at the end are dropped (as Windows drops them from file names).
 Module Program
 
     Function Main(ByVal args() As String) As Integer

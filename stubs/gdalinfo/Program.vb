@@ -1,8 +1,9 @@
-' Stand-in for gdalinfo.exe, which MAPC2MAPC runs as an outside program. It hands its arguments on to
-' Debian's /usr/bin/gdalinfo (package gdal-bin) and returns that program's exit code; the tool writes to the
-' same console, so the caller reads its output as before. The caller builds Windows command lines,
-' so each argument is first made fit for Linux: "\" becomes "/", and spaces or a stray quote at
-' the end are dropped (Windows drops them from file names).
+' Stand-in for gdalinfo.exe, an outside program MAPC2MAPC runs. The program looks for it beside
+' gdal_translate.exe (prefgdal, GDAL=). It hands its arguments on to Debian's /usr/bin/gdalinfo
+' (package gdal-bin) and returns that program's exit code; the tool writes to the same console, so
+' the caller reads its output as before. The caller builds Windows command lines, so each argument
+' is first made fit for Linux: "\" becomes "/", and spaces or a stray quote at the end are dropped
+' (as Windows drops them from file names).
 Module Program
 
     Function Main(ByVal args() As String) As Integer

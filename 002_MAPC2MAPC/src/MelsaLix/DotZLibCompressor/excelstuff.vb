@@ -11,10 +11,18 @@ Namespace MelsaLix.DotZLibCompressor
 
         ''' <summary>
         ''' destLen is the capacity of dest going in and the compressed size coming out. A return of
-        ''' 0 means success.
+        ''' 0 means success. Done in managed code (Ionic.Zlib gives the same zlib stream), since no
+        ''' zlib.DLL can be loaded here; -5 is zlib's Z_BUF_ERROR when dest is too small.
         ''' </summary>
-        <System.Runtime.InteropServices.DllImport("zlib.DLL", EntryPoint:="compress2")> _
         Public Shared Function CompressByteArray(ByVal dest As Byte(), ByRef destLen As Int32, ByVal src As Byte(), ByVal srcLen As Int32, ByVal level As Integer) As Integer
+            Dim ms As New IO.MemoryStream()
+            Using zs As New Ionic.Zlib.ZlibStream(ms, Ionic.Zlib.CompressionMode.Compress, CType(level, Ionic.Zlib.CompressionLevel), True)
+                zs.Write(src, 0, srcLen)
+            End Using
+            If ms.Length > destLen Then Return -5
+            ms.ToArray().CopyTo(dest, 0)
+            destLen = CInt(ms.Length)
+            Return 0
         End Function
 
         ''' <summary>
