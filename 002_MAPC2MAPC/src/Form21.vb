@@ -123,7 +123,8 @@ Public Class Form21
     ''' <summary>
     ''' Latitude/longitude lines over one page. The spacing starts at half a minute and doubles
     ''' (16 becomes 15) until no more than 8 lines span the page's latitude range; each line is
-    ''' drawn through 40 points mapped with ll2xy and labelled where it enters the page.
+    ''' drawn through 40 points mapped with ll2xy and labelled where it enters the page, longitudes
+    ''' from the top.
     ''' </summary>
     Private Sub print_grid(g As Graphics, dest As RectangleF, x0 As Integer, y0 As Integer, w As Integer, h As Integer)
         Dim minlat, maxlat, minlon, maxlon, la, lo, k As Double
@@ -172,7 +173,7 @@ Public Class Form21
         Do While lo <= maxlon
             labelled = False
             For i = 0 To 40
-                ll2xy(minlat + (maxlat - minlat) * i / 40, lo, px, py, p2p)
+                ll2xy(maxlat - (maxlat - minlat) * i / 40, lo, px, py, p2p)
                 pts(i) = New PointF(dest.Left + (px - x0) * 100.0F / dpi, dest.Top + (py - y0) * 100.0F / dpi)
                 If Not labelled And dest.Contains(pts(i)) Then
                     g.DrawString(lformat(lo, "0.0###"), fnt, Brushes.Black, pts(i))

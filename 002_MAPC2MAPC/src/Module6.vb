@@ -69,10 +69,10 @@ Module Module6
         z = gettlong(fileno2, ii, bimu)
         ' Coordinates are signed 32-bit fractions of 180 degrees, so 2^30 gives about 90. Only the
         ' last of these four header values stays in nn; the reads move past them.
-        nn = gettlong(fileno2, ii, bimu) * 180 / (2 ^ 31 - 1)
-        nn = gettlong(fileno2, ii, bimu) * 180 / (2 ^ 31 - 1)
-        nn = gettlong(fileno2, ii, bimu) * 180 / (2 ^ 31 - 1)
-        nn = gettlong(fileno2, ii, bimu) * 180 / (2 ^ 31 - 1)
+        nn = gettlong(fileno2, ii, bimu) * 180.0 / (2 ^ 31 - 1)
+        nn = gettlong(fileno2, ii, bimu) * 180.0 / (2 ^ 31 - 1)
+        nn = gettlong(fileno2, ii, bimu) * 180.0 / (2 ^ 31 - 1)
+        nn = gettlong(fileno2, ii, bimu) * 180.0 / (2 ^ 31 - 1)
         gltc = gettlong(fileno2, ii, bimu) 'this is # levels
         tt = tt & "levels=" & Str(gltc) & vbCrLf
         ' Levels are stored from index 1, so at most 20 fit in iz, iiz and iiq.
@@ -156,7 +156,7 @@ Module Module6
                 For j = 1 To 4
                     ' Tile bounds are stored north, east, south, west. That order is why index 2
                     ' is written as east and 3 as south below.
-                    glln = gettlong(fileno2, ii, bimu) * 180 / (2 ^ 31 - 1)
+                    glln = gettlong(fileno2, ii, bimu) * 180.0 / (2 ^ 31 - 1)
                     lnn00(Lp, j) = glln
                 Next
                 nnn(Lp) = gettint(fileno2, ii, bimu)

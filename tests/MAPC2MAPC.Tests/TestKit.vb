@@ -66,10 +66,40 @@ Friend Module TestKit
         File.WriteAllText(Path.Combine(dir, name & ".map"), sb.ToString().Replace(vbCrLf, vbCr & vbLf))
     End Sub
 
+    Private home As String
+    Private form As MAPC2MAPC.Form1
+
+    ' The program's main form in this process, loaded once as the program loads it (Form1_Load:
+    ' ini, datums, grids, menus) with its own home, and the routines of Form1 reached through it.
+    Friend Function Program() As MAPC2MAPC.Form1
+        If form Is Nothing Then
+            home = NewDir()
+            Directory.CreateDirectory(Path.Combine(home, ".local", "share"))
+            Environment.SetEnvironmentVariable("HOME", home)
+            Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(home, ".local", "share"))
+            ' The program started with no arguments (not the test host's).
+            Dim app As Object = MAPC2MAPC.My.MyProject.Application
+            app.GetType().GetProperty("InternalCommandLine", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(app, New ObjectModel.ReadOnlyCollection(Of String)(New String() {}))
+            form = New MAPC2MAPC.Form1()
+            Run("Form1_Load", form, EventArgs.Empty)
+        End If
+        Return form
+    End Function
+
+    Friend Function Run(name As String, ParamArray args() As Object) As Object
+        Dim f As MAPC2MAPC.Form1 = If(form, Program())
+        Dim m As MethodInfo = GetType(MAPC2MAPC.Form1).GetMethod(name, BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic)
+        Try
+            Return m.Invoke(f, args)
+        Catch ex As TargetInvocationException
+            Throw ex.InnerException
+        End Try
+    End Function
+
     ' The built program started as its users start it, in the map's folder, with its own home.
     Friend Function RunProgram(dir As String, ParamArray args() As String) As String
         Dim home As String = Path.Combine(dir, "home")
-        Directory.CreateDirectory(home)
+        Directory.CreateDirectory(Path.Combine(home, ".local", "share"))
         Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(ProgramDir, "MAPC2MAPC.exe") & """ " & String.Join(" ", args))
         psi.WorkingDirectory = dir
         psi.UseShellExecute = False
