@@ -1,15 +1,17 @@
-' Stand-in for gdalinfo.exe, an outside program MAPC2MAPC runs. The program looks for it beside
-' gdal_translate.exe (prefgdal, GDAL=). It hands its arguments on to Debian's /usr/bin/gdalinfo
-' (package gdal-bin) and returns that program's exit code; the tool writes to the same console, so
-' the caller reads its output as before. The caller builds Windows command lines, so each argument
-' is first made fit for Linux: "\" becomes "/", and spaces or a stray quote at the end are dropped
-' (as Windows drops them from file names).
+' Stand-in for the Windows programs gdal_translate.exe, gdalinfo.exe, 7z.exe and ExifTool.exe that
+' MAPC2MAPC runs (found through GDAL= with gdalinfo.exe beside gdal_translate.exe, 7zip=, EXIF=). Each
+' is this one program built under that name (stubs/gdal_translate, gdalinfo, 7z, ExifTool): it hands
+' its arguments on to Debian's tool of the same name in lower case (/usr/bin/gdal_translate, gdalinfo
+' from gdal-bin, 7z from p7zip-full, exiftool from libimage-exiftool-perl) and returns its exit code;
+' the tool writes to the same console, so the caller reads its output as before. The caller builds
+' Windows command lines, so each argument is first made fit for Linux: "\" becomes "/", and spaces or
+' a stray quote at the end are dropped (as Windows drops them from file names).
 Module Program
 
     Function Main(ByVal args() As String) As Integer
-        Dim psi As New ProcessStartInfo("/usr/bin/gdalinfo")
+        ' The Debian tool of the same name as this program, in lower case.
+        Dim psi As New ProcessStartInfo("/usr/bin/" & Reflection.Assembly.GetEntryAssembly().GetName().Name.ToLowerInvariant())
         psi.UseShellExecute = False
-        psi.Arguments = String.Join(" ", args.Select(Function(a) Quote(LinuxArg(a))))
         ' The caller points PROJ_LIB and --config GDAL_DATA at folders beside the Windows program;
         ' where those do not exist here the tool is left to its own (Debian) data.
         Dim projlib As String = Environment.GetEnvironmentVariable("PROJ_LIB")
