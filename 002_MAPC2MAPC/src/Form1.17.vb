@@ -332,7 +332,10 @@ Partial Friend Class Form1
         '
         ofile = FreeFile()        'write the control KAP extension file
         If prefkapucase = True Then
-            gfile = UCase(gfile) : KAPname = UCase(KAPname)
+            ' Only the file name is upper-cased: the folders keep their case where file names are
+            ' case-sensitive.
+            Dim kapdirlen As Integer = InStrRev(Replace(gfile, "/", "\"), "\")
+            gfile = Microsoft.VisualBasic.Left(gfile, kapdirlen) & UCase(Mid(gfile, kapdirlen + 1)) : KAPname = UCase(KAPname)
         End If
         '
         FileOpen(ofile, gfile, OpenMode.Output)

@@ -134,7 +134,7 @@ Partial Friend Class Form1
         If preft2p <> "" Then PrintLine(fnum, "T2PMapServer=" & preft2p)
         ' The colour is written in red, blue, green order, and whatever reads it must use the same
         ' order.
-        PrintLine(fnum, "TransColour=" & preftransrgb.rgbRed & "," & preftransrgb.rgbBlue & "," & preftransrgb.rgbGreen)
+        PrintLine(fnum, "TransColour=" & preftransrgb.rgbRed & "," & preftransrgb.rgbGreen & "," & preftransrgb.rgbBlue)
         PrintLine(fnum, "PrintDPI=" & prefprdpi)
         PrintLine(fnum, "PDFDPI=" & prefpdfdpi)
         PrintLine(fnum, "DefaultZoom=" & prefdz)

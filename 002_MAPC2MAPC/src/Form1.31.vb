@@ -205,7 +205,7 @@ End Sub
         File.WriteAllText(Replace(mpath, ".gemf", ".sql"), s)
         ' Any existing .zdat is deleted first, so the archive holds only the new script.
         If File.Exists(Replace(mpath, ".gemf", ".zdat")) Then
-            Kill(Replace(LCase(mpath), ".gemf", ".zdat"))
+            Kill(Replace(mpath, ".gemf", ".zdat"))
         End If
         Dim zip As New ZipFile(Replace(mpath, ".gemf", ".zdat")) With {.CompressionLevel = CompressionLevel.Level8}
         ' The empty path puts the .sql at the root of the archive.
@@ -214,7 +214,7 @@ End Sub
         zip.Dispose()
         ' The .sql file is only needed inside the zip, so it is removed afterwards.
         If File.Exists(Replace(mpath, ".gemf", ".sql")) Then
-            Kill(Replace(LCase(mpath), ".gemf", ".sql"))
+            Kill(Replace(mpath, ".gemf", ".sql"))
         End If
     End Sub
 

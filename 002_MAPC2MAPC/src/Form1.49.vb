@@ -359,7 +359,7 @@ Partial Class Form1
             currentFile = startdir & "\" & zno.ToString
 
             If System.IO.Directory.Exists(currentFile) Then
-                sqlminzoom = minz : sqlmaxzoom = maxz
+                sqlminzoom = min(sqlminzoom, zno) : sqlmaxzoom = max(sqlmaxzoom, zno)
 
                 ' Start values for the lowest and highest column numbers. They set the progress
                 ' bar range.

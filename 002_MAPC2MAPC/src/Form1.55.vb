@@ -59,13 +59,13 @@ Partial Friend Class Form1
 #Region "Edit"
 
     ''' <summary>
-    ''' A palette map is widened to 24 bits before drawing on it. The old bitmap is kept when Undo
-    ''' holds it.
+    ''' A palette map (or one of 16 bits a sample) is widened to 24 bits before drawing on it. The
+    ''' old bitmap is kept when Undo holds it.
     ''' </summary>
     Private Function map24() As Boolean
         Dim nb As FIBITMAP
         If fidib = VMImage.FIDIBVM Then Return True
-        If FreeImage.GetColorsUsed(fidib) = 0 Then Return True
+        If FreeImage.GetColorsUsed(fidib) = 0 And (FreeImage.GetBPP(fidib) = 24 Or FreeImage.GetBPP(fidib) = 32) Then Return True
         nb = FreeImage.ConvertTo24Bits(fidib)
         If nb.IsNull Then
             lmsgbox("Unable to convert map to 24 bits")

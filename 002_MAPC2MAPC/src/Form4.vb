@@ -79,9 +79,16 @@ Public Class Form4
         ElseIf caltype = 3 Then
             sq = UCase(Trim(TextBox3.Text))
             If sq = "" Then sq = "00"
-            ' With a square, os2ll adds its offset so e1 and n1 come back as full metres.
             os2ll(sq, n1, e1, la, lo)
             If Not sane(la, lo) Then Exit Sub
+            ' os2ll hands e1 and n1 back as entered, so the square's offset is added here to
+            ' give full metres, e.g. TQ 30000 80000 is 530000 180000.
+            If sq <> "00" Then
+                Dim gx, gy As Integer
+                grid2m(sq, gx, gy)
+                e1 = e1 + gx
+                n1 = n1 + gy
+            End If
             lld(j) = "WGS 84"
             lln(j) = wgs84
             p2p.grid = -1

@@ -1161,7 +1161,8 @@ Module Module1
         myrect.X = Int(4 * d / 30)
 
         mygr.DrawString(Format(n, "00"), myfont, mybrush, myrect)
-        mybmp.Save(loadition)
+        ' Through a FileStream, which takes the Windows path on every platform.
+        Using fs As New System.IO.FileStream(loadition, System.IO.FileMode.Create) : mybmp.Save(fs, System.Drawing.Imaging.ImageFormat.Png) : End Using
         myfib = FreeImageAPI.FreeImage.Load(FreeImageAPI.FREE_IMAGE_FORMAT.FIF_PNG, loadition, 0)
         rti = FreeImageAPI.FreeImage.ConvertTo24Bits(myfib)
         FreeImageAPI.FreeImage.Unload(myfib)
@@ -1197,7 +1198,8 @@ Module Module1
         myrect.X = Int(4 * d / 30)
 
         mygr.DrawString(s, myfont, mybrush, myrect)
-        mybmp.Save(loadition)
+        ' Through a FileStream, which takes the Windows path on every platform.
+        Using fs As New System.IO.FileStream(loadition, System.IO.FileMode.Create) : mybmp.Save(fs, System.Drawing.Imaging.ImageFormat.Png) : End Using
         myfib = FreeImageAPI.FreeImage.Load(FreeImageAPI.FREE_IMAGE_FORMAT.FIF_PNG, loadition, 0)
         rti = FreeImageAPI.FreeImage.ConvertTo24Bits(myfib)
         FreeImageAPI.FreeImage.Unload(myfib)

@@ -256,7 +256,7 @@ Loop11:
         ReDim ch(1, 1)
         ReDim mrects(1)
         Form1.ProgressBar1.Visible = False
-        Form1.write_zdat(UCase(mpath))
+        Form1.write_zdat(mpath)
 
     End Sub
     ''' <summary>

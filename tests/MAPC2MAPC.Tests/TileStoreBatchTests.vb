@@ -1,0 +1,232 @@
+Imports Ionic.Zip
+
+' Batch jobs around tile stores: -tp, the zoom range of -ma, -qc, -tq, -ox, -sd, -os, a .jnx and
+' a .mbtiles/.sqlitedb (getsql) as the source of a mobile atlas.
+Public Class TileStoreBatchTests
+    Inherits AtlasBatchRuns
+
+    ' Four zoom-9 tiles and one zoom-8 tile as z\x\y.png, each its own colour.
+    Private Shared ReadOnly folderTiles As Integer()() = {New Integer() {8, 126, 84}, New Integer() {9, 253, 169}, New Integer() {9, 254, 169}, New Integer() {9, 253, 170}}
+
+    Private Shared Function MakeTileFolder(root As String) As Dictionary(Of String, Byte())
+        Dim made As New Dictionary(Of String, Byte())
+        For i As Integer = 0 To folderTiles.Length - 1
+            Dim t As Integer() = folderTiles(i)
+            Dim png As Byte() = SolidPng(60 * i, 255 - 60 * i, 100)
+            Directory.CreateDirectory(Path.Combine(root, CStr(t(0)), CStr(t(1))))
+            File.WriteAllBytes(Path.Combine(root, CStr(t(0)), CStr(t(1)), t(2) & ".png"), png)
+            made.Add(t(0) & "|" & t(1) & "|" & t(2), png)
+        Next
+        Return made
+    End Function
+
+    ' -tp writes the map's native zoom as a new table of the Time2Place database set in the ini,
+    ' each tile with its south-west and north-east corners, and records the table in myMAPS.
+    <Fact>
+    Public Sub T2pTableHoldsNativeZoomTilesWithCorners()
+        Dim dir As String = NewDir()
+        Dim db As String = Path.Combine(dir, "t2p.db")
+        MakeMap(dir, "test", 400, 300, North, West, South, East)
+        WriteIni(dir, "t2pmapserver=" & db)
+        RunProgram(dir, "test.map", "-tp")
+        Assert.Equal("test|test1|9", Query(db, "SELECT mapname, maptable, zoomlevels FROM myMAPS").Single())
+        Dim want = Tiles(9, 9).Select(Function(t) String.Format(Globalization.CultureInfo.InvariantCulture, "9|{0}|{1}|{2:0.000}|{3:0.000}",
+            t(1), t(2), t(1) / 512.0 * 360 - 180, (t(1) + 1) / 512.0 * 360 - 180))
+        Assert.Equal(Sorted(want), Sorted(Query(db, "SELECT z, x, y, printf('%.3f', lon1), printf('%.3f', lon2) FROM test1 WHERE lat1 < lat2")))
+    End Sub
+
+    ' "0-0" lets the program choose: four levels ending at the map's native zoom (9).
+    <Fact>
+    Public Sub ZeroRangeBuildsFourLevelsToNativeZoom()
+        Dim dir As String = NewMapDir()
+        RunProgram(dir, "test.map", "-ma", "0-0", Target(dir, "out"))
+        Assert.Equal({"6", "7", "8", "9"}, Sorted(Directory.GetDirectories(Path.Combine(dir, "out")).Select(Function(d) Path.GetFileName(d))))
+    End Sub
+
+    ' A minimum above the maximum, a zero minimum, a range that is no range and a missing output
+    ' path are refused: the message is logged and the run ends with nothing written.
+    <Theory>
+    <InlineData("5-3", "Invalid parameter for -ma/-mq")>
+    <InlineData("0-4", "Invalid parameter for -ma/-mq")>
+    <InlineData("7", "Invalid parameter for mobile atlas")>
+    <InlineData("", "Missing parameter for mobile atlas")>
+    Public Sub BadZoomRangeIsRefused(range As String, message As String)
+        Dim dir As String = NewMapDir()
+        If range = "" Then
+            RunProgram(dir, "test.map", "-mq", "7-9")
+        Else
+            RunProgram(dir, "test.map", "-mq", range, Target(dir, "out.aqm"))
+        End If
+        Assert.Contains(message, ErrLog(dir))
+        Assert.False(File.Exists(Path.Combine(dir, "out.aqm")))
+    End Sub
+
+    ' -qc packs a z\x\y folder into a GEMF of rectangles of tiles (an L of three tiles gives two),
+    ' each indexed tile the folder's PNG byte for byte; the folder is removed.
+    <Fact>
+    Public Sub QuiltedChartPacksTileFolderIntoGemf()
+        Dim dir As String = NewMapDir()
+        Dim src As String = Path.Combine(dir, "tiles")
+        Dim made = MakeTileFolder(src)
+        RunProgram(dir, src, "-qc", Path.Combine(dir, "chart.gemf"))
+        Dim b As Byte() = File.ReadAllBytes(Path.Combine(dir, "CHART.gemf"))
+        Assert.Equal(3, BE(b, 29))
+        Dim ranges As New List(Of String)
+        Dim got As New Dictionary(Of String, Byte())
+        For i As Integer = 0 To 2
+            Dim at As Integer = 33 + i * 32
+            Dim z As Integer = BE(b, at), idx As Integer = BE(b, at + 28)
+            ranges.Add(String.Join(",", Enumerable.Range(0, 5).Select(Function(k) BE(b, at + 4 * k))))
+            For x As Integer = BE(b, at + 4) To BE(b, at + 8)
+                For y As Integer = BE(b, at + 12) To BE(b, at + 16)
+                    Dim len As Integer = BE(b, idx + 8)
+                    Dim data(len - 1) As Byte
+                    Array.Copy(b, BE(b, idx + 4), data, 0, len)
+                    got.Add(z & "|" & x & "|" & y, data)
+                    idx += 12
+                Next
+            Next
+        Next
+        Assert.Equal({"8,126,126,84,84", "9,253,253,169,170", "9,254,254,169,169"}, ranges)
+        Assert.Equal(made, got)
+        Assert.True(File.Exists(Path.Combine(dir, "CHART.zdat")))
+        Assert.False(Directory.Exists(src))
+    End Sub
+
+    ' -tq copies a z\x\y folder into a new table of the Time2Place database, records its zoom
+    ' levels, and ends by showing where the database is (a message box, so the run is ended here).
+    <Fact>
+    Public Sub TileFolderGoesIntoT2pTable()
+        Dim dir As String = NewDir()
+        Dim db As String = Path.Combine(dir, "t2p.db")
+        WriteIni(dir, "t2pmapserver=" & db)
+        Dim src As String = Path.Combine(dir, "tiles")
+        Dim made = MakeTileFolder(src)
+        Dim listed = Function()
+                         Try
+                             Return File.Exists(db) AndAlso Query(db, "SELECT count(*) FROM myMAPS").Single() = "1"
+                         Catch ex As Exception
+                             Return False
+                         End Try
+                     End Function
+        Assert.True(RunToMessage(dir, listed, src, "-tq", "mymap"))
+        Assert.Equal("mymap|mymap1|8,9", Query(db, "SELECT mapname, maptable, zoomlevels FROM myMAPS").Single())
+        Assert.Equal(Sorted(made.Keys.Select(Function(k) k & "|" & BitConverter.ToString(made(k)).Replace("-", ""))),
+                     Sorted(Query(db, "SELECT z, x, y, hex(image) FROM mymap1")))
+    End Sub
+
+    ' -ox turns an OruxMaps calibration into an OZF2 map a layer; unregistered, it stops after the
+    ' first layer with a message (the run is ended here) and the second layer is not converted.
+    <Fact>
+    Public Sub OruxLayerBecomesOzf2ThenUnregisteredStops()
+        Dim dir As String = NewMapDir("matchdatum=WGS84=WGS 84")
+        RunProgram(dir, "test.map", "-mx", "8-9", Target(dir, "out"))
+        Dim map As String = Path.Combine(dir, "out", "test.otrk2_8_ozf.map")
+        Assert.True(RunToMessage(dir, Function() File.Exists(map), "out/test.otrk2.xml", "-ox"))
+        Assert.True(New FileInfo(Path.Combine(dir, "out", "test.otrk2_8.ozf2")).Length > 0)
+        Dim ll = File.ReadAllLines(map).Where(Function(l) l.StartsWith("MMPLL")).Select(Function(l) l.Split(","c).Skip(2).Select(Function(v) Double.Parse(v, Globalization.CultureInfo.InvariantCulture)).ToArray()).ToArray()
+        Assert.Equal(4, ll.Length)
+        Assert.Equal(West, ll.Min(Function(p) p(0)), 2) : Assert.Equal(East, ll.Max(Function(p) p(0)), 1)
+        Assert.Equal(South, ll.Min(Function(p) p(1)), 1) : Assert.Equal(North, ll.Max(Function(p) p(1)), 2)
+        Assert.Empty(Directory.GetFiles(Path.Combine(dir, "out"), "test.otrk2_9*"))
+    End Sub
+
+    ' A SEAClear chart: 3-byte tag, colour level, size, text offset, a line table (each line here
+    ' one palette colour repeated), the palette and the text header.
+    Private Shared Sub MakeWci(f As String, w As Short, h As Short, ParamArray text() As String)
+        Using bw As New BinaryWriter(File.Create(f))
+            Dim pal As Integer = 20 + (h + 1) * 4
+            bw.Write("WCI".ToCharArray())
+            bw.Write(New Byte() {0, 6, 0, 0, 0, 0, 0, 0, 0})
+            bw.Write(w) : bw.Write(h) : bw.Write(pal + 6)
+            For line As Integer = 1 To h
+                bw.Write(&HC0000000 Or (line Mod 2))
+            Next
+            bw.Write(pal)
+            bw.Write(New Byte() {0, 0, 255, 255, 0, 0})
+            bw.Write(Text.Encoding.ASCII.GetBytes(String.Join(vbCr, text) & vbCr & Chr(26)))
+        End Using
+    End Sub
+
+    ' -sd converts every SEAClear chart of the folder: image saved as PNG in output\ with its .map;
+    ' a chart without calibration points is skipped.
+    <Fact>
+    Public Sub SeaClearFolderIsConverted()
+        Dim dir As String = NewMapDir()
+        Directory.CreateDirectory(Path.Combine(dir, "sea"))
+        MakeWci(Path.Combine(dir, "sea", "a.wci"), 40, 30, "WI = 40", "HE = 30", "GD = WGS84", "PR = 0",
+                "C1 = 0,0,52.0,-2.0", "C2 = 40,0,52.0,-1.0", "C3 = 40,30,51.5,-1.0", "C4 = 0,30,51.5,-2.0")
+        MakeWci(Path.Combine(dir, "sea", "b.wci"), 40, 30, "WI = 40", "HE = 30", "GD = WGS84")
+        RunProgram(dir, "sea/a.wci", "-sd")
+        Dim outDir As String = Path.Combine(dir, "sea", "output")
+        Assert.Equal({"a.map", "a.png"}, Sorted(Directory.GetFiles(outDir).Select(Function(f) Path.GetFileName(f))))
+        Assert.Equal({40, 30}, PngSize(Path.Combine(outDir, "a.png")))
+        Dim map As String() = File.ReadAllLines(Path.Combine(outDir, "a.map"))
+        Assert.Equal("a.png", map(1))
+        Dim ll = map.Where(Function(l) l.StartsWith("MMPLL")).Select(Function(l) l.Split(","c).Skip(2).Select(Function(v) Double.Parse(v, Globalization.CultureInfo.InvariantCulture)).ToArray()).ToArray()
+        Assert.Equal(West, ll.Min(Function(p) p(0)), 3) : Assert.Equal(North, ll.Max(Function(p) p(1)), 3)
+        Assert.Equal(East, ll.Max(Function(p) p(0)), 1) : Assert.Equal(South, ll.Min(Function(p) p(1)), 1)
+    End Sub
+
+    ' A JNX made by the program's own -jnx, given with -ma, has its tiles written as the atlas.
+    <Fact>
+    Public Sub JnxTilesBecomeMobileAtlas()
+        Dim dir As String = NewMapDir()
+        RunProgram(dir, "test.map", "-jnx")
+        RunProgram(dir, "test.jnx", "-ma", "8-9", Target(dir, "out"))
+        Dim root As String = Path.Combine(dir, "out")
+        Assert.Equal(Sorted(Tiles(8, 9).Select(Function(t) String.Format("{0}/{1}/{2}.png", t(0), t(1), t(2)))),
+                     Names(Directory.GetFiles(root, "*", SearchOption.AllDirectories), root))
+    End Sub
+
+    ' -os (unregistered too) builds zooms 11 and 12 for a two-letter map name into the fixed store
+    ' t:\ostiles\, which on this system is a folder name in the working folder.
+    <Fact>
+    Public Sub OsStoreTakesZoomsFromNameLength()
+        Dim dir As String = NewDir()
+        MakeMap(dir, "ab", 100, 100, 52.0, -2.0, 51.95, -1.95)
+        WriteIni(dir)
+        RunProgram(dir, "ab.map", "-os")
+        Dim want As New List(Of String)
+        For z As Integer = 11 To 12
+            Dim r As Integer() = Range(z, 52.0, -2.0, 51.95, -1.95)
+            want.Add("t:\ostiles\\" & z)
+            For x As Integer = r(0) To r(1)
+                want.Add("t:\ostiles\\" & z & "\" & x)
+            Next
+        Next
+        Assert.Equal(Sorted(want), Sorted(Directory.GetDirectories(dir).Select(Function(d) Path.GetFileName(d)).Where(Function(n) n.StartsWith("t:"))))
+    End Sub
+
+    ' A tile store opened as the map (getsql): its top zoom is loaded (MBTiles rows flipped from
+    ' TMS, .sqlitedb zoom as 17 - z) and -ma writes each tile back at the same place.
+    <Theory>
+    <InlineData("store.mbtiles")>
+    <InlineData("store.sqlitedb")>
+    Public Sub TileStoreOpensAsMap(store As String)
+        Dim dir As String = NewDir()
+        WriteIni(dir)
+        Dim db As String = Path.Combine(dir, store)
+        Dim colours As New Dictionary(Of String, Drawing.Color)
+        If store.EndsWith(".mbtiles") Then
+            Exec(db, "CREATE TABLE metadata (name text, value text); CREATE TABLE tiles (zoom_level integer, tile_column integer, tile_row integer, tile_data blob);" &
+                 "INSERT INTO metadata VALUES ('name','store'), ('format','png'), ('bounds','-2.2,51.1,-0.7,52.1')")
+        Else
+            Exec(db, "CREATE TABLE tiles (x int, y int, z int, s int, image blob, PRIMARY KEY (x,y,z,s)); CREATE TABLE info (minzoom, maxzoom); INSERT INTO info VALUES (8, 8)")
+        End If
+        For Each t As Integer() In Tiles(9, 9)
+            Dim c As Drawing.Color = Drawing.Color.FromArgb(40 + 60 * (t(1) Mod 2), 40 + 120 * (t(2) Mod 2), 200)
+            colours.Add(t(1) & "/" & t(2), c)
+            If store.EndsWith(".mbtiles") Then
+                Exec(db, String.Format("INSERT INTO tiles VALUES (9, {0}, {1}, @b0)", t(1), 511 - t(2)), SolidPng(c.R, c.G, c.B))
+            Else
+                Exec(db, String.Format("INSERT INTO tiles VALUES ({0}, {1}, 8, 0, @b0)", t(1), t(2)), SolidPng(c.R, c.G, c.B))
+            End If
+        Next
+        RunProgram(dir, store, "-ma", "9-9", Target(dir, "out"))
+        For Each k As String In colours.Keys
+            Assert.Equal(colours(k).ToArgb(), MainColour(Path.Combine(dir, "out", "9", k & ".png")).ToArgb())
+        Next
+    End Sub
+
+End Class
