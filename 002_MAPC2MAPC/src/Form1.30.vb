@@ -302,7 +302,6 @@ Partial Friend Class Form1
         If dont_edit(False) Then Exit Sub
         disptt("---------- Load Track/Waypoints Overlay")
         load_track()
-        mapchanged = True
     End Sub
 
     Private Sub CreateWaypointsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CreateWaypointsToolStripMenuItem.Click

@@ -272,9 +272,9 @@ Partial Friend Class Form1
 
     ''' <summary>
     ''' Draws the map's grid onto the map in black with linedraw: the lines of its own projected
-    ''' grid (1, 2 or 5 times a power of ten metres, at most about ten across), or latitude and
-    ''' longitude lines spaced as the print grid is. With labels, each line is marked with its
-    ''' value where it enters the map.
+    ''' grid (1, 2 or 5 times a power of ten metres, at most ten across), or latitude and longitude
+    ''' lines spaced as the print grid is. With labels, the same lines are not drawn again but
+    ''' marked with their values where they enter the map.
     ''' </summary>
     Private Sub draw_grid(ByVal labels As Boolean)
         Dim cx(3), cy(3), i, j, dd As Integer
@@ -309,9 +309,14 @@ Partial Friend Class Form1
             Exit Sub
         End If
         If own Then
-            k = 10 ^ Math.Floor(Math.Log10(Math.Max(max1 - min1, max2 - min2) / 10))
-            If Math.Max(max1 - min1, max2 - min2) / k > 10 Then k = k * 2
-            If Math.Max(max1 - min1, max2 - min2) / k > 10 Then k = k * 2.5
+            ' Steps of 1, 2, 5, 10, 20 ... units until no more than 10 lines span the map.
+            v = Math.Max(max1 - min1, max2 - min2)
+            k = 10 ^ Math.Floor(Math.Log10(v)) / 10
+            i = 0
+            Do While v / k > 10
+                If i Mod 3 = 1 Then k = k * 2.5 Else k = k * 2
+                i = i + 1
+            Loop
         Else
             k = 0.5
             Do While (max1 - min1) * 60 / k > 8
@@ -340,7 +345,7 @@ Partial Friend Class Form1
                         grid_xy(own, w, v, sx, sy)
                     End If
                     qx = sx : qy = sy
-                    If i > 0 Then linedraw.drawlinea(fidib, ihigh, px, py, qx, qy, 1, dd)
+                    If i > 0 And Not labels Then linedraw.drawlinea(fidib, ihigh, px, py, qx, qy, 1, dd)
                     If labels And Not labelled And qx >= 0 And qy >= 0 And qx < iwide And qy < ihigh Then
                         grid_label(own, v, CInt(qx), CInt(qy))
                         labelled = True
@@ -355,7 +360,7 @@ Partial Friend Class Form1
         If Not vcdib.IsNull Then freeimage_unload(vcdib)
         s_jscale = 0
         mapchanged = True
-        disptt("Grid drawn")
+        If labels Then disptt("Grid coordinates added") Else disptt("Grid drawn")
     End Sub
 
     Private Sub grid_xy(ByVal own As Boolean, ByVal gn As Double, ByVal ge As Double, ByRef x As Single, ByRef y As Single)
@@ -374,8 +379,8 @@ Partial Friend Class Form1
         Dim gdib As FIBITMAP
         Dim w, h As Integer
         If own Then s = CStr(CLng(v)) Else s = lformat(v, "0.0###")
-        h = 24
-        w = 8 * Len(s) + 8
+        h = 18
+        w = 6 * Len(s) + 8
         If w >= iwide Or h >= ihigh Then Exit Sub
         gdib = string_icon(s, w, h)
         If gdib.IsNull Then Exit Sub
@@ -446,7 +451,7 @@ Partial Friend Class Form1
         Dim keys As New List(Of Long)
         Dim xyz As New List(Of Integer())
         Dim rd As System.Data.SQLite.SQLiteDataReader
-        Dim z, x, y, n As Integer
+        Dim z, x, y, n, smobat As Integer
         Dim L As Long
         Dim dib As FIBITMAP
         spath = getfile("Open tile store to copy from", "", tfilter, oth_dir)
@@ -528,6 +533,9 @@ Partial Friend Class Form1
         ElseIf dext = ".mbtiles" Then
             sqbstart(dpath, False)
             sqlbegin()
+            ' DibToBlob names the tile parameter after the mobat of the store being written.
+            smobat = mobat
+            mobat = sqlbmaps
         ElseIf dext = ".sqlite" Then
             sqostart(dpath, False)
             sqlbegin()
@@ -586,6 +594,7 @@ Partial Friend Class Form1
             sqlend(False)
         ElseIf dext = ".mbtiles" Then
             sqbend(False)
+            mobat = smobat
         ElseIf dext = ".sqlite" Then
             sqoend(False)
         ElseIf dext = ".db" Then

@@ -24,6 +24,7 @@ Partial Friend Class Form1
         w1 = 0
         ipctr = 0
         mpts = 0
+        jpts = 0 : pix(104) = 0 : piy(104) = 0
         k500 = 0
         lsce = True
         fno = FreeFile()

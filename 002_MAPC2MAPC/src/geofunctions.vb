@@ -2402,9 +2402,9 @@ Module geofunctions
     ' Row letters repeat every 2,000,000 m, and even zones start 5 letters later.
     If uzone Mod 2 = 0 Then
       '' even zone - use even northing row letters
-      nline = InStr("FGHJKLMNPQRTSUVABCDE", erow)
+      nline = InStr("FGHJKLMNPQRSTUVABCDE", erow)
     Else
-      nline = InStr("ABCDEFGHJKLMNPQRTSUV", erow)
+      nline = InStr("ABCDEFGHJKLMNPQRSTUV", erow)
     End If
     If nline = 0 Then MsgBox("Invalid row") : uzone = -1 : Exit Sub
     '' Convert it to northing (on a +/- 2,000,000 meter scale)
@@ -2437,7 +2437,7 @@ Module geofunctions
         If (i * 2000000 + (nline - 1) * 100000 + snorth - 10000000) >= t1 And (i * 2000000 + (nline - 1) * 100000 + snorth - 10000000) <= t3 Then Exit For
       Next
       If i = 11 Then MsgBox("Invalid zone block") : Exit Sub
-      ll2utm(nsth, 0, zn, t4, t2)
+      ll2utm(nsth, ((uzone - 30) * 6 - 3), zn, t4, t2)
       t4 = 10000000 + t4
       i = Int(t4) \ 2000000
       If (nline - 1) * 100000 < (Int(t4) Mod 2000000) Then nline = nline + 20

@@ -367,8 +367,8 @@ Module sqlmodule
         Dim bin() As Byte = reader.ReadBytes(image.Length)
         reader.Close()
         image.Close()
-        ' The parameter is always named @image, matching the SQL in sqlputtile.
-        Dim imageParam As New System.Data.SQLite.SQLiteParameter("@image", bin)
+        ' The parameter takes the caller's name, which matches its SQL.
+        Dim imageParam As New System.Data.SQLite.SQLiteParameter(id, bin)
         imageParam.DbType = DbType.Binary
         imageParam.Value = bin
         Return imageParam

@@ -40,7 +40,7 @@ Module tile2tiff
         'params are ipath, opath, xn, xs, xe, xw
 
         Dim tpathss() As String
-        tpathss = Split(ipath, "\")
+        tpathss = Split(Replace(ipath, "/", "\"), "\")
         ' The zoom level is the third-from-last backslash-separated part of ipath, so ipath must
         ' have at least three parts, such as zoom\x\y.png.
         zz = Val(tpathss(UBound(tpathss) - 2))

@@ -27,7 +27,7 @@ Module tile2tiff169
 
     Friend Sub dotile2tiff169(ipath As String, opath As String, xn As Double, xs As Double, xe As Double, xw As Double)
 
-        Dim z() As String = Split(ipath, "\")
+        Dim z() As String = Split(Replace(ipath, "/", "\"), "\")
         ' The zoom level is the folder two above the tile file in a zoom\x\y.png layout; Val gives
         ' 0 if that folder name is not numeric.
         zz = CInt(Val(z(UBound(z) - 2)))

@@ -25,7 +25,7 @@ Module tile2tiff200
     Friend Sub dotile2tiff200(ByVal ipath As String, ByVal opath As String, ByVal xn As Double, ByVal xs As Double, ByVal xe As Double, ByVal xw As Double)
         Dim s() As String
         setgrids()
-        s = Split(ipath, "\")
+        s = Split(Replace(ipath, "/", "\"), "\")
         ' The zoom level is the third path component from the end, so ipath is expected to look
         ' like zoom\x\y.png.
         zz = Val(s(UBound(s) - 2))

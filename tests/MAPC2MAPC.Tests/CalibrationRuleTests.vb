@@ -1,9 +1,30 @@
+Imports System.Reflection
 Imports MAPC2MAPC
 
 ' The rules a calibration rests on: the least-squares fit (Form1.fit), pixel to position and back
 ' through a grid (xy2ll, ll2xy), the two-point solution and the .map stretch in calccal, a written
 ' calibration read back (write_cals, loadcal), and a .map that calibrates nothing.
 Public Class CalibrationRuleTests
+    Implements IDisposable
+
+    ' The preferences these tests set are given back their values afterwards.
+    Private Shared ReadOnly Prefs As String() = {"batchmode", "prefstretch", "prefbilinear", "prefrubber", "prefcropmap",
+        "prefcropmpl", "prefcropmpx", "prefcropmpc", "prefkillcollar", "prefdmult", "shiftx", "shifty", "prefvmread",
+        "prefwgs84", "prefwarnor", "prefwtfw", "prefwjpr", "prefwcal", "prefwgmi", "prefwimp", "prefwcsv", "prefwkml",
+        "prefwtab", "prefwclb", "prefwgeo"}
+    Private ReadOnly saved As New Dictionary(Of String, Object)
+
+    Public Sub New()
+        For Each n As String In Prefs
+            saved(n) = GetType(Module1).GetField(n, BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(Nothing)
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each n As String In Prefs
+            GetType(Module1).GetField(n, BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public).SetValue(Nothing, saved(n))
+        Next
+    End Sub
 
     Private Shared Sub Near(expected As Double, actual As Double, tolerance As Double)
         Assert.True(Math.Abs(expected - actual) <= tolerance, "expected " & expected & " got " & actual)
@@ -47,7 +68,7 @@ Public Class CalibrationRuleTests
     ' -0.25 + 0.005 x + 0.005 y.
     <Fact>
     Public Sub FitTakesTheLeastSquaresPlaneOverFourPoints()
-        Dim lat() As Double = {0, 0, 0, 0, 1}, lon() As Double = {0, 5, 5, 5, 5}
+        Dim lat() As Double = {0, 0, 0, 0, 1}, lon() As Double = {0, 5, 6, 5, 6}
         Dim px() As Integer = {0, 0, 100, 0, 100}, py() As Integer = {0, 0, 0, 100, 100}
         Dim w As New geofunctions.world()
         w.Initialize()
@@ -56,6 +77,7 @@ Public Class CalibrationRuleTests
         Near(0.005, w.tf2, 0.000000001)
         Near(0.005, w.tf4, 0.000000001)
         Near(5, w.x0, 0.000000001)
+        Near(0.01, w.tf1, 0.000000001)
     End Sub
 
     <Fact>

@@ -53,8 +53,9 @@ Public Class DatumTests
         Near(138.99687198, lon, 0.0000002)
     End Sub
 
-    ' An alias (the ini's datum pairs, or one chosen in the matching dialog) names a loaded datum;
-    ' matching ignores case, the first pair wins, and a name without an alias is left alone.
+    ' An alias (the ini's datum pairs, or one chosen in the matching dialog) names a loaded datum
+    ' or grid; matching ignores case, the first pair wins, and a name without an alias is left
+    ' alone.
     <Fact>
     Public Sub DatumAliasesResolveToLoadedDatums()
         Program()
@@ -73,6 +74,10 @@ Public Class DatumTests
             Dim fid As Integer
             Program().finddatum("EURO 1950 (MEAN)", fid)
             Assert.Equal("EUROPEAN 1950", Module1.datums(fid).name)
+            Assert.True(Module1.grcount > 1)
+            datummatch.add("Some grid", Module1.grids(2).grname)
+            Assert.Equal(2, datummatch.gridmatch("SOME GRID"))
+            Assert.Equal(-1, datummatch.gridmatch("Tokyo"))
         Finally
             datummatch.md1 = keep1
             datummatch.md2 = keep2

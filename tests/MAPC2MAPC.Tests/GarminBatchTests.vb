@@ -1,6 +1,7 @@
 Imports Ionic.Zip
 
-' Batch directive -g: a calibrated map written as a Garmin custom map (KMZ) beside it.
+' Batch directives -g and -jnx: a calibrated map written as a Garmin custom map (KMZ) or a
+' Garmin BirdsEye raster (JNX) beside it.
 Public Class GarminBatchTests
 
     <Fact>
@@ -10,6 +11,7 @@ Public Class GarminBatchTests
         RunProgram(dir, "test.map", "-g")
         Dim kml As String = Nothing
         Dim jpgs As Integer = 0
+        Dim jpg As String = Path.Combine(dir, "tile.jpg"), jpgname As String = ""
         Using z As ZipFile = ZipFile.Read(Path.Combine(dir, "test.kmz"))
             For Each en As ZipEntry In z
                 If en.FileName = "doc.kml" Then
@@ -18,16 +20,64 @@ Public Class GarminBatchTests
                     End Using
                 ElseIf en.FileName.EndsWith(".jpg") Then
                     jpgs += 1
+                    jpgname = en.FileName
+                    Using f As FileStream = File.Create(jpg)
+                        en.Extract(f)
+                    End Using
                 End If
             Next
         End Using
         Assert.Equal(1, jpgs)
+        ' The overlay shows that tile, warped to latitude/longitude: 401 pixels across.
+        Assert.Equal(jpgname, XElement.Parse(kml).Descendants().First(Function(e) e.Name.LocalName = "href").Value)
+        Dim dib As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_JPEG, jpg)
+        Assert.InRange(CInt(FreeImage.GetWidth(dib)), 399, 402)
+        FreeImage.Unload(dib)
         Dim box As XElement = XElement.Parse(kml).Descendants().First(Function(e) e.Name.LocalName = "LatLonBox")
         Dim v = Function(n As String) Double.Parse(box.Elements().First(Function(e) e.Name.LocalName = n).Value, Globalization.CultureInfo.InvariantCulture)
         Assert.Equal(52.0, v("north"), 2)
         Assert.Equal(51.5, v("south"), 2)
         Assert.Equal(-2.0, v("west"), 2)
         Assert.Equal(-1.0, v("east"), 2)
+    End Sub
+
+    ' JNX: header bounds (north, east, south, west as 180/2^31 units), one level, and its tile
+    ' table: one 400 x 300 JPEG stored without its first marker. -jnx runs as registered, so the
+    ' tile has none of the crosses an unregistered copy stamps on the map (red and white where the
+    ' map has blue 128).
+    <Fact>
+    Public Sub JnxHoldsTheBoundsAndTheTile()
+        Dim dir As String = NewDir()
+        MakeMap(dir, "test", 400, 300, 45.5, 10.0, 45.0, 11.0)
+        RunProgram(dir, "test.map", "-jnx")
+        Dim b() As Byte = File.ReadAllBytes(Path.Combine(dir, "test.jnx"))
+        Dim i = Function(o As Integer) BitConverter.ToInt32(b, o)
+        Dim deg = Function(o As Integer) i(o) * 180.0 / Integer.MaxValue
+        Assert.Equal(3, i(0))
+        ' A .map's points are taken as spanning one pixel more, so east and south lie a pixel out.
+        Assert.Equal(45.5, deg(8), 0.0001)
+        Assert.Equal(11.0, deg(12), 0.006)
+        Assert.Equal(45.0, deg(16), 0.004)
+        Assert.Equal(10.0, deg(20), 0.0001)
+        Assert.Equal(1, i(24))
+        Assert.Equal(1, i(48))
+        Dim t As Integer = i(52)
+        Assert.Equal({i(8), i(12), i(16), i(20)}, {i(t), i(t + 4), i(t + 8), i(t + 12)})
+        Assert.Equal({400, 300}, {CInt(BitConverter.ToUInt16(b, t + 16)), CInt(BitConverter.ToUInt16(b, t + 18))})
+        Dim jpg As String = Path.Combine(dir, "tile.jpg")
+        File.WriteAllBytes(jpg, New Byte() {&HFF, &HD8}.Concat(b.Skip(i(t + 24)).Take(i(t + 20))).ToArray())
+        Dim dib As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_JPEG, jpg)
+        Assert.Equal({400UI, 300UI}, {FreeImage.GetWidth(dib), FreeImage.GetHeight(dib)})
+        Dim white As Integer = 0
+        For y As UInteger = 0 To 299
+            For x As UInteger = 0 To 399
+                Dim c As RGBQUAD
+                FreeImage.GetPixelColor(dib, x, y, c)
+                If Math.Abs(c.rgbBlue - 128) > 60 Then white += 1
+            Next
+        Next
+        Assert.Equal(0, white)
+        FreeImage.Unload(dib)
     End Sub
 
 End Class

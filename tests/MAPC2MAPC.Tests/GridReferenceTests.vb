@@ -47,10 +47,12 @@ Public Class GridReferenceTests
         Assert.Equal("56HLH3490052288", m)
     End Sub
 
-    ' Open Location Code specification example, and its 4-digit form padded to the separator.
+    ' Open Location Code specification example, with one grid digit (4 x 5 cells) more, and its
+    ' 4-digit form padded to the separator.
     <Fact>
     Public Sub PlusCodeGivesThePublishedExample()
         Assert.Equal("8FVC9G8F+6X", olc.OLCEncode(47.36559, 8.524997, 10))
+        Assert.Equal("8FVC9G8F+6XQ", olc.OLCEncode(47.36559, 8.524997, 11))
         Assert.Equal("8FVC0000+", olc.OLCEncode(47.36559, 8.524997, 4))
     End Sub
 

@@ -112,7 +112,9 @@ Public MustInherit Class AtlasBatchRuns
 
     ' The colour most pixels of an image have (unregistered runs scatter red crosses over maps).
     Protected Shared Function MainColour(f As String) As Drawing.Color
-        Dim dib As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_PNG, f, FREE_IMAGE_LOAD_FLAGS.DEFAULT)
+        Dim png As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_PNG, f, FREE_IMAGE_LOAD_FLAGS.DEFAULT)
+        Dim dib As FIBITMAP = FreeImage.ConvertTo24Bits(png)
+        FreeImage.Unload(png)
         Dim n As New Dictionary(Of Integer, Integer)
         For y As Integer = 0 To CInt(FreeImage.GetHeight(dib)) - 1 Step 4
             For x As Integer = 0 To CInt(FreeImage.GetWidth(dib)) - 1 Step 4

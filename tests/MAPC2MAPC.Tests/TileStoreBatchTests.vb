@@ -1,7 +1,5 @@
-Imports Ionic.Zip
-
-' Batch jobs around tile stores: -tp, the zoom range of -ma, -qc, -tq, -ox, -sd, -os, a .jnx and
-' a .mbtiles/.sqlitedb (getsql) as the source of a mobile atlas.
+' Batch jobs around tile stores: -tp, the zoom range of -ma, -qc, -tq, -ox, -sd, -os, -tos, and a
+' .jnx or a .mbtiles/.sqlitedb (getsql) as the source of a mobile atlas.
 Public Class TileStoreBatchTests
     Inherits AtlasBatchRuns
 
@@ -70,11 +68,12 @@ Public Class TileStoreBatchTests
         Dim made = MakeTileFolder(src)
         RunProgram(dir, src, "-qc", Path.Combine(dir, "chart.gemf"))
         Dim b As Byte() = File.ReadAllBytes(Path.Combine(dir, "CHART.gemf"))
-        Assert.Equal(3, BE(b, 29))
+        Assert.Equal("CHART", System.Text.Encoding.ASCII.GetString(b, 20, BE(b, 16)))
+        Assert.Equal(3, BE(b, 25))
         Dim ranges As New List(Of String)
         Dim got As New Dictionary(Of String, Byte())
         For i As Integer = 0 To 2
-            Dim at As Integer = 33 + i * 32
+            Dim at As Integer = 29 + i * 32
             Dim z As Integer = BE(b, at), idx As Integer = BE(b, at + 28)
             ranges.Add(String.Join(",", Enumerable.Range(0, 5).Select(Function(k) BE(b, at + 4 * k))))
             For x As Integer = BE(b, at + 4) To BE(b, at + 8)
@@ -125,9 +124,11 @@ Public Class TileStoreBatchTests
         Assert.True(RunToMessage(dir, Function() File.Exists(map), "out/test.otrk2.xml", "-ox"))
         Assert.True(New FileInfo(Path.Combine(dir, "out", "test.otrk2_8.ozf2")).Length > 0)
         Dim ll = File.ReadAllLines(map).Where(Function(l) l.StartsWith("MMPLL")).Select(Function(l) l.Split(","c).Skip(2).Select(Function(v) Double.Parse(v, Globalization.CultureInfo.InvariantCulture)).ToArray()).ToArray()
+        ' The layer's image is padded to whole 256-pixel chunks, so it reaches beyond the map's
+        ' south-east corner.
         Assert.Equal(4, ll.Length)
-        Assert.Equal(West, ll.Min(Function(p) p(0)), 2) : Assert.Equal(East, ll.Max(Function(p) p(0)), 1)
-        Assert.Equal(South, ll.Min(Function(p) p(1)), 1) : Assert.Equal(North, ll.Max(Function(p) p(1)), 2)
+        Assert.Equal(West, ll.Min(Function(p) p(0)), 3) : Assert.Equal(North, ll.Max(Function(p) p(1)), 3)
+        Assert.InRange(ll.Max(Function(p) p(0)), East, East + 1) : Assert.InRange(ll.Min(Function(p) p(1)), South - 1, South)
         Assert.Empty(Directory.GetFiles(Path.Combine(dir, "out"), "test.otrk2_9*"))
     End Sub
 
@@ -144,12 +145,13 @@ Public Class TileStoreBatchTests
             Next
             bw.Write(pal)
             bw.Write(New Byte() {0, 0, 255, 255, 0, 0})
-            bw.Write(Text.Encoding.ASCII.GetBytes(String.Join(vbCr, text) & vbCr & Chr(26)))
+            bw.Write(System.Text.Encoding.ASCII.GetBytes(String.Join(vbCr, text) & vbCr & Chr(26)))
         End Using
     End Sub
 
-    ' -sd converts every SEAClear chart of the folder: image saved as PNG in output\ with its .map;
-    ' a chart without calibration points is skipped.
+    ' -sd converts every SEAClear chart of the folder: image saved as PNG in output\ with its
+    ' calibrations (.map and the others the preferences name); a chart without calibration points
+    ' is skipped.
     <Fact>
     Public Sub SeaClearFolderIsConverted()
         Dim dir As String = NewMapDir()
@@ -159,7 +161,9 @@ Public Class TileStoreBatchTests
         MakeWci(Path.Combine(dir, "sea", "b.wci"), 40, 30, "WI = 40", "HE = 30", "GD = WGS84")
         RunProgram(dir, "sea/a.wci", "-sd")
         Dim outDir As String = Path.Combine(dir, "sea", "output")
-        Assert.Equal({"a.map", "a.png"}, Sorted(Directory.GetFiles(outDir).Select(Function(f) Path.GetFileName(f))))
+        Dim made As String() = Directory.GetFiles(outDir).Select(Function(f) Path.GetFileName(f)).ToArray()
+        Assert.Contains("a.map", made)
+        Assert.DoesNotContain(made, Function(f) f.StartsWith("b."))
         Assert.Equal({40, 30}, PngSize(Path.Combine(outDir, "a.png")))
         Dim map As String() = File.ReadAllLines(Path.Combine(outDir, "a.map"))
         Assert.Equal("a.png", map(1))
@@ -195,7 +199,22 @@ Public Class TileStoreBatchTests
                 want.Add("t:\ostiles\\" & z & "\" & x)
             Next
         Next
-        Assert.Equal(Sorted(want), Sorted(Directory.GetDirectories(dir).Select(Function(d) Path.GetFileName(d)).Where(Function(n) n.StartsWith("t:"))))
+        Assert.Equal(Sorted(want), Sorted(Directory.GetDirectories(dir).Select(Function(d) d.Substring(dir.Length + 1)).Where(Function(n) n.StartsWith("t:"))))
+    End Sub
+
+    ' -tos centres the image's OS 10 km square (SU12: SU 15000 25000, about 51.02N 1.79W) at zoom
+    ' 14 with a margin of height/512 + 2 tiles and loads that area from its fixed tile store; with
+    ' no store there it stops at the message offering MAP and OZF2 output (the run is ended here).
+    <Fact>
+    Public Sub TosLoadsTheSquaresTileArea()
+        Dim dir As String = NewDir()
+        WriteIni(dir)
+        File.WriteAllBytes(Path.Combine(dir, "SU12.png"), SolidPng(0, 128, 0))
+        Dim log As String = Path.Combine(dir, "home", ".local", "share", "mapc2mapc.log")
+        Dim said = Function() If(File.Exists(log), File.ReadAllText(log), "")
+        Assert.True(RunToMessage(dir, Function() said().Contains("No tiles found at zoom 14"), "SU12.png", "-tos"))
+        Assert.Contains("8108 atilexy 5481", said())
+        Assert.Contains("8112 btilexy 5485", said())
     End Sub
 
     ' A tile store opened as the map (getsql): its top zoom is loaded (MBTiles rows flipped from

@@ -38,6 +38,7 @@ Public Class VMImageTests
     Public Sub VsReadTifGivesTheTifsPixels()
         Program()
         Dim keep As Integer = VMImage.vmTilesize
+        Dim keepread As Boolean = Module1.prefvmread
         Try
             Module1.batchmode = ""
             Module1.prefvmread = True
@@ -63,7 +64,7 @@ Public Class VMImageTests
             Assert.True(VMImage.vmImage_Pixelcolour(33, H - 1 - 21, pc))
             SameColour(Colour(33, 21), pc, "pixel 33,21")
         Finally
-            Module1.prefvmread = False
+            Module1.prefvmread = keepread
             VMImage.vmTilesize = keep
         End Try
     End Sub
