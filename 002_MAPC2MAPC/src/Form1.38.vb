@@ -422,6 +422,8 @@ Partial Friend Class Form1
         fname = Path.GetFileNameWithoutExtension(ipath)
         fext = Mid(LCase(Path.GetExtension(ipath)), 2)
         mapchanged = False
+        ' The new image has no input calibration file, as calibrate_frommap sets it.
+        inext = "xxx"
 
     End Sub
 

@@ -299,12 +299,20 @@ Public Class ExportBatchTests
     <Fact>
     Public Sub EcwHandsGdalTheGeoreferencedMap()
         Dim dir As String = MapDir()
-        RunProgram(dir, "test.map", "-ec")
+        ' The program's temp folder (for the GeoTIFF) in the map's folder, not one other runs share.
+        Dim tmp As String = Environment.GetEnvironmentVariable("TMPDIR")
+        Environment.SetEnvironmentVariable("TMPDIR", dir)
+        Try
+            RunProgram(dir, "test.map", "-ec")
+        Finally
+            Environment.SetEnvironmentVariable("TMPDIR", tmp)
+        End Try
         Dim log As String = File.ReadAllText(Path.Combine(dir, "home", ".local", "share", "mapc2mapc.log"))
         Dim cmd As Match = Regex.Match(log, "gdal_translate.exe"" +-of ECW .*""([^""]*pdftemp\.tif)"" +""([^""]*)""")
         Assert.True(cmd.Success, "gdal_translate -of ECW in the log")
         Assert.EndsWith("test.ecw", cmd.Groups(2).Value)
         Dim keys() As UShort = Nothing
+        Assert.StartsWith(dir, cmd.Groups(1).Value)
         Dim g() As Double = GeoTiff(cmd.Groups(1).Value.Replace("\", "/"), keys)
         Assert.Equal(10.0, g(2), 3)
         Assert.Equal(45.5, g(3), 3)

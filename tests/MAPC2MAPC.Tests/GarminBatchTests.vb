@@ -68,15 +68,15 @@ Public Class GarminBatchTests
         File.WriteAllBytes(jpg, New Byte() {&HFF, &HD8}.Concat(b.Skip(i(t + 24)).Take(i(t + 20))).ToArray())
         Dim dib As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_JPEG, jpg)
         Assert.Equal({400UI, 300UI}, {FreeImage.GetWidth(dib), FreeImage.GetHeight(dib)})
-        Dim white As Integer = 0
+        Dim marks As Integer = 0
         For y As UInteger = 0 To 299
             For x As UInteger = 0 To 399
                 Dim c As RGBQUAD
                 FreeImage.GetPixelColor(dib, x, y, c)
-                If Math.Abs(c.rgbBlue - 128) > 60 Then white += 1
+                If Math.Abs(c.rgbBlue - 128) > 60 Then marks += 1
             Next
         Next
-        Assert.Equal(0, white)
+        Assert.Equal(0, marks)
         FreeImage.Unload(dib)
     End Sub
 

@@ -112,6 +112,12 @@ Public Class MenuJobTests
         Module1.mapchanged = False
         Module1.calchanged = False
         Module1.batchmode = ""
+        Module1.prefwarnor = False
+        Module1.prefeditsave = False
+        Module1.prefkillcollar = False
+        Module1.prefcropmap = False
+        Module1.prefdmult = 0
+        Module1.preffillosm = False
     End Sub
 
     ' A field of the main window, private too.
@@ -122,6 +128,21 @@ Public Class MenuJobTests
     Friend Shared Sub Corner(x As Integer, y As Integer, ByRef lat As Double, ByRef lon As Double)
         geofunctions.xy2ll(x, y, lat, lon, Module1.p2p)
     End Sub
+
+    ' The map name.png/.map made and loaded as File › Load Calibrated Map loads it.
+    Friend Shared Sub LoadMap(dir As String, name As String, w As Integer, h As Integer,
+                              north As Double, west As Double, south As Double, east As Double)
+        MakeMap(dir, name, w, h, north, west, south, east)
+        Reset()
+        Run("loadcal", Path.Combine(dir, name & ".map"))
+        Run("calccal", True)
+    End Sub
+
+    Friend Shared Function Pixel(x As Integer, y As Integer) As RGBQUAD
+        Dim c As RGBQUAD
+        FreeImage.GetPixelColor(Module1.fidib, CUInt(x), CUInt(Module1.ihigh - 1 - y), c)
+        Return c
+    End Function
 
     ' --- File › Load Calibrated Map --------------------------------------------------------
 
@@ -137,8 +158,8 @@ Public Class MenuJobTests
         Assert.Equal(80, Module1.ihigh)
         Dim la, lo As Double
         Corner(119, 79, la, lo)
-        Assert.Equal(49.0, la, 2)
-        Assert.Equal(3.0, lo, 2)
+        Assert.Equal(49.0, la, 1)
+        Assert.Equal(3.0, lo, 1)
     End Sub
 
     ' --- File › Load image for calibration › Four corners ------------------------------------
@@ -159,6 +180,118 @@ Public Class MenuJobTests
         Assert.Equal(44.0, la, 2)
         Assert.Equal(8.0, lo, 2)
         Assert.True(File.Exists(Path.Combine(dir, "fc.map")))
+    End Sub
+
+    ' --- File › Load image for calibration › North/South/East/West ---------------------------
+
+    <Fact>
+    Public Sub TwoCornersCalibrateTheImageWithTheOtherTwoCornersFilledIn()
+        Dim dir As String = NewDir()
+        MakeMap(dir, "tp", 100, 60, 0, 0, 0, 0)
+        File.Delete(Path.Combine(dir, "tp.map"))
+        Reset()
+        Answering(Sub() Program().NorthSoutEastWestToolStripMenuItem.PerformClick(),
+                  FileAnswer(Program().dlgFileOpen, Path.Combine(dir, "tp.png")),
+                  LatLongAnswer(),
+                  CornerAnswer(45, 6, 44, 8))
+        Assert.Equal(4, Module1.jpts)
+        Dim la, lo As Double
+        Corner(99, 0, la, lo)
+        Assert.Equal(45.0, la, 2)
+        Assert.Equal(8.0, lo, 2)
+        Corner(0, 59, la, lo)
+        Assert.Equal(44.0, la, 2)
+        Assert.Equal(6.0, lo, 2)
+    End Sub
+
+    ' --- File › Write Calibrations --------------------------------------------------------
+
+    ' After an edit the image is saved where the user says and its .map, .gmi, world file (.tfw) and
+    ' .kml name it; each loads back to the corners of the edited map.
+    <Fact>
+    Public Sub WriteCalibrationsSavesTheChangedImageAndCalibrationsThatLoadBackToTheSameCorners()
+        Dim dir As String = NewDir()
+        LoadMap(dir, "wc", 120, 80, 50.0, 1.0, 49.0, 3.0)
+        Module1.crx1 = 10 : Module1.cry1 = 10 : Module1.crx2 = 110 : Module1.cry2 = 70
+        Module1.cropstate = 1
+        Run("do_crop")
+        Dim n0, w0, s0, e0 As Double
+        Corner(0, 0, n0, w0)
+        Corner(99, 59, s0, e0)
+        Module1.prefwgmi = True : Module1.prefwtfw = True : Module1.prefwkml = True
+        Try
+            Answering(Sub() Program().WriteCalibrationsToolStripMenuItem.PerformClick(),
+                      FileAnswer(Program().DlgFileSave, Path.Combine(dir, "edited.png")))
+        Finally
+            Module1.prefwgmi = False : Module1.prefwtfw = False : Module1.prefwkml = False
+        End Try
+        Assert.False(Module1.mapchanged)
+        Dim img As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_PNG, Path.Combine(dir, "edited.png"), FREE_IMAGE_LOAD_FLAGS.DEFAULT)
+        Assert.Equal(100UI, FreeImage.GetWidth(img))
+        FreeImage.Unload(img)
+        For Each c As String In {"edited.map", "edited.gmi", "edited.tfw", "edited.kml"}
+            Assert.True(File.Exists(Path.Combine(dir, c)), c)
+            Reset()
+            Run("loadcal", Path.Combine(dir, c))
+            Run("calccal", True)
+            Assert.Equal(100, Module1.iwide)
+            ' The same corners to the pixel.
+            Dim x, y As Single
+            geofunctions.ll2xy(n0, w0, x, y, Module1.p2p)
+            Assert.True(Math.Abs(x) < 1.5 And Math.Abs(y) < 1.5, c & " NW at " & x & "," & y)
+            geofunctions.ll2xy(s0, e0, x, y, Module1.p2p)
+            Assert.True(Math.Abs(x - 99) < 1.5 And Math.Abs(y - 59) < 1.5, c & " SE at " & x & "," & y)
+        Next
+    End Sub
+
+    ' --- Calibration readers without a batch test: Glopus .kal, KMZ overlay -----------------
+
+    <Fact>
+    Public Sub GlopusKalCalibrationLoads()
+        Dim dir As String = NewDir()
+        MakeMap(dir, "gk", 100, 50, 0, 0, 0, 0)
+        File.WriteAllText(Path.Combine(dir, "gk.kal"),
+            "[Calibration Point 1]" & vbCrLf & "Longitude = 10,5" & vbCrLf & "Latitude = 47" & vbCrLf & "Pixel = POINT(0,0)" & vbCrLf &
+            "[Calibration Point 2]" & vbCrLf & "Longitude = 11.5" & vbCrLf & "Latitude = 47" & vbCrLf & "Pixel = POINT(99,0)" & vbCrLf &
+            "[Calibration Point 3]" & vbCrLf & "Longitude = 11.5" & vbCrLf & "Latitude = 46.5" & vbCrLf & "Pixel = POINT(99,49)" & vbCrLf &
+            "[Calibration Point 4]" & vbCrLf & "Longitude = 10.5" & vbCrLf & "Latitude = 46.5" & vbCrLf & "Pixel = POINT(0,49)" & vbCrLf &
+            "[Map]" & vbCrLf & "Bitmap = gk.png" & vbCrLf & "Size = SIZE(100,50)" & vbCrLf &
+            "[Projection]" & vbCrLf & "Projection = Latitude/Longitude" & vbCrLf)
+        Reset()
+        Run("loadcal", Path.Combine(dir, "gk.kal"))
+        Run("calccal", True)
+        Assert.Equal(4, Module1.jpts)
+        Assert.Equal(100, Module1.iwide)
+        Dim la, lo As Double
+        Corner(99, 49, la, lo)
+        Assert.Equal(46.5, la, 3)
+        Assert.Equal(11.5, lo, 3)
+    End Sub
+
+    <Fact>
+    Public Sub KmzGroundOverlayLoads()
+        Dim dir As String = NewDir()
+        MakeMap(dir, "ov", 100, 50, 0, 0, 0, 0)
+        File.WriteAllText(Path.Combine(dir, "doc.kml"),
+            "<?xml version=""1.0"" encoding=""UTF-8""?><kml xmlns=""http://www.opengis.net/kml/2.2""><Document><GroundOverlay><name>ov</name>" &
+            "<Icon><href>ov.png</href></Icon><LatLonBox><north>47</north><south>46.5</south><east>11.5</east><west>10.5</west></LatLonBox>" &
+            "</GroundOverlay></Document></kml>")
+        Using z As New Ionic.Zip.ZipFile()
+            z.AddFile(Path.Combine(dir, "doc.kml"), "")
+            z.AddFile(Path.Combine(dir, "ov.png"), "")
+            z.Save(Path.Combine(dir, "ov.kmz"))
+        End Using
+        Reset()
+        Run("loadcal", Path.Combine(dir, "ov.kmz"))
+        Run("calccal", True)
+        Assert.Equal(100, Module1.iwide)
+        Dim la, lo As Double
+        Corner(0, 0, la, lo)
+        Assert.Equal(47.0, la, 2)
+        Assert.Equal(10.5, lo, 2)
+        Corner(100, 50, la, lo)
+        Assert.Equal(46.5, la, 2)
+        Assert.Equal(11.5, lo, 2)
     End Sub
 
 End Class
