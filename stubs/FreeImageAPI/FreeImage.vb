@@ -438,7 +438,19 @@ Namespace FreeImageAPI
                 Case 1UI : pf = PixelFormat.Format1bppIndexed
                 Case 4UI : pf = PixelFormat.Format4bppIndexed
                 Case 8UI : pf = PixelFormat.Format8bppIndexed
-                Case 24UI : pf = PixelFormat.Format24bppRgb
+                Case 24UI
+                    ' libgdiplus draws no 24-bit bitmap onto Mono's double-buffered controls (a
+                    ' PictureBox's Paint, its Image), so a 24-bit image comes back as 32 bits.
+                    Dim t As FIBITMAP = ConvertTo32Bits(dib)
+                    If t.IsNull Then Return Nothing
+                    Try
+                        Dim b As Bitmap = GetBitmap(t)
+                        Dim rx As UInteger = FreeImageNative.GetDotsPerMeterX(dib.Ptr), ry As UInteger = GetDotsPerMeterY(dib)
+                        If rx > 0UI AndAlso ry > 0UI Then b.SetResolution(CSng(rx * 0.0254), CSng(ry * 0.0254))
+                        Return b
+                    Finally
+                        Unload(t)
+                    End Try
                 Case 32UI : pf = PixelFormat.Format32bppArgb
                 Case Else
                     Dim t As FIBITMAP = ConvertTo24Bits(dib)

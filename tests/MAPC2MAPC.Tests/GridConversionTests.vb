@@ -99,6 +99,48 @@ Public Class GridConversionTests
         Near(57.29577951, lon, 0.000001)
     End Sub
 
+    ' Grids of the grid table (ll2g): transverse Mercator set up as the British National Grid on
+    ' the Airy ellipsoid gives the OS worked example above, and Lambert conformal conic on two
+    ' parallels gives EPSG's Texas South Central example (Clarke 1866; false origin 27°50'N 99°W at
+    ' 2000000 US ft; parallels 28°23'N and 30°17'N): 28°30'N 96°W = 2963503.91, 254759.80 US ft.
+    <Fact>
+    Public Sub TableGridsProjectTransverseMercatorAndLambert()
+        Program()
+        Dim ft As Double = 1200 / 3937
+        Dim g As New geofunctions.grid()
+        g.grname = "td BNG check"
+        g.grt = 1
+        g.grdatum = DatumNamed("ORD SRVY GRT BRITN")
+        g.grtolat = 49
+        g.grtolon = -2
+        g.grsf = 0.9996012717
+        g.grfe = 400000
+        g.grfn = -100000
+        Dim n, e As Double
+        geofunctions.ll2g(g, 52 + 39 / 60 + 27.2531 / 3600, 1 + 43 / 60 + 4.5177 / 3600, n, e, False)
+        Near(651409.903, e, 0.01)
+        Near(313177.27, n, 0.01)
+        g = New geofunctions.grid()
+        g.grname = "td LCC check"
+        g.grt = 2
+        g.grdatum = DatumNamed("NAD27 CONUS")
+        g.grtolat = 27 + 50 / 60
+        g.grtolon = -99
+        g.grlat1 = 28 + 23 / 60
+        g.grlat2 = 30 + 17 / 60
+        g.grfe = 2000000 * ft
+        geofunctions.ll2g(g, 28.5, -96, n, e, False)
+        Near(2963503.91 * ft, e, 0.01)
+        Near(254759.8 * ft, n, 0.01)
+    End Sub
+
+    Private Shared Function DatumNamed(name As String) As geofunctions.datum
+        For i As Integer = 1 To Module1.nd
+            If Module1.datums(i).name = name Then Return Module1.datums(i)
+        Next
+        Throw New Xunit.Sdk.XunitException("datum " & name & " not loaded")
+    End Function
+
     ' EPSG examples. Variant B (south, standard parallel 71°S, origin 70°E): 75°S 120°E =
     ' 7255380.79 E, 7053389.56 N with false origin 6000000/6000000, as a grid the program calibrates
     ' with. North with true scale at the pole: the UPS example 73°N 44°E = 3320416.75 E,

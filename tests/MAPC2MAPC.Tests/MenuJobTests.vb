@@ -206,7 +206,7 @@ Public Class MenuJobTests
 
     ' --- File › Write Calibrations --------------------------------------------------------
 
-    ' After an edit the image is saved where the user says and its .map, .gmi, world file (.tfw) and
+    ' After an edit the image is saved where the user says and its .map, .gmi, world file (.pgw) and
     ' .kml name it; each loads back to the corners of the edited map.
     <Fact>
     Public Sub WriteCalibrationsSavesTheChangedImageAndCalibrationsThatLoadBackToTheSameCorners()
@@ -218,18 +218,18 @@ Public Class MenuJobTests
         Dim n0, w0, s0, e0 As Double
         Corner(0, 0, n0, w0)
         Corner(99, 59, s0, e0)
-        Module1.prefwgmi = True : Module1.prefwtfw = True : Module1.prefwkml = True
+        Module1.prefwgmi = True : Module1.prefwtfw = True : Module1.prefwjgw = True : Module1.prefwkml = True
         Try
             Answering(Sub() Program().WriteCalibrationsToolStripMenuItem.PerformClick(),
                       FileAnswer(Program().DlgFileSave, Path.Combine(dir, "edited.png")))
         Finally
-            Module1.prefwgmi = False : Module1.prefwtfw = False : Module1.prefwkml = False
+            Module1.prefwgmi = False : Module1.prefwtfw = False : Module1.prefwjgw = False : Module1.prefwkml = False
         End Try
         Assert.False(Module1.mapchanged)
         Dim img As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_PNG, Path.Combine(dir, "edited.png"), FREE_IMAGE_LOAD_FLAGS.DEFAULT)
         Assert.Equal(100UI, FreeImage.GetWidth(img))
         FreeImage.Unload(img)
-        For Each c As String In {"edited.map", "edited.gmi", "edited.tfw", "edited.kml"}
+        For Each c As String In {"edited.map", "edited.gmi", "edited.pgw", "edited.kml"}
             Assert.True(File.Exists(Path.Combine(dir, c)), c)
             Reset()
             Run("loadcal", Path.Combine(dir, c))

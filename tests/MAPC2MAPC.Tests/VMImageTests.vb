@@ -104,6 +104,17 @@ Public Class VMImageTests
             SameColour(Colour(15, 16), pc, "next tile")
             Assert.False(VMImage.vmImage_Pixelcolour(W, 0, pc))
             SameColour(Drawing.Color.FromArgb(1, 2, 3), pc, "outside")
+            ' A rectangle running past the map's corner keeps its size; the part outside is transparent.
+            Module1.cropoffx = 0
+            Module1.cropoffy = 0
+            Dim c As FIBITMAP = VMImage.Image_copy(VMImage.FIDIBVM, W - 2, H - 2, W + 2, H + 2)
+            Assert.Equal(4, CInt(FreeImage.GetWidth(c)))
+            Assert.Equal(4, CInt(FreeImage.GetHeight(c)))
+            FreeImage.GetPixelColor(c, 0, 3, pc)
+            SameColour(Colour(W - 2, H - 2), pc, "copy inside")
+            FreeImage.GetPixelColor(c, 3, 0, pc)
+            SameColour(Drawing.Color.FromArgb(1, 2, 3), pc, "copy outside")
+            FreeImage.Unload(c)
         Finally
             VMImage.vmTilesize = keep
             Module1.preftransrgb = keeptrans
