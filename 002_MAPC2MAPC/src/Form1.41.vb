@@ -326,6 +326,8 @@ Partial Friend Class Form1
             btiley = sqsymax(preftzl)
             GoTo sqltiley
         End If
+        ' The map is new, not one loaded from a calibration file.
+        inext = "xxx"
 
         form19mode = 1
         If batchmode <> "-nt" Then

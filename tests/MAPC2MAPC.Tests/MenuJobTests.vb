@@ -10,36 +10,72 @@ Public Class MenuJobTests
 
     ' Runs act while a timer answers, in order, the modal windows it opens. An answer returns
     ' True when the window was its own. A window no answer takes within 10 s is closed and the
-    ' test fails, so a path that opens an unexpected window never blocks the run.
+    ' test fails, so a path that opens an unexpected window never blocks the run. Act and the
+    ' timer run on one thread kept for the dialogs, whichever thread the test runs on.
     Friend Shared Sub Answering(act As Action, ParamArray answers() As Func(Of Form, Boolean))
         Dim n As Integer = 0
         Dim stray As String = ""
+        Dim failed As Exception = Nothing
         Dim seen As New Dictionary(Of Form, Date)
-        Dim t As New Timer() With {.Interval = 50}
-        AddHandler t.Tick,
+        Dim answered As New Dictionary(Of Form, Date)
+        Program()
+        UiThread().Invoke(New Action(
             Sub()
-                For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                    If Not f.Visible Or f Is Program() Then Continue For
-                    If n < answers.Length AndAlso answers(n)(f) Then
-                        n += 1
-                    ElseIf Not seen.ContainsKey(f) Then
-                        seen(f) = Now
-                    ElseIf (Now - seen(f)).TotalSeconds > 10 Then
-                        stray &= f.GetType().Name & " " & f.Text & " " & Said(f) & "; "
-                        If f.Modal Then f.DialogResult = DialogResult.Cancel Else f.Close()
-                    End If
-                Next
-            End Sub
-        t.Start()
-        Try
-            act()
-        Finally
-            t.Stop()
-            t.Dispose()
-        End Try
+                Dim t As New Timer() With {.Interval = 50}
+                AddHandler t.Tick,
+                    Sub()
+                        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                            If Not f.Visible Or f Is Program() Then Continue For
+                            ' A window answered stays open until its answer has run.
+                            If answered.ContainsKey(f) AndAlso (Now - answered(f)).TotalSeconds < 0.5 Then Continue For
+                            If n < answers.Length AndAlso answers(n)(f) Then
+                                n += 1
+                                answered(f) = Now
+                                seen.Remove(f)
+                            ElseIf Not seen.ContainsKey(f) Then
+                                seen(f) = Now
+                            ElseIf (Now - seen(f)).TotalSeconds > 10 Then
+                                stray &= f.GetType().Name & " " & f.Text & " " & Said(f) & "; "
+                                If f.Modal Then f.DialogResult = DialogResult.Cancel Else f.Close()
+                            End If
+                        Next
+                    End Sub
+                t.Start()
+                Try
+                    act()
+                Catch ex As Exception
+                    failed = ex
+                Finally
+                    t.Stop()
+                    t.Dispose()
+                End Try
+            End Sub))
+        If failed IsNot Nothing Then Throw New Exception("In the program: " & failed.ToString(), failed)
         Assert.True(stray = "", "Unanswered windows: " & stray)
         Assert.True(n = answers.Length, "Windows answered: " & n & " of " & answers.Length)
     End Sub
+
+    Private Shared ui As Control
+
+    Private Shared Function UiThread() As Control
+        If ui Is Nothing Then
+            Dim ready As New Threading.ManualResetEvent(False)
+            Dim th As New Threading.Thread(
+                Sub()
+                    Dim c As New Control()
+                    c.CreateControl()
+                    Dim h As IntPtr = c.Handle
+                    ui = c
+                    ready.Set()
+                    Application.Run()
+                End Sub)
+            th.IsBackground = True
+            th.SetApartmentState(Threading.ApartmentState.STA)
+            th.Start()
+            ready.WaitOne()
+        End If
+        Return ui
+    End Function
 
     ' The strings a window holds (for a message box, its text).
     Friend Shared Function Said(f As Form) As String
@@ -61,10 +97,16 @@ Public Class MenuJobTests
                    If f IsNot df Then Return False
                    ' Typed into the name box and Open/Save pressed, as a user does.
                    DirectCast(GetType(FileDialog).GetField("fileNameComboBox", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(dlg), ComboBox).Text = file
-                   GetType(FileDialog).GetMethod("OnClickOpenSaveButton", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(dlg, New Object() {Nothing, EventArgs.Empty})
+                   Later(f, Sub() GetType(FileDialog).GetMethod("OnClickOpenSaveButton", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(dlg, New Object() {Nothing, EventArgs.Empty}))
                    Return True
                End Function
     End Function
+
+    ' The answer is given once the timer's tick is over, so a window the answer opens in turn
+    ' is answered too.
+    Friend Shared Sub Later(f As Form, a As Action)
+        f.BeginInvoke(a)
+    End Sub
 
     ' A message box (or any window of that kind) whose text holds part, answered with button b.
     Friend Shared Function BoxAnswer(part As String, Optional ok As Boolean = True) As Func(Of Form, Boolean)
@@ -79,7 +121,7 @@ Public Class MenuJobTests
     Friend Shared Function FormAnswer(Of T As Form)(fill As Action(Of T)) As Func(Of Form, Boolean)
         Return Function(f As Form)
                    If Not TypeOf f Is T Then Return False
-                   fill(DirectCast(f, T))
+                   Later(f, Sub() fill(DirectCast(f, T)))
                    Return True
                End Function
     End Function
@@ -134,9 +176,20 @@ Public Class MenuJobTests
                               north As Double, west As Double, south As Double, east As Double)
         MakeMap(dir, name, w, h, north, west, south, east)
         Reset()
-        Run("loadcal", Path.Combine(dir, name & ".map"))
-        Run("calccal", True)
+        Answering(Sub()
+                      Run("loadcal", Path.Combine(dir, name & ".map"))
+                      Run("calccal", True)
+                  End Sub)
     End Sub
+
+    ' frmMatch given WGS 84 for a datum the file does not name.
+    Friend Shared Function DatumAnswer() As Func(Of Form, Boolean)
+        Return FormAnswer(Of frmMatch)(
+            Sub(f)
+                f.ListBox1.SelectedIndex = Module1.wgs84 - 1
+                f.Button1.PerformClick()
+            End Sub)
+    End Function
 
     Friend Shared Function Pixel(x As Integer, y As Integer) As RGBQUAD
         Dim c As RGBQUAD
@@ -214,7 +267,7 @@ Public Class MenuJobTests
         LoadMap(dir, "wc", 120, 80, 50.0, 1.0, 49.0, 3.0)
         Module1.crx1 = 10 : Module1.cry1 = 10 : Module1.crx2 = 110 : Module1.cry2 = 70
         Module1.cropstate = 1
-        Run("do_crop")
+        Answering(Sub() Run("do_crop"))
         Dim n0, w0, s0, e0 As Double
         Corner(0, 0, n0, w0)
         Corner(99, 59, s0, e0)
@@ -232,8 +285,10 @@ Public Class MenuJobTests
         For Each c As String In {"edited.map", "edited.gmi", "edited.pgw", "edited.kml"}
             Assert.True(File.Exists(Path.Combine(dir, c)), c)
             Reset()
-            Run("loadcal", Path.Combine(dir, c))
-            Run("calccal", True)
+            Answering(Sub()
+                          Run("loadcal", Path.Combine(dir, c))
+                          Run("calccal", True)
+                      End Sub, If(c.EndsWith("pgw"), {DatumAnswer()}, {}))
             Assert.Equal(100, Module1.iwide)
             ' The same corners to the pixel.
             Dim x, y As Single
@@ -258,8 +313,10 @@ Public Class MenuJobTests
             "[Map]" & vbCrLf & "Bitmap = gk.png" & vbCrLf & "Size = SIZE(100,50)" & vbCrLf &
             "[Projection]" & vbCrLf & "Projection = Latitude/Longitude" & vbCrLf)
         Reset()
-        Run("loadcal", Path.Combine(dir, "gk.kal"))
-        Run("calccal", True)
+        Answering(Sub()
+                      Run("loadcal", Path.Combine(dir, "gk.kal"))
+                      Run("calccal", True)
+                  End Sub)
         Assert.Equal(4, Module1.jpts)
         Assert.Equal(100, Module1.iwide)
         Dim la, lo As Double
@@ -282,8 +339,10 @@ Public Class MenuJobTests
             z.Save(Path.Combine(dir, "ov.kmz"))
         End Using
         Reset()
-        Run("loadcal", Path.Combine(dir, "ov.kmz"))
-        Run("calccal", True)
+        Answering(Sub()
+                      Run("loadcal", Path.Combine(dir, "ov.kmz"))
+                      Run("calccal", True)
+                  End Sub)
         Assert.Equal(100, Module1.iwide)
         Dim la, lo As Double
         Corner(0, 0, la, lo)

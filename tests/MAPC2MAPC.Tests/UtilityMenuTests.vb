@@ -1,0 +1,316 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports System.Data.SQLite
+Imports MAPC2MAPC
+Imports MAPC2MAPC.Tests.MenuJobTests
+
+' The jobs of the Map Source, Utilities, Settings and Help menus and of the wizard's buttons,
+' each through its menu item or button with the program's dialogs answered. Tile sources are
+' local folders; nothing goes to the network.
+Public Class UtilityMenuTests
+
+    Private Shared Sub SaveTile(file As String, colour As Drawing.Color)
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        Dim d As FIBITMAP = FreeImage.Allocate(256, 256, 24)
+        Dim c As New RGBQUAD(colour)
+        For x As Integer = 0 To 255
+            For y As Integer = 0 To 255
+                FreeImage.SetPixelColor(d, CUInt(x), CUInt(y), c)
+            Next
+        Next
+        FreeImage.Save(FREE_IMAGE_FORMAT.FIF_PNG, d, file, FREE_IMAGE_SAVE_FLAGS.DEFAULT)
+        FreeImage.Unload(d)
+    End Sub
+
+    Private Shared Sub Tile(z As Integer, lat As Double, lon As Double, ByRef x As Integer, ByRef y As Integer)
+        Dim dx, dy As Double
+        geofunctions.ll2xyz(dx, dy, z, lat, lon)
+        x = CInt(Math.Floor(dx)) : y = CInt(Math.Floor(dy))
+    End Sub
+
+    ' A message box or input box: its text box (if any) given text, then OK.
+    Private Shared Function InputAnswer(text As String) As Func(Of Form, Boolean)
+        Return Function(f As Form)
+                   Dim tb As TextBox = AllOf(Of TextBox)(f).FirstOrDefault()
+                   Dim ok As Button = AllOf(Of Button)(f).FirstOrDefault(Function(b) b.Text.Replace("&", "") = "OK")
+                   If tb Is Nothing Or ok Is Nothing Or TypeOf f Is Form5 Then Return False
+                   tb.Text = text
+                   Later(f, Sub() ok.PerformClick())
+                   Return True
+               End Function
+    End Function
+
+    Private Shared Function AllOf(Of T As Control)(c As Control) As IEnumerable(Of T)
+        Dim l As New List(Of T)
+        For Each k As Control In c.Controls
+            If TypeOf k Is T Then l.Add(DirectCast(k, T))
+            l.AddRange(AllOf(Of T)(k))
+        Next
+        Return l
+    End Function
+
+    ' Map Source › Define with North/south/east/west: the area's tiles (with their margin of two)
+    ' come from the local z\x\y store chosen in Form19 and make one Mercator map.
+    <Fact>
+    Public Sub MapFromTileSourceIsBuiltFromTheLocalStore()
+        Dim dir As String = NewDir()
+        Dim tx, ty As Integer
+        Tile(10, 50.02, 1.02, tx, ty)
+        SaveTile(Path.Combine(dir, "10", tx.ToString(), ty & ".png"), Drawing.Color.FromArgb(200, 30, 40))
+        Reset()
+        Dim i As Integer = Math.Min(Module1.nturl + 1, 40)
+        Module1.turl(i) = "local test|" & dir & "/{z}/{x}/{y}.png"
+        Module1.nturl = i
+        Answering(Sub() Program().DefineWithNorthsoutheastwestToolStripMenuItem.PerformClick(),
+                  LatLongAnswer(),
+                  CornerAnswer(50.04, 1.0, 50.0, 1.04),
+                  FormAnswer(Of Form19)(Sub(f)
+                                            f.ListBox1.SelectedIndex = i - 1
+                                            f.TextBox1.Text = "10"
+                                            f.CheckBox1.Checked = False
+                                            f.Button1.PerformClick()
+                                        End Sub))
+        Assert.Equal(5 * 256, Module1.iwide)
+        Assert.Equal(5 * 256, Module1.ihigh)
+        ' The store's tile is the middle one; the unregistered marks leave most of it as stored.
+        Dim same As Integer = 0
+        For k As Integer = 0 To 99
+            Dim c As RGBQUAD = Pixel(2 * 256 + 5 + (k Mod 10) * 24, 2 * 256 + 5 + (k \ 10) * 24)
+            If c.rgbRed = 200 And c.rgbGreen = 30 And c.rgbBlue = 40 Then same += 1
+        Next
+        Assert.True(same > 80, "pixels of the stored tile: " & same)
+        Dim la, lo, tla, tlo As Double
+        Corner(2 * 256, 2 * 256, la, lo)
+        geofunctions.xyz2ll(tx, ty, 10, tla, tlo)
+        Assert.Equal(tla, la, 4)
+        Assert.Equal(tlo, lo, 4)
+    End Sub
+
+    ' Utilities › Convert Tile Store area to TIFF: the routine behind the menu (tile2tiff) makes
+    ' one palette TIFF of the area's tiles with a tile of margin round them.
+    <Fact>
+    Public Sub TileStoreAreaBecomesOneTiff()
+        Dim dir As String = NewDir()
+        Dim tx, ty As Integer
+        Tile(12, 47.01, 8.01, tx, ty)
+        Dim one As String = Path.Combine(dir, "12", tx.ToString(), ty & ".png")
+        SaveTile(one, Drawing.Color.FromArgb(10, 120, 230))
+        Program()
+        Dim tiff As String = Path.Combine(dir, "area.tif")
+        Answering(Sub() tile2tiff.dotile2tiff(one, tiff, 47.015, 47.005, 8.015, 8.005))
+        Dim d As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_TIFF, tiff, FREE_IMAGE_LOAD_FLAGS.DEFAULT)
+        Assert.False(d.IsNull)
+        Assert.Equal(3UI * 256, FreeImage.GetWidth(d))
+        Dim h As Integer = CInt(FreeImage.GetHeight(d))
+        FreeImage.Unload(d)
+        Assert.True(h >= 256)
+        ' Its corners (slots 1 to 4: NW, NE, SE, SW) hold the area with its margin.
+        Assert.True(Module1.lat(1) > 47.015 And Module1.lat(3) < 47.005, Module1.lat(1) & " " & Module1.lat(3))
+        Assert.True(Module1.lon(1) < 8.005 And Module1.lon(2) > 8.015, Module1.lon(1) & " " & Module1.lon(2))
+    End Sub
+
+    ' Utilities › Merge/Convert Tile Stores: a z\x\y folder copied into a new mbtiles store, rows
+    ' counted from the bottom as mbtiles keeps them.
+    <Fact>
+    Public Sub TileFolderIsCopiedIntoAnMbtilesStore()
+        Dim dir As String = NewDir()
+        SaveTile(Path.Combine(dir, "src", "3", "4", "2.png"), Drawing.Color.Red)
+        SaveTile(Path.Combine(dir, "src", "3", "5", "2.png"), Drawing.Color.Blue)
+        Reset()
+        Dim mb As String = Path.Combine(dir, "out.mbtiles")
+        Answering(Sub() Program().MergeTileStoresToolStripMenuItem.PerformClick(),
+                  FileAnswer(Program().dlgFileOpen, Path.Combine(dir, "src", "3", "4", "2.png")),
+                  FileAnswer(Program().DlgFileSave, mb))
+        Using cn As New SQLiteConnection("Data Source=" & mb)
+            cn.Open()
+            Using cmd As New SQLiteCommand("SELECT zoom_level, tile_column, tile_row FROM tiles ORDER BY tile_column", cn)
+                Using r As SQLiteDataReader = cmd.ExecuteReader()
+                    Assert.True(r.Read())
+                    Assert.Equal(3L, CLng(r(0))) : Assert.Equal(4L, CLng(r(1))) : Assert.Equal(5L, CLng(r(2)))
+                    Assert.True(r.Read())
+                    Assert.Equal(5L, CLng(r(1))) : Assert.Equal(5L, CLng(r(2)))
+                    Assert.False(r.Read())
+                End Using
+            End Using
+        End Using
+    End Sub
+
+    ' Utilities › Merge Maps: two maps side by side become one, saved with its calibration.
+    <Fact>
+    Public Sub MergeMapsJoinsTwoMapsIntoOneCalibratedMap()
+        Dim dir As String = NewDir()
+        MakeMap(dir, "ma", 100, 50, 48.0, 1.0, 47.0, 2.0)
+        MakeMap(dir, "mb", 100, 50, 48.0, 2.0, 47.0, 3.0)
+        Reset()
+        Dim merged As String = Path.Combine(dir, "merged.png")
+        Answering(Sub() Program().MergeMapsToolStripMenuItem.PerformClick(),
+                  FileAnswer(Program().dlgFileOpen, Path.Combine(dir, "ma.map")),
+                  FileAnswer(Program().dlgFileOpen, Path.Combine(dir, "mb.map")),
+                  FormAnswer(Of form8)(Sub(f As form8)
+                                           f.CheckBox1.Checked = False
+                                           f.CheckBox2.Checked = True
+                                           f.Button1.PerformClick()
+                                       End Sub),
+                  Function(f As Form) FileAnswer(MAPC2MAPC.My.MyProject.Forms.Form1.DlgFileSave, merged)(f))
+        Dim d As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_PNG, merged, FREE_IMAGE_LOAD_FLAGS.DEFAULT)
+        Dim w As Integer = CInt(FreeImage.GetWidth(d))
+        FreeImage.Unload(d)
+        Assert.InRange(w, 195, 205)
+        Reset()
+        Answering(Sub()
+                      Run("loadcal", Path.Combine(dir, "merged.map"))
+                      Run("calccal", True)
+                  End Sub)
+        Dim la, lo As Double
+        Corner(0, 0, la, lo)
+        Assert.Equal(48.0, la, 1)
+        Assert.Equal(1.0, lo, 1)
+        Corner(Module1.iwide - 1, Module1.ihigh - 1, la, lo)
+        Assert.Equal(47.0, la, 1)
+        Assert.Equal(3.0, lo, 1)
+    End Sub
+
+    ' Utilities › Create numbered map pins: pins 1 to N saved as N.png in the folder chosen.
+    <Fact>
+    Public Sub NumberedMapPinsAreSavedInTheChosenFolder()
+        Dim dir As String = NewDir()
+        Program()
+        Dim fb As FolderBrowserDialog = Program().FolderBrowserDialog1
+        Answering(Sub() Program().CreateNumberedMapPinsToolStripMenuItem.PerformClick(),
+                  InputAnswer("3"),
+                  InputAnswer("24"),
+                  Function(f As Form)
+                      Dim df As Object = GetType(CommonDialog).GetField("form", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(fb)
+                      If f IsNot df Then Return False
+                      fb.SelectedPath = dir
+                      f.DialogResult = DialogResult.OK
+                      Return True
+                  End Function)
+        For i As Integer = 1 To 3
+            Dim d As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_PNG, Path.Combine(dir, i & ".png"), FREE_IMAGE_LOAD_FLAGS.DEFAULT)
+            Assert.False(d.IsNull, i & ".png")
+            Assert.Equal(24UI, FreeImage.GetWidth(d))
+            FreeImage.Unload(d)
+        Next
+        Assert.False(File.Exists(Path.Combine(dir, "4.png")))
+    End Sub
+
+    ' Utilities › Coordinate Conversion: a WGS 84 position shown as its plus code and UTM.
+    <Fact>
+    Public Sub CoordinateConversionShowsPlusCodeAndUtm()
+        Reset()
+        Module1.form47count = 0
+        Dim shown As String = ""
+        Answering(Sub() Program().CoordinateConversionToolStripMenuItem.PerformClick(),
+                  FormAnswer(Of Form47)(Sub(f)
+                                            f.ListBox1.SelectedIndex = 0
+                                            f.ListBox2.SelectedIndex = Module1.wgs84 - 1
+                                            f.ListBox3.SelectedIndex = 1
+                                            f.ListBox4.SelectedIndex = Module1.wgs84 - 1
+                                            f.Text1.Text = "47.365590" : f.Text2.Text = "" : f.Text3.Text = ""
+                                            f.Text4.Text = "8.524997" : f.Text5.Text = "" : f.Text6.Text = ""
+                                            f.Text7.Text = "N" : f.Text8.Text = "E"
+                                            f.Button5.PerformClick()
+                                            shown = f.Label15.Text & " | " & f.Label19.Text
+                                            f.Button4.PerformClick()
+                                        End Sub))
+        Assert.Contains("8FVC9G8F+6X", shown)
+        Assert.Contains("UTM 32 ", shown)
+        Assert.Equal(1, Module1.form47count)
+    End Sub
+
+    ' Settings › Preferences: what OK takes is written to the ini and read back on loading.
+    <Fact>
+    Public Sub PreferencesAreStoredAndReadBack()
+        Reset()
+        Dim wgs As Boolean = Module1.prefwgs84, zone As String = Module1.prefcalzone
+        Try
+            Answering(Sub() Program().PreferencesToolStripMenuItem.PerformClick(),
+                      FormAnswer(Of Form26)(Sub(f)
+                                                f.CheckBox2.Checked = Not wgs
+                                                f.TextBox4.Text = "SW"
+                                                f.Button1.PerformClick()
+                                            End Sub))
+            Module1.prefwgs84 = wgs
+            Module1.prefcalzone = "NE"
+            Answering(Sub() Run("loadini"))
+            Assert.Equal(Not wgs, Module1.prefwgs84)
+            Assert.Equal("SW", UCase(Module1.prefcalzone))
+        Finally
+            Module1.prefwgs84 = wgs
+            Module1.prefcalzone = zone
+            Answering(Sub() Run("putini"))
+        End Try
+    End Sub
+
+    ' The wizard's buttons move between its states and take their labels from wizard.txt.
+    <Fact>
+    Public Sub WizardButtonsMoveBetweenStates()
+        Reset()
+        Dim f As Form1 = Program()
+        Dim click As Action(Of Control) = Sub(c) GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, New Object() {EventArgs.Empty})
+        GetType(Form1).GetField("menustate", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(f, 0)
+        Answering(Sub() click(f.Button2))
+        Assert.Equal(3, CInt(Field("menustate")))
+        Assert.Equal("With two points", f.Button2.Text)
+        Assert.Equal("With four points", f.Button3.Text)
+        Assert.False(f.Button5.Visible And f.Button5.Text.Length <= 6)
+        Answering(Sub() click(f.PictureBox5))
+        Assert.Equal(0, CInt(Field("menustate")))
+        Assert.Equal("Open a calibrated map", f.Button1.Text)
+        Answering(Sub() click(f.Button3))
+        Assert.Equal(4, CInt(Field("menustate")))
+        Assert.Equal("Load a place", f.Button1.Text)
+    End Sub
+
+    <Fact>
+    Public Sub AboutShowsTheVersionAndThatTheCopyIsUnregistered()
+        Reset()
+        Answering(Sub() Program().AboutToolStripMenuItem.PerformClick(),
+                  BoxAnswer("Unregistered"))
+        Assert.False(Module1.regok)
+    End Sub
+
+    ' Help › View Log File: the log is flushed for the viewer, and shown in the window when the
+    ' system has no viewer for it.
+    <Fact>
+    Public Sub ViewLogFileShowsTheLog()
+        Reset()
+        Answering(Sub()
+                      Program().disptt("log marker 4711")
+                      Program().ViewLogFileToolStripMenuItem.PerformClick()
+                  End Sub)
+        ' Without a viewer for the log here, the window shows it.
+        Assert.Contains("log marker 4711", Program().TextBox1.Text)
+    End Sub
+
+    ' Help › Register with a key that is not one: refused, and the copy stays unregistered.
+    <Fact>
+    Public Sub RegisterRefusesABadKey()
+        Reset()
+        Dim title As String = Program().Text
+        Answering(Sub() Program().RegisterToolStripMenuItem.PerformClick(),
+                  FormAnswer(Of Form14)(Sub(f)
+                                            f.TextBox1.Text = "abc123"
+                                            f.Button1.PerformClick()
+                                        End Sub),
+                  BoxAnswer("Invalid registration key"))
+        Assert.False(Module1.regok)
+        Assert.Equal(title, Program().Text)
+    End Sub
+
+    ' Load image for calibration › From a file of points matches the points on the map viewer
+    ' (form2), so its wiring is checked: the menu item's Click is handled by the handler that
+    ' calls calibrate_fileofpoints.
+    <Fact>
+    Public Sub FileOfPointsMenuItemIsWiredToItsHandler()
+        Dim p As PropertyInfo = GetType(Form1).GetProperty("FroemAFileOfPointsToolStripMenuItem", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
+        Dim item As ToolStripMenuItem = DirectCast(p.GetValue(Program()), ToolStripMenuItem)
+        Dim key As Object = GetType(ToolStripItem).GetField("ClickEvent", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing)
+        Dim events As System.ComponentModel.EventHandlerList = DirectCast(GetType(System.ComponentModel.Component).GetProperty("Events", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(item), System.ComponentModel.EventHandlerList)
+        Dim h As [Delegate] = events(key)
+        Assert.NotNull(h)
+        Assert.Contains(h.GetInvocationList(), Function(d) d.Method.Name = "FroemAFileOfPointsToolStripMenuItem_Click")
+    End Sub
+
+End Class
