@@ -299,18 +299,23 @@ Public Class UtilityMenuTests
         Assert.Equal(title, Program().Text)
     End Sub
 
-    ' Load image for calibration › From a file of points matches the points on the map viewer
-    ' (form2), so its wiring is checked: the menu item's Click is handled by the handler that
-    ' calls calibrate_fileofpoints.
+    ' Every menu item that opens no submenu runs a handler when it is clicked (Load image for
+    ' calibration › From a file of points, among them, reaches calibrate_fileofpoints through it).
     <Fact>
-    Public Sub FileOfPointsMenuItemIsWiredToItsHandler()
-        Dim p As PropertyInfo = GetType(Form1).GetProperty("FroemAFileOfPointsToolStripMenuItem", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
-        Dim item As ToolStripMenuItem = DirectCast(p.GetValue(Program()), ToolStripMenuItem)
+    Public Sub EveryMenuItemIsWiredToAHandler()
         Dim key As Object = GetType(ToolStripItem).GetField("ClickEvent", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing)
-        Dim events As System.ComponentModel.EventHandlerList = DirectCast(GetType(System.ComponentModel.Component).GetProperty("Events", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(item), System.ComponentModel.EventHandlerList)
-        Dim h As [Delegate] = events(key)
-        Assert.NotNull(h)
-        Assert.Contains(h.GetInvocationList(), Function(d) d.Method.Name = "FroemAFileOfPointsToolStripMenuItem_Click")
+        Dim eventsOf As PropertyInfo = GetType(System.ComponentModel.Component).GetProperty("Events", BindingFlags.Instance Or BindingFlags.NonPublic)
+        Dim unwired As New List(Of String)
+        Dim points As [Delegate] = Nothing
+        For Each p As PropertyInfo In GetType(Form1).GetProperties(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
+            If p.PropertyType IsNot GetType(ToolStripMenuItem) Then Continue For
+            Dim item As ToolStripMenuItem = DirectCast(p.GetValue(Program()), ToolStripMenuItem)
+            Dim h As [Delegate] = DirectCast(eventsOf.GetValue(item), System.ComponentModel.EventHandlerList)(key)
+            If h Is Nothing AndAlso item.DropDownItems.Count = 0 Then unwired.Add(p.Name)
+            If p.Name = "FroemAFileOfPointsToolStripMenuItem" Then points = h
+        Next
+        Assert.Empty(unwired)
+        Assert.Contains(points.GetInvocationList(), Function(d) d.Method.Name = "FroemAFileOfPointsToolStripMenuItem_Click")
     End Sub
 
 End Class
