@@ -132,16 +132,7 @@ Public MustInherit Class AtlasBatchRuns
     ' box: once done() holds, the run must still be waiting (the box is up); it is then ended.
     ' True when it was found waiting.
     Protected Shared Function RunToMessage(dir As String, done As Func(Of Boolean), ParamArray args() As String) As Boolean
-        Dim home As String = Path.Combine(dir, "home")
-        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(ProgramDir, "MAPC2MAPC.exe") & """ " & String.Join(" ", args))
-        psi.WorkingDirectory = dir
-        psi.UseShellExecute = False
-        psi.RedirectStandardOutput = True
-        psi.RedirectStandardError = True
-        psi.EnvironmentVariables("HOME") = home
-        psi.EnvironmentVariables("XDG_DATA_HOME") = Path.Combine(home, ".local", "share")
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Using p As Process = Process.Start(psi)
+        Using p As Process = Process.Start(ProgramStart(dir, args))
             p.StandardOutput.ReadToEndAsync()
             p.StandardError.ReadToEndAsync()
             Dim t As Stopwatch = Stopwatch.StartNew()

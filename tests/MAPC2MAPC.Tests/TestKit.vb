@@ -87,7 +87,7 @@ Friend Module TestKit
     End Function
 
     Friend Function Run(name As String, ParamArray args() As Object) As Object
-        Dim f As MAPC2MAPC.Form1 = If(form, Program())
+        Dim f As MAPC2MAPC.Form1 = Program()
         Dim m As MethodInfo = GetType(MAPC2MAPC.Form1).GetMethod(name, BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic)
         Try
             Return m.Invoke(f, args)
@@ -96,8 +96,8 @@ Friend Module TestKit
         End Try
     End Function
 
-    ' The built program started as its users start it, in the map's folder, with its own home.
-    Friend Function RunProgram(dir As String, ParamArray args() As String) As String
+    ' The built program as its users start it, in the map's folder, with its own home.
+    Friend Function ProgramStart(dir As String, args() As String) As ProcessStartInfo
         Dim home As String = Path.Combine(dir, "home")
         Directory.CreateDirectory(Path.Combine(home, ".local", "share"))
         Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(ProgramDir, "MAPC2MAPC.exe") & """ " & String.Join(" ", args))
@@ -108,7 +108,12 @@ Friend Module TestKit
         psi.EnvironmentVariables("HOME") = home
         psi.EnvironmentVariables("XDG_DATA_HOME") = Path.Combine(home, ".local", "share")
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Dim p As Process = Process.Start(psi)
+        Return psi
+    End Function
+
+    ' The built program run to its end; what it printed.
+    Friend Function RunProgram(dir As String, ParamArray args() As String) As String
+        Dim p As Process = Process.Start(ProgramStart(dir, args))
         Dim err As Threading.Tasks.Task(Of String) = p.StandardError.ReadToEndAsync()
         Dim said As String = p.StandardOutput.ReadToEnd()
         If Not p.WaitForExit(180000) Then
