@@ -469,7 +469,7 @@ Partial Friend Class Form1
         ofile = FreeFile()     'write the control KAP extension file
         wofile = GetDirectoryName(gfile) & "\" & GetFileNameWithoutExtension(gfile) & ".bsb"
         If prefkapucase = True Then
-            wofile = UCase(wofile)
+            wofile = GetDirectoryName(gfile) & "\" & UCase(GetFileName(wofile))
         End If
         FileOpen(ofile, wofile, OpenMode.Output)
         PrintLine(ofile, "CRR/CREATED BY MAPC2MAPC " & progver & " " & CStr(Now))

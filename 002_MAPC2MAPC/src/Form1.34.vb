@@ -62,6 +62,7 @@ Partial Friend Class Form1
         ' Image size is saved here and restored after the loop for the same reason.
         iwidel = iwide
         ihighl = ihigh
+        Dim p2pl As world = p2p
         Dim bestpass As Boolean
         Dim formsMsg As Integer
         ' The OS grid .map is offered only when the first point lies inside Great Britain.
@@ -199,6 +200,9 @@ Partial Friend Class Form1
             ' Integer division, so 1001 becomes 500. The next level's rescale uses these sizes.
             iwide = iwide \ 2
             ihigh = ihigh \ 2
+            ' The calibration follows the halved pixels, so each level's .map has its own corners.
+            p2p.tf1 = p2p.tf1 * 2 : p2p.tf2 = p2p.tf2 * 2 : p2p.tf3 = p2p.tf3 * 2 : p2p.tf4 = p2p.tf4 * 2
+            p2p.tfxy = p2p.tfxy * 4 : p2p.tfyx = p2p.tfyx * 4
             For ix = 1 To 40
                 pix(ix) = pix(ix) / 2
                 piy(ix) = piy(ix) / 2
@@ -212,6 +216,7 @@ Partial Friend Class Form1
         Next
         ihigh = ihighl
         iwide = iwidel
+        p2p = p2pl
         cpath = fstem & "\" & fname & "_tars\  folder"
         disptt("Tiles and .map file written")
         state = 2

@@ -96,8 +96,8 @@ Partial Friend Class Form1
                 p2p.y0 = p2pn
                 ' Edge tiles are clipped to the pixels that remain.
                 iwide = CType(min(uwide - (itx - 1) * preftw, preftw), Integer)
-                Dim iheight As Integer = CType(min(uhigh - (ity - 1) * prefth, prefth), Integer)
-                hh = Image_copy(fidib, (itx - 1) * preftw, (ity - 1) * prefth, (itx - 1) * preftw + iwide, (ity - 1) * prefth + iheight)
+                ihigh = CType(min(uhigh - (ity - 1) * prefth, prefth), Integer)
+                hh = Image_copy(fidib, (itx - 1) * preftw, (ity - 1) * prefth, (itx - 1) * preftw + iwide, (ity - 1) * prefth + ihigh)
                 fname = xs & "_" & CStr(itx) & "_" & CStr(ity)
                 If prefwjpg Then
                     fext = "jpg"
@@ -114,7 +114,7 @@ Partial Friend Class Form1
                 ' Visits only the first and last pixel on each axis, which gives four corner
                 ' calibration points. A tile one pixel wide or high collapses to fewer points.
                 For it = 0 To iwide - 1 Step Math.Max(iwide - 1, 1)
-                    For ity1 = 0 To iheight - 1 Step Math.Max(iheight - 1, 1)
+                    For ity1 = 0 To ihigh - 1 Step Math.Max(ihigh - 1, 1)
                         xy2ll(it, ity1, lli, lln, p2p)
                         j = j + 1
                         pix(j) = it

@@ -188,7 +188,7 @@ Partial Class Form1
         warp_calc()
         ' The image is built at 24 bits because ColorQuantize works on 24-bit images to produce
         ' the 8-bit palette BMP.
-        fidib3 = warp_piece(0, widew, 0, highw, 1, 24, preftransrgb, True)
+        fidib3 = warp_piece(0, widew - 1, 0, highw - 1, 1, 24, preftransrgb, True)
         Dim mstring As String
         mstring = "Building palette"
         disptt(mstring)
@@ -213,15 +213,15 @@ Partial Class Form1
         Dim fn2 As Integer
         fn2 = FreeFile()
         FileOpen(fn2, path, OpenMode.Output)
-        ' Height is written first, then width. The corners follow: pixel (0,0), then (iwide,
-        ' ihigh), each with its second coordinate sign-flipped.
+        ' Height is written first, then width. The corners follow: pixel (0,0), then (widew,
+        ' highw), each with its second coordinate sign-flipped.
         PrintLine(fn2, CStr(highw))
         PrintLine(fn2, CStr(widew))
         xy2ll(0, 0, d1, d2, p2pw)
         d2 = -d2
         PrintLine(fn2, Format(d1, "0.00000000000000E+0000"))
         PrintLine(fn2, Format(d2, "0.00000000000000E+0000"))
-        xy2ll(iwide, ihigh, d1, d2, p2pw)
+        xy2ll(widew, highw, d1, d2, p2pw)
         d2 = -d2
         PrintLine(fn2, Format(d1, "0.00000000000000E+0000"))
         PrintLine(fn2, Format(d2, "0.00000000000000E+0000"))

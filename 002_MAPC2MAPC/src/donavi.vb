@@ -230,6 +230,8 @@ Module donavi
             xyz2ll(nx + 1, ty, lastz, lat(4), lon(4))
             pix(4) = iwide
             piy(4) = 0
+            ' The .map corners come from spherical Mercator radians, 256 pixels to a tile.
+            p2p.x0 = lon(1) * kdeg2rad : p2p.y0 = lat2sph(lat(1)) : p2p.tf1 = 2 * kpi / 256 / 2 ^ lastz : p2p.tf4 = -p2p.tf1
             Module1.fname = ffname & "_" & lastz & "_" & znum
             Module1.fstem = spath
             Module1.fext = "png"

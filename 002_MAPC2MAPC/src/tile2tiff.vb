@@ -211,6 +211,8 @@ Module tile2tiff
                 p2pw = p2p
                 puttiftfw(fstem + "\" + fname + ".tif", CSng(f))
             End If
+            ' The rows are evenly spaced in latitude, so the .map corners come from degrees.
+            p2p.x0 = lon(1) : p2p.y0 = lat(1) : p2p.tf1 = (lon(2) - lon(1)) / iwide : p2p.tf4 = (lat(3) - lat(1)) / ohigh
 
             Form1.putmap("")
             Form1.putjpr()

@@ -95,6 +95,7 @@ Public Class ExportBatchTests
     Public Sub KapHeaderHoldsScaleSizeAndCorners()
         Dim dir As String = MapDir()
         RunProgram(dir, "test.map", "-kap")
+        Assert.Contains("FN=TEST.KAP", File.ReadAllText(Path.Combine(dir, "TEST.BSB")))
         Dim kap() As String = File.ReadAllLines(Path.Combine(dir, "TEST.KAP"), Text.Encoding.ASCII).TakeWhile(Function(l) l.Length > 0 AndAlso AscW(l(0)) <> 26).ToArray()
         Dim ra As Match = Regex.Match(kap.First(Function(l) l.StartsWith("BSB/")), "NA=TEST,NU=11111,RA=(\d+),(\d+)")
         Assert.True(ra.Success)
@@ -118,6 +119,21 @@ Public Class ExportBatchTests
         Assert.Equal(10.0, ply.Min(Function(p) p(2)), 2)
         RunProgram(dir, "test.map", "-kap50000")
         Assert.Contains("KNP/SC=50000,", File.ReadAllText(Path.Combine(dir, "TEST.KAP"), Text.Encoding.ASCII))
+    End Sub
+
+    ' -pn: the map warped to a palette BMP, and its .ref: height, width, then the north-west and
+    ' south-east corners as latitude and minus longitude.
+    <Fact>
+    Public Sub PortableNavigatorRefHoldsTheBmpSizeAndCorners()
+        Dim dir As String = MapDir()
+        RunProgram(dir, "test.map", "-pn")
+        Dim ref() As Double = File.ReadAllLines(Path.Combine(dir, "test.ref")).Take(6).Select(Function(l) Double.Parse(l, Inv)).ToArray()
+        Dim dib As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_BMP, Path.Combine(dir, "test.bmp"), FREE_IMAGE_LOAD_FLAGS.DEFAULT)
+        Assert.Equal({CDbl(FreeImage.GetHeight(dib)), CDbl(FreeImage.GetWidth(dib))}, {ref(0), ref(1)})
+        FreeImage.Unload(dib)
+        Assert.Equal({45.5, -10.0}, {ref(2), ref(3)})
+        Assert.Equal(45.0, ref(4), 0.01)
+        Assert.Equal(-11.0, ref(5), 0.01)
     End Sub
 
     ' An RMP is a directory of named parts: the ini naming the layer, the tile index (.tlm with the
@@ -172,6 +188,10 @@ Public Class ExportBatchTests
             Dim map As String = Text.Encoding.ASCII.GetString(t("test.map"))
             Assert.Contains(String.Format("IWH,Map Image Width/Height,{0:00000},{1:00000}", w, h), map)
             Assert.Contains("MMPLL,1,10.000000,45.500000", map)
+            ' The south-east corner through the level's own halved scale.
+            Dim se() As String = map.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).First(Function(l) l.StartsWith("MMPLL,3,")).Split(","c)
+            Assert.Equal(11.0, Double.Parse(se(2), Inv), 0.03)
+            Assert.Equal(45.0, Double.Parse(se(3), Inv), 0.03)
             Assert.Contains("set/test_0_0.png", t.Keys)
         Next
         Assert.False(Directory.Exists(Path.Combine(dir, "test_tiles")))

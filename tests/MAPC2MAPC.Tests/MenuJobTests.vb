@@ -299,6 +299,30 @@ Public Class MenuJobTests
         Next
     End Sub
 
+    ' --- File › Cut map into tiles and save -----------------------------------------------
+
+    ' Each tile's .map has the tile's own size and corners; the last tiles are clipped to the map.
+    <Fact>
+    Public Sub CutIntoTilesGivesEachTileItsOwnSizeAndCorners()
+        Dim dir As String = NewDir()
+        LoadMap(dir, "ct", 300, 300, 46.5, 7.0, 46.0, 8.0)
+        Dim la, lo As Double
+        Corner(299, 299, la, lo)
+        Dim tw As Integer = Module1.preftw, th As Integer = Module1.prefth
+        Module1.preftw = 256 : Module1.prefth = 256
+        Try
+            Answering(Sub() Program().CutMapIntoTilesAndSaveToolStripMenuItem.PerformClick())
+        Finally
+            Module1.preftw = tw : Module1.prefth = th
+        End Try
+        Assert.Contains("IWH,Map Image Width/Height,00256,00256", File.ReadAllText(Path.Combine(dir, "ct_1_1.map")))
+        Dim map() As String = File.ReadAllLines(Path.Combine(dir, "ct_2_2.map"))
+        Assert.Contains("IWH,Map Image Width/Height,00044,00044", map)
+        Dim se() As String = map.First(Function(l) l.StartsWith("MMPLL,3,")).Split(","c)
+        Assert.Equal(lo, Double.Parse(se(2), Globalization.CultureInfo.InvariantCulture), 0.00001)
+        Assert.Equal(la, Double.Parse(se(3), Globalization.CultureInfo.InvariantCulture), 0.00001)
+    End Sub
+
     ' --- Calibration readers without a batch test: Glopus .kal, KMZ overlay -----------------
 
     <Fact>

@@ -95,7 +95,9 @@ Public Class UtilityMenuTests
         Tile(12, 47.01, 8.01, tx, ty)
         Dim one As String = Path.Combine(dir, "12", tx.ToString(), ty & ".png")
         SaveTile(one, Drawing.Color.FromArgb(10, 120, 230))
-        Program()
+        Reset()
+        ' No map loaded before, as at the program's start.
+        Module1.inext = ""
         Dim tiff As String = Path.Combine(dir, "area.tif")
         Answering(Sub() tile2tiff.dotile2tiff(one, tiff, 47.015, 47.005, 8.015, 8.005))
         Dim d As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_TIFF, tiff, FREE_IMAGE_LOAD_FLAGS.DEFAULT)
@@ -107,6 +109,42 @@ Public Class UtilityMenuTests
         ' Its corners (slots 1 to 4: NW, NE, SE, SW) hold the area with its margin.
         Assert.True(Module1.lat(1) > 47.015 And Module1.lat(3) < 47.005, Module1.lat(1) & " " & Module1.lat(3))
         Assert.True(Module1.lon(1) < 8.005 And Module1.lon(2) > 8.015, Module1.lon(1) & " " & Module1.lon(2))
+        ' Its .map's south-east corner line, in degrees, where its last pixel lies.
+        Dim se() As String = File.ReadAllLines(Path.Combine(dir, "area.map")).First(Function(l) l.StartsWith("MMPLL,3,")).Split(","c)
+        Assert.Equal(Module1.lon(3), Double.Parse(se(2), Globalization.CultureInfo.InvariantCulture), 0.001)
+        Assert.Equal(Module1.lat(3), Double.Parse(se(3), Globalization.CultureInfo.InvariantCulture), 0.001)
+    End Sub
+
+    ' Utilities › Convert charts to Maps: the tiles of a .navipack (tile code z, y, x in 20 bits
+    ' each) become a Mercator map whose .map corner lines lie where its tiles do.
+    <Fact>
+    Public Sub NavipackChartsBecomeMapsWithTheirCorners()
+        Dim dir As String = NewDir()
+        Dim tx, ty As Integer
+        Tile(12, 47.01, 8.01, tx, ty)
+        Dim png As String = Path.Combine(dir, "t.png")
+        SaveTile(png, Drawing.Color.Red)
+        Dim pack As String = Path.Combine(dir, "charts.navipack")
+        Using cn As New SQLiteConnection("Data Source=" & pack)
+            cn.Open()
+            Using cmd As New SQLiteCommand("CREATE TABLE tiles (id INTEGER, code INTEGER, image BLOB); INSERT INTO tiles VALUES (1, @c, @i)", cn)
+                cmd.Parameters.AddWithValue("@c", (12L << 40) Or (CLng(ty) << 20) Or tx)
+                cmd.Parameters.AddWithValue("@i", File.ReadAllBytes(png))
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        Reset()
+        ' Its open dialog is its own, answered through the dialog's owner.
+        Answering(Sub() Program().ConvertChartsToMapsToolStripMenuItem.PerformClick(),
+                  Function(f As Form)
+                      Dim o As FieldInfo = f.GetType().GetField("owner", BindingFlags.Instance Or BindingFlags.NonPublic)
+                      Return o IsNot Nothing AndAlso TypeOf o.GetValue(f) Is OpenFileDialog AndAlso FileAnswer(DirectCast(o.GetValue(f), FileDialog), pack)(f)
+                  End Function)
+        Dim se() As String = File.ReadAllLines(Path.Combine(dir, "charts_12_1.map")).First(Function(l) l.StartsWith("MMPLL,3,")).Split(","c)
+        Dim la, lo As Double
+        geofunctions.xyz2ll(tx + 1, ty + 1, 12, la, lo)
+        Assert.Equal(lo, Double.Parse(se(2), Globalization.CultureInfo.InvariantCulture), 0.001)
+        Assert.Equal(la, Double.Parse(se(3), Globalization.CultureInfo.InvariantCulture), 0.001)
     End Sub
 
     ' Utilities › Merge/Convert Tile Stores: a z\x\y folder copied into a new mbtiles store, rows
