@@ -137,8 +137,11 @@ dblclk:
         jpts = 2
         inproj = "mercator"
         finddatum(indatn, indati)
-        ipath = fstem & fname & ".png"
+        ipath = fstem & "\" & fname & ".png"
         inp = fname & ".png"
+        ' The bounds are the image's corners: x1, y2 at the top left, x2, y1 at the bottom right.
+        getidata(ipath, iwide, ihigh)
+        pix(1) = 0 : piy(1) = 0 : pix(2) = iwide - 1 : piy(2) = ihigh - 1
 
         istr = "j = " & CStr(jpts)
         disptt(istr)

@@ -40,6 +40,24 @@ Partial Friend Class Form1
         If prefwtab Then puttab()
         If prefwclb Then putclb()
         If prefwgeo Then putgeo()
+        Dim f As Integer = FreeFile()
+        If prefwtxt Then
+            ' As gettxt reads it: X1/Y1 the south west and X2/Y2 the north east corner.
+            FileOpen(f, fstem & "\" & fname & ".txt", OpenMode.Output)
+            PrintLine(f, "X1=" & lformat(lon(101), "###0.0000000") & vbCrLf & "Y1=" & lformat(lat(103), "###0.0000000"))
+            PrintLine(f, "X2=" & lformat(lon(103), "###0.0000000") & vbCrLf & "Y2=" & lformat(lat(101), "###0.0000000"))
+            FileClose(f)
+        End If
+        If prefwmcd Then
+            ' As getmcd reads it: the short 6, then three corners, each as doubles: a spare, y from
+            ' the bottom, x, a spare, latitude and longitude.
+            FileOpen(f, fstem & "\" & fname & ".mcd", OpenMode.Binary)
+            FilePut(f, CShort(6))
+            For j As Integer = 101 To 103
+                FilePut(f, 0.0) : FilePut(f, CDbl(ihigh - piy(j))) : FilePut(f, CDbl(pix(j))) : FilePut(f, 0.0) : FilePut(f, lat(j)) : FilePut(f, lon(j))
+            Next
+            FileClose(f)
+        End If
         mapchanged = False
         calchanged = False
         disptt("Calibrations written for " & fstem & "\" & fname & "." & fext)

@@ -69,6 +69,27 @@ Public Class CalibrationBatchTests
         Assert.Equal("399;299;11.00000000;45.00000000", gmi(6))
     End Sub
 
+    ' The .txt and .mcd (PutTXT, PutMCD, on by default), each read back alone beside the image,
+    ' give the map's border again in the .gmi written from them.
+    <Fact>
+    Public Sub TxtAndMcdReadBackToTheSameBorder()
+        Dim dir As String = MapDir()
+        RunProgram(dir, "test.map")
+        Dim border = Function(d As String) File.ReadAllLines(Path.Combine(d, "test.gmi")).SkipWhile(Function(l) l <> "Border and Scale").
+            ElementAt(1).Split(";"c).Select(Function(s) Double.Parse(s, Inv)).ToArray()
+        Dim want() As Double = border(dir)
+        For Each ext As String In {"txt", "mcd"}
+            Directory.CreateDirectory(Path.Combine(dir, ext))
+            File.Copy(Path.Combine(dir, "test.png"), Path.Combine(dir, ext, "test.png"))
+            File.Copy(Path.Combine(dir, "test." & ext), Path.Combine(dir, ext, "test." & ext))
+            RunProgram(dir, ext & "/test." & ext)
+            Dim got() As Double = border(Path.Combine(dir, ext))
+            For i As Integer = 0 To 3
+                Assert.Equal(want(i), got(i), 0.000001)
+            Next
+        Next
+    End Sub
+
     <Fact>
     Public Sub DarkenDirectiveSavesADarkerImageWithItsCorners()
         Dim dir As String = MapDir()
