@@ -211,8 +211,8 @@ Partial Friend Class Form1
                     If ozmode = 1 Then
                         ' Each orxt-wide source tile supplies orxt/64 blocks per side. It is
                         ' fetched at the first block of its run and unloaded at the last.
-                        ii = (x - 1) Mod (orxt / 64) * 64
-                        jj = (y - 1) Mod (orxt / 64) * 64
+                        ii = ((x - 1) Mod (orxt / 64)) * 64
+                        jj = ((y - 1) Mod (orxt / 64)) * 64
                         If (x - 1) Mod (orxt / 64) = 0 Then
                             sqlX = (x - 1) \ (orxt / 64) : sqlY = (y - 1) \ (orxt / 64) : sqlZ = ozzoom
                             If sqxgettile() Then
@@ -229,8 +229,8 @@ Partial Friend Class Form1
                     ElseIf ozmode = 3 Then
                         ' Fetched tiles are 256 pixels, so each one yields 4x4 blocks.
                         orxt = 256
-                        ii = (x - 1) Mod 4 * 64
-                        jj = (y - 1) Mod 4 * 64
+                        ii = ((x - 1) Mod 4) * 64
+                        jj = ((y - 1) Mod 4) * 64
                         If (x - 1) Mod 4 = 0 Then
                             sqlX = (x - 1) \ 4 + oatilex : sqlY = (y - 1) \ 4 + oatiley
                             sqltemptile = load_do(sqlZ, sqlX, sqlY, prefturl, "")

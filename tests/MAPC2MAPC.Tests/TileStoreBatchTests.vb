@@ -116,13 +116,38 @@ Public Class TileStoreBatchTests
 
     ' -ox turns an OruxMaps calibration into an OZF2 map a layer; unregistered, it stops after the
     ' first layer with a message (the run is ended here) and the second layer is not converted.
+    ' The layer's first tile, made of 64-pixel blocks (blue 51 * column, green 51 * row: palette
+    ' entry column + 6 * row), gives the OZF2's first 4 x 4 blocks, each whole.
     <Fact>
     Public Sub OruxLayerBecomesOzf2ThenUnregisteredStops()
         Dim dir As String = NewMapDir("matchdatum=WGS84=WGS 84")
         RunProgram(dir, "test.map", "-mx", "8-9", Target(dir, "out"))
+        Dim dib As FIBITMAP = FreeImage.Allocate(256, 256, 24)
+        For x As Integer = 0 To 255
+            For y As Integer = 0 To 255
+                FreeImage.SetPixelColor(dib, CUInt(x), CUInt(255 - y), New RGBQUAD(Drawing.Color.FromArgb(0, 51 * (y \ 64), 51 * (x \ 64))))
+            Next
+        Next
+        FreeImage.Save(FREE_IMAGE_FORMAT.FIF_PNG, dib, Path.Combine(dir, "blocks.png"), FREE_IMAGE_SAVE_FLAGS.DEFAULT) : FreeImage.Unload(dib)
+        Using c As New Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(dir, "out", "OruxMapsImages.db"))
+            c.Open()
+            Using cmd As New Data.SQLite.SQLiteCommand("UPDATE tiles SET image = @i WHERE x = 0 AND y = 0 AND z = 8", c)
+                cmd.Parameters.AddWithValue("@i", File.ReadAllBytes(Path.Combine(dir, "blocks.png")))
+                Assert.Equal(1, cmd.ExecuteNonQuery())
+            End Using
+        End Using
+        Data.SQLite.SQLiteConnection.ClearAllPools()
         Dim map As String = Path.Combine(dir, "out", "test.otrk2_8_ozf.map")
         Assert.True(RunToMessage(dir, Function() File.Exists(map), "out/test.otrk2.xml", "-ox"))
-        Assert.True(New FileInfo(Path.Combine(dir, "out", "test.otrk2_8.ozf2")).Length > 0)
+        ' The file ends with the offset of the full-size level's trailer: size, block counts, the
+        ' palette, then the offsets of the blocks, row by row.
+        Dim b() As Byte = File.ReadAllBytes(Path.Combine(dir, "out", "test.otrk2_8.ozf2"))
+        Dim t As Integer = BitConverter.ToInt32(b, b.Length - 16)
+        For k As Integer = 0 To 15
+            Dim o As Integer = t + 1036 + 4 * ((k \ 4) * BitConverter.ToInt16(b, t + 8) + k Mod 4)
+            Dim s As Integer = BitConverter.ToInt32(b, o)
+            Assert.Equal(Enumerable.Repeat(CByte(k Mod 4 + 6 * (k \ 4)), 4096), Ionic.Zlib.ZlibStream.UncompressBuffer(b.Skip(s).Take(BitConverter.ToInt32(b, o + 4) - s).ToArray()))
+        Next
         Dim ll = File.ReadAllLines(map).Where(Function(l) l.StartsWith("MMPLL")).Select(Function(l) l.Split(","c).Skip(2).Select(Function(v) Double.Parse(v, Globalization.CultureInfo.InvariantCulture)).ToArray()).ToArray()
         ' The layer's image is padded to whole 256-pixel chunks, so it reaches beyond the map's
         ' south-east corner.
