@@ -280,7 +280,7 @@ Partial Class Form1
                     If mobat = 2 Then batchmode = "-mv"
                     If mobat = 3 Then batchmode = "-ma"
                     If mobat = 4 Then batchmode = "-mb" : mapath = mywork + "_atlas"
-                    If mobat = 5 Then batchmode = "-mi"
+                    If mobat = 5 Then batchmode = "-my"
                     If mobat = 7 Then batchmode = "-mt" : mapath = mywork + ".sqlitedb"
                     If mobat = 10 Then batchmode = "-mg" : mapath = mywork + "_mgmaps"
                     If 14 = mobat Then batchmode = "-mi" : mapath = mywork + ".mbtiles"

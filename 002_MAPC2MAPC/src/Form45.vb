@@ -1,7 +1,7 @@
 Public Class Form45
     Dim i As Integer
     ' The formats huge_map turns into a batch directive, in list order: 1 -mm, 2 -mv, 3 -ma,
-    ' 4 -mb, 5 -mi, 7 -mt, 10 -mg, 14 -mi.
+    ' 4 -mb, 5 -my, 7 -mt, 10 -mg, 14 -mi.
     Dim formats() As Integer = {1, 2, 3, 4, 5, 7, 10, 14}
     Dim names() As String = {"1  Tiles z\x\y.png.tile", "2  Tiles z\x\y.png.andnav", "3  Tiles z\x\y.png (or .jpg)", _
         "4  Tiles z\x\y.png.bcnav", "5  Tiles z\x\y (no extension)", "7  SQLite (*.sqlitedb)", "10 MGMaps (cache.conf)", _

@@ -109,6 +109,31 @@ Public Class UtilityMenuTests
         Assert.True(Module1.lon(1) < 8.005 And Module1.lon(2) > 8.015, Module1.lon(1) & " " & Module1.lon(2))
     End Sub
 
+    ' Utilities › Convert huge file to Mobile Atlas, format 5: the file (a PNG with its world file)
+    ' cut by GDAL becomes z\x\y tiles without extension in the folder name_atlas.
+    <Fact>
+    Public Sub HugeFileBecomesTilesWithoutExtension()
+        Dim dir As String = NewDir()
+        MakeMap(dir, "huge", 600, 400, 46.5, 7.0, 46.0, 8.0)
+        File.WriteAllLines(Path.Combine(dir, "huge.pgw"), {"0.0016666667", "0", "0", "-0.00125", "7.0008333333", "46.499375"})
+        For Each f As String In {"gdal_translate.exe", "gdalinfo.exe"}
+            File.Copy(Path.Combine(ProgramDir, f), Path.Combine(dir, f))
+        Next
+        Reset()
+        Module1.prefgdal = Path.Combine(dir, "gdal_translate.exe")
+        Answering(Sub() Program().ConvertHugeFielToMobileAtlasToolStripMenuItem.PerformClick(),
+                  FileAnswer(Program().dlgFileOpen, Path.Combine(dir, "huge.png")),
+                  FormAnswer(Of Form45)(Sub(f)
+                                            f.ListBox1.SelectedIndex = 4
+                                            f.Button1.PerformClick()
+                                        End Sub),
+                  DatumAnswer())
+        Module1.prefgdal = ""
+        Dim tiles As String() = Directory.GetFiles(Path.Combine(dir, "huge_atlas"), "*", SearchOption.AllDirectories)
+        Assert.NotEmpty(tiles)
+        Assert.All(tiles, Sub(t) Assert.Matches("/huge_atlas/\d+/\d+/\d+$", t))
+    End Sub
+
     ' Utilities › Merge/Convert Tile Stores: a z\x\y folder copied into a new mbtiles store, rows
     ' counted from the bottom as mbtiles keeps them.
     <Fact>
