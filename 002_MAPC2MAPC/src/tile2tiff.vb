@@ -28,7 +28,7 @@ Module tile2tiff
         Dim i, j As Integer
         Dim dtemp As Double
         Dim tcolor As IntPtr
-        Dim geo() As UShort = {1, 1, 0, 7, 1024, 0, 1, 1, 1025, _
+        Dim geo() As UShort = {1, 1, 0, 6, 1024, 0, 1, 1, 1025, _
                                0, 1, 1, 2049, 34737, 7, 25, 2054, _
                                0, 1, 9102, 3072, 0, 1, 3857, 3076, _
                                0, 1, 9001}
@@ -158,7 +158,7 @@ Module tile2tiff
 
             tifile.SetField(TIFFTAG_modelpixelscale, 3, matrix)
             tifile.SetField(TIFFTAG_modeltiepoints, 6, tiepoints)
-            tifile.SetField(TIFFTAG_geokey, 32, geo)
+            tifile.SetField(TIFFTAG_geokey, 28, geo)
             tifile.SetField(TIFFTAG_asciiparam, 1, "WGS 84 / Pseudo-Mercator|WGS 84|")
 
 

@@ -107,6 +107,12 @@ Public Class UtilityMenuTests
         ' Its corners (slots 1 to 4: NW, NE, SE, SW) hold the area with its margin.
         Assert.True(Module1.lat(1) > 47.015 And Module1.lat(3) < 47.005, Module1.lat(1) & " " & Module1.lat(3))
         Assert.True(Module1.lon(1) < 8.005 And Module1.lon(2) > 8.015, Module1.lon(1) & " " & Module1.lon(2))
+        ' Its GeoTIFF keys give GDAL the coordinate system, Web Mercator, without complaint.
+        Dim p As Process = Process.Start(New ProcessStartInfo("gdalinfo", """" & tiff & """") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+        Dim said As String = p.StandardOutput.ReadToEnd() & p.StandardError.ReadToEnd()
+        p.WaitForExit()
+        Assert.Contains("ID[""EPSG"",3857]", said)
+        Assert.DoesNotContain("corrupt", said)
     End Sub
 
     ' Utilities › Convert huge file to Mobile Atlas, format 5: the file (a PNG with its world file)
