@@ -126,8 +126,7 @@ dblclk:
             ' Option Compare Text makes the key tests ignore case. Val gives 0 for a non-numeric
             ' value.
             text_parse(getline(infile, nf, finished), True, "=,,,,,", sp)
-            ' Only the longitude/latitude bounds are read: y1 fills lat(2) and y2 fills lat(1). No
-            ' pixel positions are set here.
+            ' Only the longitude/latitude bounds are read: y1 fills lat(2) and y2 fills lat(1).
             If Microsoft.VisualBasic.Left(sp(1), 2) = "x1" Then lon(1) = Val(sp(2))
             If Microsoft.VisualBasic.Left(sp(1), 2) = "y1" Then lat(2) = Val(sp(2))
             If Microsoft.VisualBasic.Left(sp(1), 2) = "x2" Then lon(2) = Val(sp(2))
@@ -137,8 +136,11 @@ dblclk:
         jpts = 2
         inproj = "mercator"
         finddatum(indatn, indati)
-        ipath = fstem & fname & ".png"
+        ipath = fstem & "\" & fname & ".png"
         inp = fname & ".png"
+        ' The bounds are the image's corners: x1, y2 at the top left, x2, y1 at the bottom right.
+        getidata(ipath, iwide, ihigh)
+        pix(1) = 0 : piy(1) = 0 : pix(2) = iwide - 1 : piy(2) = ihigh - 1
 
         istr = "j = " & CStr(jpts)
         disptt(istr)

@@ -113,6 +113,12 @@ Public Class UtilityMenuTests
         Dim se() As String = File.ReadAllLines(Path.Combine(dir, "area.map")).First(Function(l) l.StartsWith("MMPLL,3,")).Split(","c)
         Assert.Equal(Module1.lon(3), Double.Parse(se(2), Globalization.CultureInfo.InvariantCulture), 0.001)
         Assert.Equal(Module1.lat(3), Double.Parse(se(3), Globalization.CultureInfo.InvariantCulture), 0.001)
+        ' Its GeoTIFF keys give GDAL the coordinate system, Web Mercator, without complaint.
+        Dim p As Process = Process.Start(New ProcessStartInfo("gdalinfo", """" & tiff & """") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+        Dim said As String = p.StandardOutput.ReadToEnd() & p.StandardError.ReadToEnd()
+        p.WaitForExit()
+        Assert.Contains("ID[""EPSG"",3857]", said)
+        Assert.DoesNotContain("corrupt", said)
     End Sub
 
     ' Utilities › Convert charts to Maps: the tiles of a .navipack (tile code z, y, x in 20 bits
@@ -145,6 +151,31 @@ Public Class UtilityMenuTests
         geofunctions.xyz2ll(tx + 1, ty + 1, 12, la, lo)
         Assert.Equal(lo, Double.Parse(se(2), Globalization.CultureInfo.InvariantCulture), 0.001)
         Assert.Equal(la, Double.Parse(se(3), Globalization.CultureInfo.InvariantCulture), 0.001)
+    End Sub
+
+    ' Utilities › Convert huge file to Mobile Atlas, format 5: the file (a PNG with its world file)
+    ' cut by GDAL becomes z\x\y tiles without extension in the folder name_atlas.
+    <Fact>
+    Public Sub HugeFileBecomesTilesWithoutExtension()
+        Dim dir As String = NewDir()
+        MakeMap(dir, "huge", 600, 400, 46.5, 7.0, 46.0, 8.0)
+        File.WriteAllLines(Path.Combine(dir, "huge.pgw"), {"0.0016666667", "0", "0", "-0.00125", "7.0008333333", "46.499375"})
+        For Each f As String In {"gdal_translate.exe", "gdalinfo.exe"}
+            File.Copy(Path.Combine(ProgramDir, f), Path.Combine(dir, f))
+        Next
+        Reset()
+        Module1.prefgdal = Path.Combine(dir, "gdal_translate.exe")
+        Answering(Sub() Program().ConvertHugeFielToMobileAtlasToolStripMenuItem.PerformClick(),
+                  FileAnswer(Program().dlgFileOpen, Path.Combine(dir, "huge.png")),
+                  FormAnswer(Of Form45)(Sub(f)
+                                            f.ListBox1.SelectedIndex = 4
+                                            f.Button1.PerformClick()
+                                        End Sub),
+                  DatumAnswer())
+        Module1.prefgdal = ""
+        Dim tiles As String() = Directory.GetFiles(Path.Combine(dir, "huge_atlas"), "*", SearchOption.AllDirectories)
+        Assert.NotEmpty(tiles)
+        Assert.All(tiles, Sub(t) Assert.Matches("/huge_atlas/\d+/\d+/\d+$", t))
     End Sub
 
     ' Utilities › Merge/Convert Tile Stores: a z\x\y folder copied into a new mbtiles store, rows
