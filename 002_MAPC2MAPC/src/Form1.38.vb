@@ -340,6 +340,7 @@ Partial Friend Class Form1
             Exit Function
         End If
         If jpts >= 2 Then
+            inext = "xxx"
             p2ll.Initialize()
             p2p.Initialize()
             calccal(True)

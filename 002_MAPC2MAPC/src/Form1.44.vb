@@ -151,8 +151,8 @@ Partial Class Form1
         If gfile = "" Then Exit Sub
         disptt("---------- Open via GDAL")
         ' As batch does for .ecw: loadcal converts the file through gdal_translate and reads the
-        ' world file it writes.
-        gft = 2
+        ' world file it writes. A GeoTIFF is read by loadcal's own GeoTIFF reader instead.
+        If Path.GetExtension(gfile) <> ".tif" And Path.GetExtension(gfile) <> ".tiff" Then gft = 2
         loadcal(gfile)
         If jpts = 0 Then Exit Sub
         calccal(True)

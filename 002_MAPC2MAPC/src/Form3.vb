@@ -36,7 +36,8 @@ Public Class Form3
 
     Private Sub sel1(ByVal sel As Integer)
         ' Only latitude/longitude and UTM take a datum from the list; the other kinds have their own.
-        ListBox2.Visible = (sel = 0 Or sel = 1)
+        ' Warp (form3mode 2) makes latitude/longitude WGS 84, so offers no list for it.
+        ListBox2.Visible = (sel = 0 And form3mode <> 2) Or sel = 1
         Label2.Visible = ListBox2.Visible
     End Sub
 

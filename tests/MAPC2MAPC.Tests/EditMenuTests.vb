@@ -131,6 +131,53 @@ Public Class EditMenuTests
         Assert.True(Math.Abs(la - la0) < 0.02 And Math.Abs(lo - lo0) < 0.02, la & " " & lo)
     End Sub
 
+    ' Warp offers no datum for latitude/longitude, which it makes WGS 84.
+    <Fact>
+    Public Sub WarpToLatLongOffersNoDatum()
+        Load()
+        Dim offered As Boolean = True
+        Answering(Sub() Program().WarpMapToolStripMenuItem.PerformClick(),
+                  FormAnswer(Of Form3)(Sub(f)
+                                           f.ListBox1.SelectedIndex = 0
+                                           offered = f.ListBox2.Visible
+                                           f.Button1.PerformClick()
+                                       End Sub))
+        Assert.False(offered)
+        Assert.Equal(0, Module1.p2p.grid)
+    End Sub
+
+    ' Recalibrate › From a file of points on a map loaded from its .map: the points clicked give
+    ' the new calibration, and its corners are written to the .map.
+    <Fact>
+    Public Sub RecalibrateFromPointsWritesTheNewCornersToTheMap()
+        Dim dir As String = Load()
+        Dim plt As String = Path.Combine(dir, "p.plt")
+        File.WriteAllText(plt, "OziExplorer Track Point File Version 2.1" & vbCrLf & "WGS 84" & vbCrLf & "Altitude is in Feet" & vbCrLf &
+            "Reserved 3" & vbCrLf & "0,2,255,p,0,0,2,0" & vbCrLf & "3" & vbCrLf &
+            "51.0,2.0,1" & vbCrLf & "51.0,4.0,0" & vbCrLf & "50.0,2.0,0" & vbCrLf)
+        Answering(Sub() Program().FromAFileOfPointsToolStripMenuItem.PerformClick(),
+                  BoxAnswer("remove all existing"),
+                  FileAnswer(Program().dlgFileOpen, plt),
+                  FormAnswer(Of form2)(Sub(f)
+                                           ' The file's points clicked at these pixels, as form2 takes them.
+                                           Dim xy() As Integer = {20, 20, 100, 20, 20, 60}
+                                           For i As Integer = 1 To 3
+                                               Module1.jpts = i
+                                               Module1.pix(i) = xy(2 * i - 2) : Module1.piy(i) = xy(2 * i - 1)
+                                               Module1.lat(i) = Module1.clat(i) : Module1.lon(i) = Module1.clon(i)
+                                           Next
+                                           f.Close()
+                                       End Sub),
+                  BoxAnswer("OK to overwrite"))
+        Dim la, lo As Double
+        Corner(119, 79, la, lo)
+        Assert.Equal(49.525, la, 6)
+        Assert.Equal(4.475, lo, 6)
+        Dim map As String = File.ReadAllText(Path.Combine(dir, "ed.map"))
+        Assert.Contains("MMPLL,1,1.500000,51.500000", map)
+        Assert.Contains("MMPLL,3,4.475000,49.525000", map)
+    End Sub
+
     ' A plain margin round the map is found and cropped off; the calibration follows.
     <Fact>
     Public Sub KillCollarCropsTheUniformMargin()

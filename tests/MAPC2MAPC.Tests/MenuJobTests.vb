@@ -257,6 +257,35 @@ Public Class MenuJobTests
         Assert.Equal(6.0, lo, 2)
     End Sub
 
+    ' --- File › Open via GDAL ----------------------------------------------------------------
+
+    ' A GeoTIFF made by GDAL from a PNG loads with its corners (GDAL from a lower-case folder).
+    <Fact>
+    Public Sub OpenViaGdalLoadsAGeoTiffWithItsCorners()
+        Dim dir As String = NewDir()
+        MakeMap(dir, "gt", 100, 50, 0, 0, 0, 0)
+        Diagnostics.Process.Start("gdal_translate", "-q -a_ullr 10.5 47 11.5 46.5 -a_srs EPSG:4326 " & Path.Combine(dir, "gt.png") & " " & Path.Combine(dir, "gt.tif")).WaitForExit()
+        For Each f As String In {"gdal_translate.exe", "gdalinfo.exe"}
+            File.Copy(Path.Combine(ProgramDir, f), Path.Combine(dir, f))
+        Next
+        Reset()
+        Module1.prefgdal = Path.Combine(dir, "gdal_translate.exe")
+        Try
+            Answering(Sub() Program().OpenViaGDALToolStripMenuItem.PerformClick(),
+                      FileAnswer(Program().dlgFileOpen, Path.Combine(dir, "gt.tif")))
+        Finally
+            Module1.prefgdal = ""
+        End Try
+        Assert.Equal(100, Module1.iwide)
+        Dim la, lo As Double
+        Corner(0, 0, la, lo)
+        Assert.Equal(47.0, la, 6)
+        Assert.Equal(10.5, lo, 6)
+        Corner(100, 50, la, lo)
+        Assert.Equal(46.5, la, 6)
+        Assert.Equal(11.5, lo, 6)
+    End Sub
+
     ' --- File › Write Calibrations --------------------------------------------------------
 
     ' After an edit the image is saved where the user says and its .map, .gmi, world file (.pgw) and
