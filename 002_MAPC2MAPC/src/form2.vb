@@ -2407,8 +2407,14 @@ Class form2
     ''' 0 opens photo 2.
     ''' </summary>
     Private Sub PictureBox3_MouseClick(sender As Object, e As MouseEventArgs) Handles PictureBox3.MouseClick
+        ' Mono also raises a click where a drag onto the map is released outside the strip.
+        If Not PictureBox3.ClientRectangle.Contains(e.Location) Then Exit Sub
         jpd = (e.Y + 10) \ 80 + jpi + 1
-        System.Diagnostics.Process.Start(jpfiles(jpd))
+        Try
+            System.Diagnostics.Process.Start(jpfiles(jpd))
+        Catch ex As Exception
+            MsgBox("Unable to open " & jpfiles(jpd))
+        End Try
     End Sub
 
     ''' <summary>
@@ -2487,7 +2493,8 @@ Class form2
         If e.X >= 0 Then
             m_button = 0
         Else
-            pixy = e.Y + PictureBox3.Location.Y - PictureBox1.Location.Y
+            ' Mono gives e.Y as -1 where e.X is negative, so the height comes from the cursor.
+            pixy = PictureBox1.PointToClient(MousePosition).Y
             pixx = e.X + PictureBox3.Location.X - PictureBox1.Location.X
         End If
     End Sub

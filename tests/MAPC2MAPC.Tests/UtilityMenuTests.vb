@@ -219,6 +219,48 @@ Public Class UtilityMenuTests
         Assert.Equal(1, Module1.form47count)
     End Sub
 
+    ' Utilities › GEOCode Photographs: a photo dragged from the strip onto the track point of its
+    ' time, with the events Mono gives (a click and a release at x < 0 and y -1, the pointer over
+    ' the map), places the photos; Apply GEOCode writes each the point of its own time.
+    <Fact>
+    Public Sub GeocodeDragFromTheStripTagsThePhotosAtTheirTrackPoints()
+        Dim dir As String = NewDir()
+        LoadMap(dir, "gc", 400, 200, 50.0, 1.0, 49.0, 3.0)
+        File.WriteAllText(Path.Combine(dir, "t.gpx"), "<gpx><trk><trkseg>" & String.Concat(Enumerable.Range(0, 11).Select(Function(i) String.Format(Globalization.CultureInfo.InvariantCulture,
+            "<trkpt lat=""{0}"" lon=""{1}""><time>2020-05-01T10:{2:00}:00Z</time></trkpt>", 49.3 + 0.04 * i, 1.2 + 0.16 * i, i))) & "</trkseg></trk></gpx>")
+        For Each m As Integer In {2, 5}
+            Dim d As FIBITMAP = FreeImage.Allocate(40, 30, 24)
+            FreeImage.Save(FREE_IMAGE_FORMAT.FIF_JPEG, d, Path.Combine(dir, "p" & m & ".jpg"), FREE_IMAGE_SAVE_FLAGS.DEFAULT)
+            FreeImage.Unload(d)
+            Process.Start("exiftool", "-q -overwrite_original ""-DateTimeOriginal=2020:05:01 10:0" & m & ":00"" " & Path.Combine(dir, "p" & m & ".jpg")).WaitForExit()
+        Next
+        trackmanager.tln = 0
+        Module1.prefexif = Path.Combine(ProgramDir, "ExifTool.exe")
+        Dim tm As Form29 = Nothing
+        Answering(Sub() tm = MAPC2MAPC.My.MyProject.Forms.Form29)
+        Answering(Sub() tm.load_track_table(False), FileAnswer(tm.dlgfileopent, Path.Combine(dir, "t.gpx")))
+        Dim mouse As Action(Of Control, String, Object) = Sub(c, ev, e) GetType(Control).GetMethod(ev, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, New Object() {e})
+        Answering(Sub() Program().GEOCodePhotographsToolStripMenuItem.PerformClick(),
+                  FileAnswer(Program().dlgFileOpen, Path.Combine(dir, "p2.jpg")),
+                  FormAnswer(Of form2)(Sub(f)
+                                           Dim m As Integer = If(trackmanager.jpfiles(1).EndsWith("p2.jpg"), 2, 5), x, y As Single
+                                           geofunctions.ll2xy(49.3 + 0.04 * m, 1.2 + 0.16 * m, x, y, Module1.p2p)
+                                           Cursor.Position = f.PictureBox1.PointToScreen(New Drawing.Point(CInt((x - f.srcx) * f.jscale / f.dscale), CInt((y - f.srcy) * f.jscale / f.dscale)))
+                                           mouse(f.PictureBox3, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 40, 30, 0))
+                                           Dim up As New MouseEventArgs(MouseButtons.Left, 1, f.PictureBox3.PointToClient(Cursor.Position).X, -1, 0)
+                                           mouse(f.PictureBox3, "OnMouseClick", up)
+                                           mouse(f.PictureBox3, "OnMouseUp", up)
+                                           mouse(f.PictureBox1, "OnMouseEnter", EventArgs.Empty)
+                                           f.Button5.PerformClick()
+                                           f.Close()
+                                       End Sub))
+        trackmanager.tln = 0
+        For Each m As Integer In {2, 5}
+            Dim p As Process = Process.Start(New ProcessStartInfo("exiftool", "-n -s3 -GPSLatitude -GPSLongitude " & Path.Combine(dir, "p" & m & ".jpg")) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Assert.Equal(String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.####}" & vbLf & "{1:0.####}" & vbLf, 49.3 + 0.04 * m, 1.2 + 0.16 * m), p.StandardOutput.ReadToEnd())
+        Next
+    End Sub
+
     ' Settings › Preferences: what OK takes is written to the ini and read back on loading.
     <Fact>
     Public Sub PreferencesAreStoredAndReadBack()
