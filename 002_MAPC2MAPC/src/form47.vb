@@ -345,7 +345,7 @@ Public Class Form47
             wgs2x(g2.grdatum, lat3, lon3)
             Label18.Text = g2.grdatum.name + " " + form_coordinates(lat3, lon3, degf)
             ll2g(g2, lat3, lon3, n2, e2, True)
-            Label19.Text = g2.grname + " " + metres(e2 * g2.grunit) + " " + metres(n2 * g2.grunit)
+            Label19.Text = g2.grname + " " + metres(e2 / g2.grunit) + " " + metres(n2 / g2.grunit)
             If g2.grunit = 1 Then
                 Label19.Text = Label19.Text + " Metres"
             Else

@@ -133,17 +133,22 @@ Public Class TileStoreBatchTests
     End Sub
 
     ' A SEAClear chart: 3-byte tag, colour level, size, text offset, a line table (each line here
-    ' one palette colour repeated), the palette and the text header.
-    Private Shared Sub MakeWci(f As String, w As Short, h As Short, ParamArray text() As String)
+    ' one palette colour repeated, or packed: a zlib stream of the line's colour indexes), the
+    ' packed lines, the palette and the text header.
+    Private Shared Sub MakeWci(f As String, w As Short, h As Short, packed As Boolean, ParamArray text() As String)
+        Dim lines As Byte()() = Enumerable.Range(1, h).Select(Function(n) If(packed, Ionic.Zlib.ZlibStream.CompressBuffer(Enumerable.Repeat(CByte(n Mod 2), w).ToArray()), New Byte() {})).ToArray()
         Using bw As New BinaryWriter(File.Create(f))
-            Dim pal As Integer = 20 + (h + 1) * 4
+            Dim at As Integer = 20 + (h + 1) * 4
+            Dim pal As Integer = at + lines.Sum(Function(b) b.Length)
             bw.Write("WCI".ToCharArray())
             bw.Write(New Byte() {0, 6, 0, 0, 0, 0, 0, 0, 0})
             bw.Write(w) : bw.Write(h) : bw.Write(pal + 6)
             For line As Integer = 1 To h
-                bw.Write(&HC0000000 Or (line Mod 2))
+                bw.Write(If(packed, at, &HC0000000 Or (line Mod 2)))
+                at += lines(line - 1).Length
             Next
             bw.Write(pal)
+            For Each b As Byte() In lines : bw.Write(b) : Next
             bw.Write(New Byte() {0, 0, 255, 255, 0, 0})
             bw.Write(System.Text.Encoding.ASCII.GetBytes(String.Join(vbCr, text) & vbCr & Chr(26)))
         End Using
@@ -151,18 +156,21 @@ Public Class TileStoreBatchTests
 
     ' -sd converts every SEAClear chart of the folder: image saved as PNG in output\ with its
     ' calibrations (.map and the others the preferences name); a chart without calibration points
-    ' is skipped.
+    ' is skipped. Chart c's lines are zlib-packed.
     <Fact>
     Public Sub SeaClearFolderIsConverted()
         Dim dir As String = NewMapDir()
         Directory.CreateDirectory(Path.Combine(dir, "sea"))
-        MakeWci(Path.Combine(dir, "sea", "a.wci"), 40, 30, "WI = 40", "HE = 30", "GD = WGS84", "PR = 0",
-                "C1 = 0,0,52.0,-2.0", "C2 = 40,0,52.0,-1.0", "C3 = 40,30,51.5,-1.0", "C4 = 0,30,51.5,-2.0")
-        MakeWci(Path.Combine(dir, "sea", "b.wci"), 40, 30, "WI = 40", "HE = 30", "GD = WGS84")
+        Dim cal As String() = {"WI = 40", "HE = 30", "GD = WGS84", "PR = 0",
+                "C1 = 0,0,52.0,-2.0", "C2 = 40,0,52.0,-1.0", "C3 = 40,30,51.5,-1.0", "C4 = 0,30,51.5,-2.0"}
+        MakeWci(Path.Combine(dir, "sea", "a.wci"), 40, 30, False, cal)
+        MakeWci(Path.Combine(dir, "sea", "b.wci"), 40, 30, False, "WI = 40", "HE = 30", "GD = WGS84")
+        MakeWci(Path.Combine(dir, "sea", "c.wci"), 40, 30, True, cal)
         RunProgram(dir, "sea/a.wci", "-sd")
         Dim outDir As String = Path.Combine(dir, "sea", "output")
         Dim made As String() = Directory.GetFiles(outDir).Select(Function(f) Path.GetFileName(f)).ToArray()
         Assert.Contains("a.map", made)
+        Assert.Contains("c.map", made)
         Assert.DoesNotContain(made, Function(f) f.StartsWith("b."))
         Assert.Equal({40, 30}, PngSize(Path.Combine(outDir, "a.png")))
         Dim map As String() = File.ReadAllLines(Path.Combine(outDir, "a.map"))

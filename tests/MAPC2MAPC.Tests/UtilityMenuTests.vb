@@ -195,12 +195,13 @@ Public Class UtilityMenuTests
         Assert.False(File.Exists(Path.Combine(dir, "4.png")))
     End Sub
 
-    ' Utilities › Coordinate Conversion: a WGS 84 position shown as its plus code and UTM.
+    ' Utilities › Coordinate Conversion: a WGS 84 position shown as its plus code and UTM, and
+    ' another in a grid in feet (gdaltransform gives 775086.49 2956519.89 for EPSG:2249).
     <Fact>
-    Public Sub CoordinateConversionShowsPlusCodeAndUtm()
+    Public Sub CoordinateConversionShowsPlusCodeUtmAndFeet()
         Reset()
         Module1.form47count = 0
-        Dim shown As String = ""
+        Dim shown As String = "", feet As String = ""
         Answering(Sub() Program().CoordinateConversionToolStripMenuItem.PerformClick(),
                   FormAnswer(Of Form47)(Sub(f)
                                             f.ListBox1.SelectedIndex = 0
@@ -212,11 +213,16 @@ Public Class UtilityMenuTests
                                             f.Text7.Text = "N" : f.Text8.Text = "E"
                                             f.Button5.PerformClick()
                                             shown = f.Label15.Text & " | " & f.Label19.Text
+                                            f.ListBox3.SelectedIndex = f.ListBox3.FindString("EPSG2249")
+                                            f.Text1.Text = "42.36" : f.Text4.Text = "71.06" : f.Text8.Text = "W"
+                                            f.Button5.PerformClick()
+                                            feet = f.Label19.Text
                                             f.Button4.PerformClick()
                                         End Sub))
         Assert.Contains("8FVC9G8F+6X", shown)
         Assert.Contains("UTM 32 ", shown)
-        Assert.Equal(1, Module1.form47count)
+        Assert.EndsWith(" 775086 2956520 Feet", feet)
+        Assert.Equal(2, Module1.form47count)
     End Sub
 
     ' Settings › Preferences: what OK takes is written to the ini and read back on loading.
@@ -261,6 +267,11 @@ Public Class UtilityMenuTests
         Answering(Sub() click(f.Button3))
         Assert.Equal(4, CInt(Field("menustate")))
         Assert.Equal("Load a place", f.Button1.Text)
+        ' Back from "change the map" to "map loaded", where the fifth button opens the print dialog.
+        GetType(Form1).GetField("menustate", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(f, 2)
+        Answering(Sub() click(f.PictureBox5))
+        Assert.Equal("Print the map", f.Button5.Text)
+        Answering(Sub() click(f.Button5), FormAnswer(Of Form21)(Sub(p) p.Button2.PerformClick()))
     End Sub
 
     <Fact>

@@ -33,11 +33,18 @@ Namespace MelsaLix.DotZLibCompressor
         End Function
 
         ''' <summary>
-        ''' The uncompressed size must be known beforehand. If dest is too small, zlib returns an
-        ''' error.
+        ''' The uncompressed size must be known beforehand. If dest is too small, -5 (zlib's
+        ''' Z_BUF_ERROR) is returned. Done in managed code like CompressByteArray above.
         ''' </summary>
-        <System.Runtime.InteropServices.DllImport("zlib.DLL", EntryPoint:="uncompress")> _
         Friend Shared Function UncompressByteArray(ByVal dest As Byte(), ByRef destLen As Int32, ByVal src As Byte(), ByVal srcLen As Int32) As Integer
+            Dim ms As New IO.MemoryStream()
+            Using zs As New Ionic.Zlib.ZlibStream(ms, Ionic.Zlib.CompressionMode.Decompress, True)
+                zs.Write(src, 0, srcLen)
+            End Using
+            If ms.Length > destLen Then Return -5
+            ms.ToArray().CopyTo(dest, 0)
+            destLen = CInt(ms.Length)
+            Return 0
         End Function
 
         ''' <summary>
