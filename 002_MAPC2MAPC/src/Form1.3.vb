@@ -29,8 +29,8 @@ Private Sub do_batch(ByVal comstr As String())
         End
     End If
 
-    ' Paths without a drive colon or a leading \\ are taken as relative to the current directory.
-    If InStr(comandf, ":", CompareMethod.Text) = 0 And Microsoft.VisualBasic.Left(comandf, 2) <> "\\" Then
+    ' Paths without a drive colon, a leading \\ or a root are taken as relative to the current directory.
+    If InStr(comandf, ":", CompareMethod.Text) = 0 And Microsoft.VisualBasic.Left(comandf, 2) <> "\\" And Not Path.IsPathRooted(comandf) Then
         comandf = CurrentDirectory + "\" + comandf
     End If
 
@@ -267,12 +267,12 @@ startb:
 
         ElseIf batchmode = "-qc" Then
 
-            Call buildmxgemf(comstr(0), comstr(bindx))
+            Call buildmxgemf(comandf, comstr(bindx))
             Directory.Delete(comstr(0), True)
 
         ElseIf batchmode = "-tq" Then
 
-            Call mobat2t2p(comstr(0), comstr(bindx))
+            Call mobat2t2p(comandf, comstr(bindx))
             Directory.Delete(comstr(0), True)
 
         ElseIf batchmode = "-ox" Then

@@ -616,7 +616,7 @@ Partial Friend Class Form1
 
             ElseIf mobat = 10 Then
                 ' The last part of mpath becomes the prefix of each level's folder name.
-                jal4 = text_parse(mpath, True, "\", sqlitetiles)
+                sqlitetiles = mpath.Split("\"c, "/"c) : jal4 = UBound(sqlitetiles)
 
                 tl1 = mpath & "\" & sqlitetiles(jal4) & "_" & zlc
 

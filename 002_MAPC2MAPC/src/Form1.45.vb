@@ -171,7 +171,7 @@ Partial Friend Class Form1
         End If
         For Each folder As String In Directory.GetDirectories(folders)
             dirname = folder
-            dirs = Split(dirname, "\")
+            dirs = dirname.Split("\"c, "/"c)
             ' The leading letter of the level folder name is dropped, so "L05" gives level 5,
             ' which indexes the Resolution list.
             lzm = Val(Mid(dirs(UBound(dirs)), 2))
@@ -322,7 +322,7 @@ Partial Friend Class Form1
                     ProgressBar1.Value = i
                     Application.DoEvents()
                     tilepath = tiles(i)
-                    dirs = Split(tilepath, "\")
+                    dirs = tilepath.Split("\"c, "/"c)
                     ' The folder name, less its first letter, is hex and sets the Y position; the
                     ' file name inside sets the X position.
                     x_long = hex2dec(Mid(dirs(UBound(dirs)), 2))

@@ -44,7 +44,7 @@ Partial Class Form1
                 Dim w() As String
                 Dim n As Integer
                 ' With fewer than three folders above the file, w(n - 2) is out of range.
-                w = Split(prefturl, "\")
+                w = prefturl.Split("\"c, "/"c)
                 n = UBound(w)
                 ' Val stops at the first non-digit, so "1360.png" reads as 1360. For example
                 ' ...\12\2048\1360.png gives s_z = 12, s_srcx = 524288, s_srcy = 348160, the

@@ -342,13 +342,10 @@ Partial Class Form1
         Dim currentFile As String
         Dim zno, p, n As Integer
         Dim listt As String
-        Dim tparts(30) As String
-        Dim pn As Integer
         Dim t2ppath As String
         If batchmode = "-tq" Then Form38.Show() ' progress only
-        ' The last path part (tparts(pn)) is the default output name when tpath is empty.
-        pn = text_parse(startdir, True, "\\\\\\\\\\\\\\\\\\\\\\", tparts)
-        If tpath = "" Then t2ppath = tparts(pn) Else t2ppath = tpath
+        ' The last path part is the default output name when tpath is empty.
+        If tpath = "" Then t2ppath = Path.GetFileName(startdir) Else t2ppath = tpath
 
         sqtstart(t2ppath, False)
         ' Zoom folders from 1 to 22 that do not exist are skipped.

@@ -4,11 +4,12 @@ Imports Ionic.Zip
 ' Garmin BirdsEye raster (JNX) beside it.
 Public Class GarminBatchTests
 
+    ' The map given with its absolute path, as Batchbuilder writes it.
     <Fact>
     Public Sub KmzHoldsTheMapTileWithItsBounds()
         Dim dir As String = NewDir()
         MakeMap(dir, "test", 400, 300, 52.0, -2.0, 51.5, -1.0)
-        RunProgram(dir, "test.map", "-g")
+        RunProgram(dir, Path.Combine(dir, "test.map"), "-g")
         Dim kml As String = Nothing
         Dim jpgs As Integer = 0
         Dim jpg As String = Path.Combine(dir, "tile.jpg"), jpgname As String = ""

@@ -289,12 +289,12 @@ Public Class MobileAtlasBatchTests
         Assert.False(Directory.Exists(Path.Combine(dir, "home", ".local", "share", "alpine")))
     End Sub
 
-    ' MGMaps cache: cache.conf, a folder name_z a zoom, an .mgm a block of 8 x 8 tiles holding a
-    ' count and each tile's place in the block.
+    ' MGMaps cache (its folder given as Linux gives it): cache.conf, a folder name_z a zoom, an
+    ' .mgm a block of 8 x 8 tiles holding a count and each tile's place in the block.
     <Fact>
     Public Sub MgMapsCacheHoldsBlocksOfTiles()
         Dim dir As String = NewMapDir()
-        RunProgram(dir, "test.map", "-mg", "8-9", Target(dir, "out"))
+        RunProgram(dir, "test.map", "-mg", "8-9", Path.Combine(dir, "out"))
         Dim root As String = Path.Combine(dir, "out")
         Assert.Contains("tiles_per_file=64", File.ReadAllText(Path.Combine(root, "cache.conf")))
         For z As Integer = 8 To 9

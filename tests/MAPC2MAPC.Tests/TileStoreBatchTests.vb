@@ -59,14 +59,15 @@ Public Class TileStoreBatchTests
         Assert.False(File.Exists(Path.Combine(dir, "out.aqm")))
     End Sub
 
-    ' -qc packs a z\x\y folder into a GEMF of rectangles of tiles (an L of three tiles gives two),
-    ' each indexed tile the folder's PNG byte for byte; the folder is removed.
+    ' -qc packs a z\x\y folder (named relative to the current folder) into a GEMF of rectangles
+    ' of tiles (an L of three gives two), each indexed tile the folder's PNG byte for byte; the
+    ' folder is removed.
     <Fact>
     Public Sub QuiltedChartPacksTileFolderIntoGemf()
         Dim dir As String = NewMapDir()
         Dim src As String = Path.Combine(dir, "tiles")
         Dim made = MakeTileFolder(src)
-        RunProgram(dir, src, "-qc", Path.Combine(dir, "chart.gemf"))
+        RunProgram(dir, "tiles", "-qc", Path.Combine(dir, "chart.gemf"))
         Dim b As Byte() = File.ReadAllBytes(Path.Combine(dir, "CHART.gemf"))
         Assert.Equal("CHART", System.Text.Encoding.ASCII.GetString(b, 20, BE(b, 16)))
         Assert.Equal(3, BE(b, 25))
@@ -92,8 +93,9 @@ Public Class TileStoreBatchTests
         Assert.False(Directory.Exists(src))
     End Sub
 
-    ' -tq copies a z\x\y folder into a new table of the Time2Place database, records its zoom
-    ' levels, and ends by showing where the database is (a message box, so the run is ended here).
+    ' -tq copies a z\x\y folder (named relative to the current folder) into a new table of the
+    ' Time2Place database, records its zoom levels, and ends by showing where the database is (a
+    ' message box, so the run is ended here).
     <Fact>
     Public Sub TileFolderGoesIntoT2pTable()
         Dim dir As String = NewDir()
@@ -108,7 +110,7 @@ Public Class TileStoreBatchTests
                              Return False
                          End Try
                      End Function
-        Assert.True(RunToMessage(dir, listed, src, "-tq", "mymap"))
+        Assert.True(RunToMessage(dir, listed, "tiles", "-tq", "mymap"))
         Assert.Equal("mymap|mymap1|8,9", Query(db, "SELECT mapname, maptable, zoomlevels FROM myMAPS").Single())
         Assert.Equal(Sorted(made.Keys.Select(Function(k) k & "|" & BitConverter.ToString(made(k)).Replace("-", ""))),
                      Sorted(Query(db, "SELECT z, x, y, hex(image) FROM mymap1")))

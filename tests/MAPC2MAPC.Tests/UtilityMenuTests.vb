@@ -170,22 +170,93 @@ Public Class UtilityMenuTests
         Assert.Equal(3.0, lo, 1)
     End Sub
 
+    ' The program's folder dialog given a folder (as Mono gives it, with "/"), then OK.
+    Private Shared Function FolderAnswer(folder As String) As Func(Of Form, Boolean)
+        Return Function(f As Form)
+                   Dim fb As FolderBrowserDialog = Program().FolderBrowserDialog1
+                   If f IsNot GetType(CommonDialog).GetField("form", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(fb) Then Return False
+                   fb.SelectedPath = folder
+                   f.DialogResult = DialogResult.OK
+                   Return True
+               End Function
+    End Function
+
+    ' Utilities › Convert Mobile Atlas to Time2Place: a z/x/y folder becomes a table named after
+    ' the folder in the Time2Place database.
+    <Fact>
+    Public Sub TileFolderBecomesATime2PlaceTable()
+        Dim dir As String = NewDir()
+        SaveTile(Path.Combine(dir, "alps", "9", "270", "180.png"), Drawing.Color.Red)
+        Dim db As String = Path.Combine(dir, "t2p.db")
+        Using cn As New SQLiteConnection("Data Source=" & db)
+            cn.Open()
+            Call New SQLiteCommand("CREATE TABLE myMAPS (id integer, mapname text, maptable text, zoomlevels text, info text)", cn).ExecuteNonQuery()
+        End Using
+        Reset()
+        Module1.preft2p = db
+        Answering(Sub() Program().ConvertMobileATlasToTime2PlaceToolStripMenuItem.PerformClick(),
+                  FolderAnswer(Path.Combine(dir, "alps")),
+                  BoxAnswer("Time2Place server updated"))
+        Using cn As New SQLiteConnection("Data Source=" & db)
+            cn.Open()
+            Assert.Equal("alps1|9", CStr(New SQLiteCommand("SELECT maptable || '|' || zoomlevels FROM myMAPS", cn).ExecuteScalar()))
+            Assert.Equal("9|270|180", CStr(New SQLiteCommand("SELECT z || '|' || x || '|' || y FROM alps1", cn).ExecuteScalar()))
+        End Using
+    End Sub
+
+    ' Utilities › Convert ESRI cache to Mobile Atlas (shown to registered copies): the tile
+    ' L09/R<row>/C<column> of an exploded Web Mercator cache comes out as 9/column/row.
+    <Fact>
+    Public Sub EsriCacheTileGoesIntoTheAtlas()
+        Dim dir As String = NewDir()
+        Dim lods As String = String.Concat(Enumerable.Range(0, 10).Select(Function(z) String.Format(Globalization.CultureInfo.InvariantCulture,
+            "<LODInfo><LevelID>{0}</LevelID><Resolution>{1}</Resolution></LODInfo>", z, 156543.03392804097 / 2 ^ z)))
+        File.WriteAllText(Path.Combine(dir, "conf.xml"), "<CacheInfo><TileCacheInfo><SpatialReference><WKT>PROJCS[""Web_Mercator"",GEOGCS[""GCS_WGS_1984"",DATUM[""D_WGS_1984"",SPHEROID[""WGS_1984"",6378137.0,298.257223563]],UNIT[""Degree"",0.0174532925199433]],PROJECTION[""Mercator""],PARAMETER[""Central_Meridian"",0.0],UNIT[""Meter"",1.0]]</WKT></SpatialReference>" &
+            "<TileOrigin><X>-20037508.342787</X><Y>20037508.342787</Y></TileOrigin><TileCols>256</TileCols><TileRows>256</TileRows><LODInfos>" & lods & "</LODInfos></TileCacheInfo>" &
+            "<CacheStorageInfo><StorageFormat>esriMapCacheStorageModeExploded</StorageFormat></CacheStorageInfo></CacheInfo>" & vbLf)
+        SaveTile(Path.Combine(dir, "_alllayers", "L09", "R000000b4", "C0000010e.png"), Drawing.Color.Red)
+        Reset()
+        ' No image size left from a map loaded before (each tile is checked against it).
+        For Each n As String In {"inw", "inh"}
+            GetType(Form1).GetField(n, BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(Program(), 0)
+        Next
+        Answering(Sub() Program().ConvertESRICacheToMobileAtlasToolStripMenuItem.PerformClick(),
+                  FileAnswer(Program().dlgFileOpen, Path.Combine(dir, "conf.xml")),
+                  FolderAnswer(Path.Combine(dir, "out")))
+        Using b As New Drawing.Bitmap(Path.Combine(dir, "out", "9", "270", "180.png"))
+            Assert.Equal(Drawing.Color.Red.ToArgb(), b.GetPixel(128, 128).ToArgb())
+        End Using
+    End Sub
+
+    ' Utilities › View SQLITEDB, MBTiles Map or Tile Store on a tile of a z/x/y folder: the viewer
+    ' opens on that tile with its neighbours beside and below it.
+    <Fact>
+    Public Sub ViewerShowsTheTileFolder()
+        Dim dir As String = NewDir()
+        SaveTile(Path.Combine(dir, "9", "270", "180.png"), Drawing.Color.Red)
+        SaveTile(Path.Combine(dir, "9", "271", "180.png"), Drawing.Color.Blue)
+        SaveTile(Path.Combine(dir, "9", "270", "181.png"), Drawing.Color.Yellow)
+        Reset()
+        Dim shown As New List(Of Integer)
+        Answering(Sub() Program().ViewSQLITEDBToolStripMenuItem.PerformClick(),
+                  FileAnswer(Program().dlgFileOpen, Path.Combine(dir, "9", "270", "180.png")),
+                  FormAnswer(Of form2)(Sub(f)
+                                           Application.DoEvents()
+                                           Dim b As Drawing.Bitmap = DirectCast(GetType(form2).GetField("m_BufferBitmap", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), Drawing.Bitmap)
+                                           shown.AddRange({b.GetPixel(10, 10).ToArgb(), b.GetPixel(300, 10).ToArgb(), b.GetPixel(10, 300).ToArgb()})
+                                           f.Close()
+                                       End Sub))
+        Assert.Equal({Drawing.Color.Red.ToArgb(), Drawing.Color.Blue.ToArgb(), Drawing.Color.Yellow.ToArgb()}, shown)
+    End Sub
+
     ' Utilities › Create numbered map pins: pins 1 to N saved as N.png in the folder chosen.
     <Fact>
     Public Sub NumberedMapPinsAreSavedInTheChosenFolder()
         Dim dir As String = NewDir()
-        Program()
-        Dim fb As FolderBrowserDialog = Program().FolderBrowserDialog1
         Answering(Sub() Program().CreateNumberedMapPinsToolStripMenuItem.PerformClick(),
                   InputAnswer("3"),
                   InputAnswer("24"),
-                  Function(f As Form)
-                      Dim df As Object = GetType(CommonDialog).GetField("form", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(fb)
-                      If f IsNot df Then Return False
-                      fb.SelectedPath = dir
-                      f.DialogResult = DialogResult.OK
-                      Return True
-                  End Function)
+                  FolderAnswer(dir))
         For i As Integer = 1 To 3
             Dim d As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_PNG, Path.Combine(dir, i & ".png"), FREE_IMAGE_LOAD_FLAGS.DEFAULT)
             Assert.False(d.IsNull, i & ".png")
