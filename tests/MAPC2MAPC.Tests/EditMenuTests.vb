@@ -288,11 +288,12 @@ Public Class EditMenuTests
         Assert.True(Module1.mapchanged)
     End Sub
 
-    ' Draw grid lines on a latitude/longitude map of one degree: black lines every 8 minutes.
+    ' Draw grid lines (draw_grid; its menu item is shown to registered copies only) on a
+    ' latitude/longitude map of one degree: black lines every 8 minutes.
     <Fact>
     Public Sub GridLinesAreDrawnAlongTheMapsLatitudes()
         Load()
-        Answering(Sub() Program().DrawGridLinesToolStripMenuItem.PerformClick())
+        Answering(Sub() Run("draw_grid", False))
         Dim x, y As Single
         geofunctions.ll2xy(49 + 28 / 60, 2.0, x, y, Module1.p2p)
         Dim black As Integer = 0

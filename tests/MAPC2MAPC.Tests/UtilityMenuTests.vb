@@ -276,8 +276,8 @@ Public Class UtilityMenuTests
         End Using
     End Sub
 
-    ' Utilities › Convert ESRI cache to Mobile Atlas (shown to registered copies): the tile
-    ' L09/R<row>/C<column> of an exploded Web Mercator cache comes out as 9/column/row.
+    ' Convert ESRI cache to Mobile Atlas (esri2mobat; its menu item is shown to registered copies
+    ' only): the tile L09/R<row>/C<column> of an exploded Web Mercator cache comes out as 9/column/row.
     <Fact>
     Public Sub EsriCacheTileGoesIntoTheAtlas()
         Dim dir As String = NewDir()
@@ -292,7 +292,7 @@ Public Class UtilityMenuTests
         For Each n As String In {"inw", "inh"}
             GetType(Form1).GetField(n, BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(Program(), 0)
         Next
-        Answering(Sub() Program().ConvertESRICacheToMobileAtlasToolStripMenuItem.PerformClick(),
+        Answering(Sub() Run("esri2mobat"),
                   FileAnswer(Program().dlgFileOpen, Path.Combine(dir, "conf.xml")),
                   FolderAnswer(Path.Combine(dir, "out")))
         Using b As New Drawing.Bitmap(Path.Combine(dir, "out", "9", "270", "180.png"))
