@@ -113,9 +113,9 @@ Partial Friend Class Form1
             End If
 
             If wtmode = 2 Then
-                fo = VMImage.Image_copy(fidib, 0, col, widew, col + 1)
+                fo = VMImage.Image_copy(fidib, 0, col - 1, widew, col)
             Else
-                fo = warp_piece(0, widew, col, col, 1, 24, preftransrgb, False)
+                fo = warp_piece(0, widew, col - 1, col - 1, 1, 24, preftransrgb, False)
             End If
 
             Dim fquant As FIBITMAP
@@ -341,9 +341,9 @@ Partial Friend Class Form1
                 End If
             End If
             If wtmode = 2 Then
-                fo = VMImage.Image_copy(fidib, 0, col, widew, col + 1)
+                fo = VMImage.Image_copy(fidib, 0, col - 1, widew, col)
             Else
-                fo = warp_piece(0, widew, col, col, 1, 24, preftransrgb, False)
+                fo = warp_piece(0, widew, col - 1, col - 1, 1, 24, preftransrgb, False)
             End If
 
             seg = 0
@@ -544,9 +544,9 @@ Partial Friend Class Form1
                 End If
             End If
             If wtmode = 2 Then
-                fo = VMImage.Image_copy(fidib, 0, col, widew, col + 1)
+                fo = VMImage.Image_copy(fidib, 0, col - 1, widew, col)
             Else
-                fo = warp_piece(0, widew, col, col, 1, 24, preftransrgb, False)
+                fo = warp_piece(0, widew, col - 1, col - 1, 1, 24, preftransrgb, False)
             End If
             fquant = FreeImage.ColorQuantizeEx(fo, FREE_IMAGE_QUANTIZE.FIQ_NNQUANT, prefkapcols, prefkapcols, pal)
 

@@ -80,8 +80,8 @@ Partial Friend Class Form1
         wasw = prefwarnor
         ' Turned off for the tile loop and restored from wasw afterwards.
         prefwarnor = False
-        ProgressBar1.Value = itx
         ProgressBar1.Minimum = 0
+        ProgressBar1.Value = itx
         ' Rounded-up division, so a partial last column still gets a tile. Example: 1000 pixels
         ' wide with 256-pixel tiles gives 4 columns, the last one 232 wide.
         ProgressBar1.Maximum = (uwide + preftw - 1) \ preftw

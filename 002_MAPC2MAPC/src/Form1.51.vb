@@ -24,9 +24,10 @@ Partial Friend Class Form1
         If mapchanged Then
             If Not save_cal_image() Then Exit Sub
         ElseIf Path.GetExtension(ipath) <> "" AndAlso File.Exists(ipath) Then
-            ' The writers name the image fname.fext, so fext is the image's extension, not that
-            ' of the calibration file it was loaded from.
+            ' The writers name the image fname.fext, so both come from the image, not from the
+            ' calibration file it was loaded from.
             fext = LCase(Mid(Path.GetExtension(ipath), 2))
+            fname = Path.GetFileNameWithoutExtension(ipath)
         End If
         make3134()
         putmap("")

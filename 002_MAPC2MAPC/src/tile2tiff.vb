@@ -214,6 +214,7 @@ Module tile2tiff
             ' The rows are evenly spaced in latitude, so the .map corners come from degrees.
             p2p.x0 = lon(1) : p2p.y0 = lat(1) : p2p.tf1 = (lon(2) - lon(1)) / iwide : p2p.tf4 = (lat(3) - lat(1)) / ohigh
 
+            inext = "xxx"
             Form1.putmap("")
             Form1.putjpr()
             Form1.disptt("Done tile to tif")

@@ -146,11 +146,15 @@ Public Class EditMenuTests
         Assert.Equal(0, Module1.p2p.grid)
     End Sub
 
-    ' Recalibrate › From a file of points on a map loaded from its .map: the points clicked give
-    ' the new calibration, and its corners are written to the .map.
+    ' Recalibrate › From a file of points on a map loaded from a .map: the points clicked give
+    ' the new calibration, and its corners are written to a .map named after the image, which it
+    ' names.
     <Fact>
     Public Sub RecalibrateFromPointsWritesTheNewCornersToTheMap()
         Dim dir As String = Load()
+        ' Loaded again from a .map of another name that calibrates the same image.
+        File.Copy(Path.Combine(dir, "ed.map"), Path.Combine(dir, "edw.map"))
+        Answering(Sub() Run("loadcal", Path.Combine(dir, "edw.map")))
         Dim plt As String = Path.Combine(dir, "p.plt")
         File.WriteAllText(plt, "OziExplorer Track Point File Version 2.1" & vbCrLf & "WGS 84" & vbCrLf & "Altitude is in Feet" & vbCrLf &
             "Reserved 3" & vbCrLf & "0,2,255,p,0,0,2,0" & vbCrLf & "3" & vbCrLf &
@@ -174,6 +178,7 @@ Public Class EditMenuTests
         Assert.Equal(49.525, la, 6)
         Assert.Equal(4.475, lo, 6)
         Dim map As String = File.ReadAllText(Path.Combine(dir, "ed.map"))
+        Assert.Equal("ed.png", File.ReadAllLines(Path.Combine(dir, "ed.map"))(1))
         Assert.Contains("MMPLL,1,1.500000,51.500000", map)
         Assert.Contains("MMPLL,3,4.475000,49.525000", map)
     End Sub

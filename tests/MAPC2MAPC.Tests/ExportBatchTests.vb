@@ -94,6 +94,16 @@ Public Class ExportBatchTests
     <Fact>
     Public Sub KapHeaderHoldsScaleSizeAndCorners()
         Dim dir As String = MapDir()
+        ' The map's first row red and its last six rows green (FreeImage rows count from the bottom).
+        Dim png As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_PNG, Path.Combine(dir, "test.png"))
+        For x As Integer = 0 To 399
+            FreeImage.SetPixelColor(png, CUInt(x), 299UI, New RGBQUAD(Drawing.Color.Red))
+            For y As Integer = 0 To 5
+                FreeImage.SetPixelColor(png, CUInt(x), CUInt(y), New RGBQUAD(Drawing.Color.Lime))
+            Next
+        Next
+        FreeImage.Save(FREE_IMAGE_FORMAT.FIF_PNG, png, Path.Combine(dir, "test.png"), FREE_IMAGE_SAVE_FLAGS.DEFAULT)
+        FreeImage.Unload(png)
         RunProgram(dir, "test.map", "-kap")
         Assert.Contains("FN=TEST.KAP", File.ReadAllText(Path.Combine(dir, "TEST.BSB")))
         Dim kap() As String = File.ReadAllLines(Path.Combine(dir, "TEST.KAP"), Text.Encoding.ASCII).TakeWhile(Function(l) l.Length > 0 AndAlso AscW(l(0)) <> 26).ToArray()
@@ -117,6 +127,17 @@ Public Class ExportBatchTests
         Assert.Equal(4, ply.Count)
         Assert.Equal(45.5, ply.Max(Function(p) p(1)), 2)
         Assert.Equal(10.0, ply.Min(Function(p) p(2)), 2)
+        ' The raster, read by GDAL, starts with the map's first row and ends with its last.
+        Dim gi As New ProcessStartInfo("gdal_translate", "-q -of PNG TEST.KAP raster.png") With {.WorkingDirectory = dir, .UseShellExecute = False}
+        gi.EnvironmentVariables.Remove("PROJ_LIB")
+        Process.Start(gi).WaitForExit()
+        Dim raster As FIBITMAP = FreeImage.ConvertTo24Bits(FreeImage.Load(FREE_IMAGE_FORMAT.FIF_PNG, Path.Combine(dir, "raster.png")))
+        Dim first, last As RGBQUAD
+        FreeImage.GetPixelColor(raster, CUInt(w \ 2), FreeImage.GetHeight(raster) - 1UI, first)
+        FreeImage.GetPixelColor(raster, CUInt(w \ 2), 0UI, last)
+        FreeImage.Unload(raster)
+        Assert.True(first.rgbRed > 200 And first.rgbGreen < 100, "first row " & first.rgbRed & "," & first.rgbGreen)
+        Assert.True(last.rgbGreen > 200 And last.rgbRed < 100, "last row " & last.rgbRed & "," & last.rgbGreen)
         RunProgram(dir, "test.map", "-kap50000")
         Assert.Contains("KNP/SC=50000,", File.ReadAllText(Path.Combine(dir, "TEST.KAP"), Text.Encoding.ASCII))
     End Sub

@@ -118,8 +118,8 @@ Public Class TileStoreBatchTests
 
     ' -ox turns an OruxMaps calibration into an OZF2 map a layer; unregistered, it stops after the
     ' first layer with a message (the run is ended here) and the second layer is not converted.
-    ' The layer's first tile, made of 64-pixel blocks (blue 51 * column, green 51 * row: palette
-    ' entry column + 6 * row), gives the OZF2's first 4 x 4 blocks, each whole.
+    ' The layer's first tile, made of 64-pixel blocks (blue and green 0, 64, 128 or 191 by column and
+    ' row: palette entry column + 5 * row), gives the OZF2's first 4 x 4 blocks, each whole.
     <Fact>
     Public Sub OruxLayerBecomesOzf2ThenUnregisteredStops()
         Dim dir As String = NewMapDir("matchdatum=WGS84=WGS 84")
@@ -127,7 +127,7 @@ Public Class TileStoreBatchTests
         Dim dib As FIBITMAP = FreeImage.Allocate(256, 256, 24)
         For x As Integer = 0 To 255
             For y As Integer = 0 To 255
-                FreeImage.SetPixelColor(dib, CUInt(x), CUInt(255 - y), New RGBQUAD(Drawing.Color.FromArgb(0, 51 * (y \ 64), 51 * (x \ 64))))
+                FreeImage.SetPixelColor(dib, CUInt(x), CUInt(255 - y), New RGBQUAD(Drawing.Color.FromArgb(0, {0, 64, 128, 191}(y \ 64), {0, 64, 128, 191}(x \ 64))))
             Next
         Next
         FreeImage.Save(FREE_IMAGE_FORMAT.FIF_PNG, dib, Path.Combine(dir, "blocks.png"), FREE_IMAGE_SAVE_FLAGS.DEFAULT) : FreeImage.Unload(dib)
@@ -148,7 +148,7 @@ Public Class TileStoreBatchTests
         For k As Integer = 0 To 15
             Dim o As Integer = t + 1036 + 4 * ((k \ 4) * BitConverter.ToInt16(b, t + 8) + k Mod 4)
             Dim s As Integer = BitConverter.ToInt32(b, o)
-            Assert.Equal(Enumerable.Repeat(CByte(k Mod 4 + 6 * (k \ 4)), 4096), Ionic.Zlib.ZlibStream.UncompressBuffer(b.Skip(s).Take(BitConverter.ToInt32(b, o + 4) - s).ToArray()))
+            Assert.Equal(Enumerable.Repeat(CByte(k Mod 4 + 5 * (k \ 4)), 4096), Ionic.Zlib.ZlibStream.UncompressBuffer(b.Skip(s).Take(BitConverter.ToInt32(b, o + 4) - s).ToArray()))
         Next
         Dim ll = File.ReadAllLines(map).Where(Function(l) l.StartsWith("MMPLL")).Select(Function(l) l.Split(","c).Skip(2).Select(Function(v) Double.Parse(v, Globalization.CultureInfo.InvariantCulture)).ToArray()).ToArray()
         ' The layer's image is padded to whole 256-pixel chunks, so it reaches beyond the map's

@@ -87,23 +87,30 @@ Public Class UtilityMenuTests
     End Sub
 
     ' Utilities › Convert Tile Store area to TIFF: the routine behind the menu (tile2tiff) makes
-    ' one palette TIFF of the area's tiles with a tile of margin round them.
+    ' one palette TIFF of the area's tiles, in their colours, with a tile of margin round them.
     <Fact>
     Public Sub TileStoreAreaBecomesOneTiff()
         Dim dir As String = NewDir()
         Dim tx, ty As Integer
         Tile(12, 47.01, 8.01, tx, ty)
         Dim one As String = Path.Combine(dir, "12", tx.ToString(), ty & ".png")
-        SaveTile(one, Drawing.Color.FromArgb(10, 120, 230))
+        SaveTile(one, Drawing.Color.Red)
         Reset()
-        ' No map loaded before, as at the program's start.
-        Module1.inext = ""
+        ' A .map loaded before, as after File › Load Calibrated Map.
+        Module1.inext = "map"
         Dim tiff As String = Path.Combine(dir, "area.tif")
         Answering(Sub() tile2tiff.dotile2tiff(one, tiff, 47.015, 47.005, 8.015, 8.005))
         Dim d As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_TIFF, tiff, FREE_IMAGE_LOAD_FLAGS.DEFAULT)
         Assert.False(d.IsNull)
         Assert.Equal(3UI * 256, FreeImage.GetWidth(d))
         Dim h As Integer = CInt(FreeImage.GetHeight(d))
+        Dim mid As RGBQUAD
+        Dim d24 As FIBITMAP = FreeImage.ConvertTo24Bits(d)
+        ' The red tile's middle, in the second row of tiles (FreeImage rows count from the bottom),
+        ' stays red; the colormap's 65280 reads as 254.
+        FreeImage.GetPixelColor(d24, 384UI, CUInt(h - 1 - 384), mid)
+        FreeImage.Unload(d24)
+        Assert.True(mid.rgbRed >= 254 And mid.rgbGreen = 0 And mid.rgbBlue = 0, mid.rgbRed & "," & mid.rgbGreen & "," & mid.rgbBlue)
         FreeImage.Unload(d)
         Assert.True(h >= 256)
         ' Its corners (slots 1 to 4: NW, NE, SE, SW) hold the area with its margin.
