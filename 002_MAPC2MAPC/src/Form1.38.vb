@@ -347,8 +347,7 @@ Partial Friend Class Form1
             calchanged = True
             ' prefwarnor is forced on only for putmap, then restored.
             sprefwarnor = prefwarnor : prefwarnor = True
-            ' putmap names the image fname.fext, so both come from the image, not the loaded calibration file.
-            If Path.GetExtension(ipath) <> "" AndAlso File.Exists(ipath) Then fext = LCase(Mid(Path.GetExtension(ipath), 2)) : fname = Path.GetFileNameWithoutExtension(ipath)
+            names_from_image()
             putmap("")
             prefwarnor = sprefwarnor
         End If

@@ -123,7 +123,7 @@ If jpts >= 2 Then
   calchanged = True
   sprefwarnor = prefwarnor
   prefwarnor = True
-  If IO.Path.GetExtension(ipath) <> "" AndAlso IO.File.Exists(ipath) Then fext = LCase(Mid(IO.Path.GetExtension(ipath), 2)) : fname = IO.Path.GetFileNameWithoutExtension(ipath)
+  names_from_image()
   putmap("")
   prefwarnor = sprefwarnor
 End If

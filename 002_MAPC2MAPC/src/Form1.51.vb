@@ -13,6 +13,16 @@ Partial Friend Class Form1
 #Region "Calibration in and out"
 
     ''' <summary>
+    ''' The writers name the image fname.fext, so where the loaded image exists both are taken
+    ''' from it, not from the calibration file it was loaded from.
+    ''' </summary>
+    Private Sub names_from_image()
+        If Path.GetExtension(ipath) = "" OrElse Not File.Exists(ipath) Then Exit Sub
+        fext = LCase(Mid(Path.GetExtension(ipath), 2))
+        fname = Path.GetFileNameWithoutExtension(ipath)
+    End Sub
+
+    ''' <summary>
     ''' Writes the calibration of the loaded map in every format chosen under Output, beside the
     ''' image. A changed image is saved first and the calibration then names the saved file.
     ''' </summary>
@@ -23,11 +33,8 @@ Partial Friend Class Form1
         End If
         If mapchanged Then
             If Not save_cal_image() Then Exit Sub
-        ElseIf Path.GetExtension(ipath) <> "" AndAlso File.Exists(ipath) Then
-            ' The writers name the image fname.fext, so both come from the image, not from the
-            ' calibration file it was loaded from.
-            fext = LCase(Mid(Path.GetExtension(ipath), 2))
-            fname = Path.GetFileNameWithoutExtension(ipath)
+        Else
+            names_from_image()
         End If
         make3134()
         putmap("")

@@ -128,9 +128,7 @@ Public Class ExportBatchTests
         Assert.Equal(45.5, ply.Max(Function(p) p(1)), 2)
         Assert.Equal(10.0, ply.Min(Function(p) p(2)), 2)
         ' The raster, read by GDAL, starts with the map's first row and ends with its last.
-        Dim gi As New ProcessStartInfo("gdal_translate", "-q -of PNG TEST.KAP raster.png") With {.WorkingDirectory = dir, .UseShellExecute = False}
-        gi.EnvironmentVariables.Remove("PROJ_LIB")
-        Process.Start(gi).WaitForExit()
+        RunGdal("gdal_translate", "-q -of PNG " & Path.Combine(dir, "TEST.KAP") & " " & Path.Combine(dir, "raster.png"))
         Dim raster As FIBITMAP = FreeImage.ConvertTo24Bits(FreeImage.Load(FREE_IMAGE_FORMAT.FIF_PNG, Path.Combine(dir, "raster.png")))
         Dim first, last As RGBQUAD
         FreeImage.GetPixelColor(raster, CUInt(w \ 2), FreeImage.GetHeight(raster) - 1UI, first)

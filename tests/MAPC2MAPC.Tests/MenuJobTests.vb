@@ -264,10 +264,7 @@ Public Class MenuJobTests
     Public Sub OpenViaGdalLoadsAGeoTiffWithItsCorners()
         Dim dir As String = NewDir()
         MakeMap(dir, "gt", 100, 50, 0, 0, 0, 0)
-        Dim gi As New ProcessStartInfo("gdal_translate", "-q -a_ullr 10.5 47 11.5 46.5 -a_srs EPSG:4326 " & Path.Combine(dir, "gt.png") & " " & Path.Combine(dir, "gt.tif")) With {.UseShellExecute = False}
-        ' An earlier GDAL job of this process points PROJ_LIB at the Windows program's folder.
-        gi.EnvironmentVariables.Remove("PROJ_LIB")
-        Diagnostics.Process.Start(gi).WaitForExit()
+        RunGdal("gdal_translate", "-q -a_ullr 10.5 47 11.5 46.5 -a_srs EPSG:4326 " & Path.Combine(dir, "gt.png") & " " & Path.Combine(dir, "gt.tif"))
         For Each f As String In {"gdal_translate.exe", "gdalinfo.exe"}
             File.Copy(Path.Combine(ProgramDir, f), Path.Combine(dir, f))
         Next

@@ -123,4 +123,16 @@ Friend Module TestKit
         Return said
     End Function
 
+    ' A GDAL program of Debian's run to its end; what it printed. An earlier GDAL job of this
+    ' process points PROJ_LIB at the Windows program's folder, so it runs without that.
+    Friend Function RunGdal(tool As String, args As String) As String
+        Dim gi As New ProcessStartInfo(tool, args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        gi.EnvironmentVariables.Remove("PROJ_LIB")
+        Dim p As Process = Process.Start(gi)
+        Dim err As Threading.Tasks.Task(Of String) = p.StandardError.ReadToEndAsync()
+        Dim said As String = p.StandardOutput.ReadToEnd()
+        p.WaitForExit()
+        Return said & err.Result
+    End Function
+
 End Module

@@ -121,12 +121,7 @@ Public Class UtilityMenuTests
         Assert.Equal(Module1.lon(3), Double.Parse(se(2), Globalization.CultureInfo.InvariantCulture), 0.001)
         Assert.Equal(Module1.lat(3), Double.Parse(se(3), Globalization.CultureInfo.InvariantCulture), 0.001)
         ' Its GeoTIFF keys give GDAL the coordinate system, Web Mercator, without complaint.
-        Dim gi As New ProcessStartInfo("gdalinfo", """" & tiff & """") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        ' An earlier GDAL job of this process points PROJ_LIB at the Windows program's folder.
-        gi.EnvironmentVariables.Remove("PROJ_LIB")
-        Dim p As Process = Process.Start(gi)
-        Dim said As String = p.StandardOutput.ReadToEnd() & p.StandardError.ReadToEnd()
-        p.WaitForExit()
+        Dim said As String = RunGdal("gdalinfo", """" & tiff & """")
         Assert.Contains("ID[""EPSG"",3857]", said)
         Assert.DoesNotContain("corrupt", said)
     End Sub
