@@ -204,6 +204,7 @@ Module tile2tiff
             tifile.Close()
             jpts = 4
             fext = "tif"
+            outext = "tif"
             Form1.ProgressBar1.Visible = False
             ihigh = ohigh  ' so we dont jump to polar branches in pixjpr2latlon
             p2p.grid = 0

@@ -96,8 +96,9 @@ Public Class UtilityMenuTests
         Dim one As String = Path.Combine(dir, "12", tx.ToString(), ty & ".png")
         SaveTile(one, Drawing.Color.Red)
         Reset()
-        ' A .map loaded before, as after File › Load Calibrated Map.
+        ' A .map of a PNG loaded before, as after File › Load Calibrated Map.
         Module1.inext = "map"
+        Module1.outext = "png"
         Dim tiff As String = Path.Combine(dir, "area.tif")
         Answering(Sub() tile2tiff.dotile2tiff(one, tiff, 47.015, 47.005, 8.015, 8.005))
         Dim d As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_TIFF, tiff, FREE_IMAGE_LOAD_FLAGS.DEFAULT)
@@ -120,6 +121,8 @@ Public Class UtilityMenuTests
         Dim se() As String = File.ReadAllLines(Path.Combine(dir, "area.map")).First(Function(l) l.StartsWith("MMPLL,3,")).Split(","c)
         Assert.Equal(Module1.lon(3), Double.Parse(se(2), Globalization.CultureInfo.InvariantCulture), 0.001)
         Assert.Equal(Module1.lat(3), Double.Parse(se(3), Globalization.CultureInfo.InvariantCulture), 0.001)
+        ' Its .jpr gives the TIFF's own image type.
+        Assert.Contains("it=tif", File.ReadAllLines(Path.Combine(dir, "area.jpr")))
         ' Its GeoTIFF keys give GDAL the coordinate system, Web Mercator, without complaint.
         Dim said As String = RunGdal("gdalinfo", """" & tiff & """")
         Assert.Contains("ID[""EPSG"",3857]", said)
