@@ -127,15 +127,20 @@ Public Class ExportBatchTests
         Assert.Equal(4, ply.Count)
         Assert.Equal(45.5, ply.Max(Function(p) p(1)), 2)
         Assert.Equal(10.0, ply.Min(Function(p) p(2)), 2)
-        ' The raster, read by GDAL, starts with the map's first row and ends with its last.
+        ' The raster, read by GDAL, starts with the map's first row and ends with its last. Most of
+        ' each row is counted, as an unregistered copy stamps red crosses at random over the map.
         RunGdal("gdal_translate", "-q -of PNG " & Path.Combine(dir, "TEST.KAP") & " " & Path.Combine(dir, "raster.png"))
         Dim raster As FIBITMAP = FreeImage.ConvertTo24Bits(FreeImage.Load(FREE_IMAGE_FORMAT.FIF_PNG, Path.Combine(dir, "raster.png")))
-        Dim first, last As RGBQUAD
-        FreeImage.GetPixelColor(raster, CUInt(w \ 2), FreeImage.GetHeight(raster) - 1UI, first)
-        FreeImage.GetPixelColor(raster, CUInt(w \ 2), 0UI, last)
+        Dim c As RGBQUAD, red, green As Integer
+        For x As Integer = 0 To w - 1
+            FreeImage.GetPixelColor(raster, CUInt(x), FreeImage.GetHeight(raster) - 1UI, c)
+            If c.rgbRed > 200 And c.rgbGreen < 100 Then red += 1
+            FreeImage.GetPixelColor(raster, CUInt(x), 0UI, c)
+            If c.rgbGreen > 200 And c.rgbRed < 100 Then green += 1
+        Next
         FreeImage.Unload(raster)
-        Assert.True(first.rgbRed > 200 And first.rgbGreen < 100, "first row " & first.rgbRed & "," & first.rgbGreen)
-        Assert.True(last.rgbGreen > 200 And last.rgbRed < 100, "last row " & last.rgbRed & "," & last.rgbGreen)
+        Assert.True(red > w * 3 \ 4, "red pixels in the first row " & red)
+        Assert.True(green > w * 3 \ 4, "green pixels in the last row " & green)
         RunProgram(dir, "test.map", "-kap50000")
         Assert.Contains("KNP/SC=50000,", File.ReadAllText(Path.Combine(dir, "TEST.KAP"), Text.Encoding.ASCII))
     End Sub
