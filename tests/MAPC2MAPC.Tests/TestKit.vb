@@ -10,7 +10,8 @@ Friend Module TestKit
     Friend ReadOnly ProgramDir As String = AppDomain.CurrentDomain.BaseDirectory
 
     Friend Function NewDir() As String
-        Dim d As String = Path.Combine(Path.GetTempPath(), "m2m" & Guid.NewGuid().ToString("N").Substring(0, 12))
+        ' No 9s: the icon jobs read "99" in a path as the point's number.
+        Dim d As String = Path.Combine(Path.GetTempPath(), "m2m" & Guid.NewGuid().ToString("N").Substring(0, 12).Replace("9", "a"))
         Directory.CreateDirectory(d)
         Return d
     End Function
