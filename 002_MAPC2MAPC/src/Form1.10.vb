@@ -35,6 +35,7 @@ Partial Friend Class Form1
         typeimage = readint(filno)
         If typeimage <> 7 And typeimage <> 2 Then
             lmsgbox("Only RMAPS of type 2 and 7 are supported")
+            FileClose(filno)
             Exit Sub
         End If
         icount = readint(filno)
@@ -81,7 +82,7 @@ Partial Friend Class Form1
         ReDim bb(cstore - 1)
         FileGet(filno, bb)
         Dim gfile2 As String
-        gfile2 = Replace(LCase(gfile), GetExtension(LCase(gfile)), ".cal", , , CompareMethod.Text)
+        gfile2 = ChangeExtension(gfile, ".cal")
         File.WriteAllBytes(gfile2, bb)
         Call rmapcal(gfile2)
         lose_old()
@@ -93,6 +94,7 @@ Partial Friend Class Form1
         If fidib.IsNull = True Then
             lmsgbox("Unable to allocate memory for RMAP " & CStr(iwide) & " x " & CStr(ihigh))
             jpts = 0
+            FileClose(filno)
             Exit Sub
         End If
         ' Tiles missing from the file leave this cleared background.
@@ -242,6 +244,7 @@ Partial Friend Class Form1
         typeimage = readint(filno)
         If typeimage <> 7 And typeimage <> 2 Then
             lmsgbox("Only RMAPS of type 2 and 7 are supported")
+            FileClose(filno)
             Exit Sub
         End If
         icount = readint(filno)
@@ -290,13 +293,14 @@ Partial Friend Class Form1
         ReDim bb(cstore - 1)
         FileGet(filno, bb)
         Dim gfile2 As String
-        gfile2 = Replace(LCase(gfile), ".rmap", ".cal", , , CompareMethod.Text)
+        gfile2 = ChangeExtension(gfile, ".cal")
         File.WriteAllBytes(gfile2, bb)
         Call rmapcal(gfile2)
         lose_old()
         dib3 = FreeImageAPI.FreeImage.Allocate(VMImage.vmTilesize, VMImage.vmTilesize, 24)
         If dib3.IsNull = True Then
             lmsgbox("Unable to allocate VDIB")
+            FileClose(filno)
             Exit Sub
         End If
         VMImage.vfile = temppath & "\mapc2mapc" & CStr(logno) & ".vif"
@@ -319,6 +323,7 @@ Partial Friend Class Form1
         yused = readint(filno)
         If xused < 0 Or yused < 0 OrElse Not rmapsizeok(filno, CLng(xused) * yused, 8) Then
             lmsgbox("RMAP tile index is invalid")
+            freeimage_unload(dib3)
             FileClose(filno)
             ProgressBar1.Visible = False
             Exit Sub
@@ -352,6 +357,7 @@ Partial Friend Class Form1
                             cstore = readint(filno)
                             If Not rmapsizeok(filno, cstore, 1) Then
                                 lmsgbox("RMAP tile size is invalid")
+                                freeimage_unload(dib3)
                                 FileClose(filno)
                                 ProgressBar1.Visible = False
                                 Exit Sub
@@ -360,12 +366,12 @@ Partial Friend Class Form1
                             FileGet(filno, bb)
                             If typeimage = 2 Then ' Palletize image
                                 xpc = 67000
-                                wbitmap = FreeImageAPI.FreeImage.Allocate(256, 256, 8)
+                                wbitmap = FreeImageAPI.FreeImage.AllocateEx(256, 256, 8, New Nullable(Of RGBQUAD)(pal(1)), FREE_IMAGE_COLOR_OPTIONS.FICO_DEFAULT, pal)
                                 icount = MelsaLix.DotZLibCompressor.NativeMethods.UncompressByteArray(bb2, xpc, bb, cstore)
                                 For jj2 As Integer = 0 To 255
                                     For ii2 As Integer = 0 To 255
                                         If iii + ii2 < iwide And jjj + jj2 < ihigh Then
-                                            bb3 = FreeImageAPI.FreeImage.SetPixelIndex(wbitmap, iii + ii2, ihigh - jjj - jj2 - 1, bb2(jj2 * 256 + ii2))
+                                            bb3 = FreeImageAPI.FreeImage.SetPixelIndex(wbitmap, ii2, 255 - jj2, bb2(jj2 * 256 + ii2))
                                         End If
                                         If Not bb3 Then
                                             lmsgbox("RMAP setpixelindex failed")
@@ -373,6 +379,9 @@ Partial Friend Class Form1
                                         End If
                                     Next ii2
                                 Next jj2
+                                dtile3 = FreeImageAPI.FreeImage.ConvertTo24Bits(wbitmap)
+                                freeimage_unload(wbitmap)
+                                wbitmap = dtile3
                                 bb3 = FreeImageAPI.FreeImage.Paste(dib3, wbitmap, iii, jjj, 256)
                                 freeimage_unload(wbitmap)
                             Else ' JPG image
@@ -421,6 +430,7 @@ Partial Friend Class Form1
                 FileClose(filno_vif)
             Next jj
         Next ii
+        freeimage_unload(dib3)
         FileClose(filno)
         ipath = gfile
         mapchanged = True
