@@ -194,12 +194,13 @@ Partial Friend Class Form1
                 ProgressBar1.Visible = True
             End If
 
+            Try
             For j1 = 0 To ihgt - 1 Step 1024
                 For j = 1 To min(1024, ihgt - j1)
                     ProgressBar1.Value = j1 + j
                     Application.DoEvents()
                     For i = 1 To iwid
-                        jall = (j - 1) * iwid + i - 1
+                        jall = (j1 + j - 1) * iwid + i - 1
                         'read block data
                         'define buffer long enough for largest possible block
                         If blockstart(jall) > blockstart(jall + 1) Then
@@ -227,7 +228,7 @@ Partial Friend Class Form1
                             If nbuff = 1 Then
                                 For l = 0 To 63
                                     For k = 0 To 63
-                                        FreeImage.SetPixelIndex(fidib, (i - 1) * 64 + k, ihigh - (j - 1) * 64 - trcmp(l), mo(1))
+                                        FreeImage.SetPixelIndex(fidib, (i - 1) * 64 + k, ihigh - 1 - (j1 + j - 1) * 64 - trcmp(l), mo(1))
                                     Next k
                                 Next l
                             Else
@@ -258,7 +259,7 @@ Partial Friend Class Form1
                                                 End If
                                             End If
                                         Loop
-                                        FreeImage.SetPixelIndex(fidib, (i - 1) * 64 + k, ihigh - (j - 1) * 64 - trcmp(l), mo(mi))
+                                        FreeImage.SetPixelIndex(fidib, (i - 1) * 64 + k, ihigh - 1 - (j1 + j - 1) * 64 - trcmp(l), mo(mi))
                                     Next k
                                 Next l
                             End If
@@ -282,7 +283,7 @@ Partial Friend Class Form1
                                     vans = mo(nbuff) Mod smask
                                     runlen = mo(nbuff) \ smask
                                     Do While runlen <> 0
-                                        FreeImage.SetPixelIndex(fidib, (i - 1) * 64 + k, ihigh - (j1 + j - 1) * 64 - trcmp(l), mo(vans + 1))
+                                        FreeImage.SetPixelIndex(fidib, (i - 1) * 64 + k, ihigh - 1 - (j1 + j - 1) * 64 - trcmp(l), mo(vans + 1))
                                         k = k + 1
                                         If k = 64 Then
                                             k = 0
@@ -316,7 +317,7 @@ Partial Friend Class Form1
                                     runlen = (32 \ nbits)  'number of values in word
                                     Do While runlen <> 0
                                         vans = qbyte Mod smask
-                                        FreeImage.SetPixelIndex(fidib, (i - 1) * 64 + k, ihigh - (j1 + j - 1) * 64 - trcmp(l), mo(vans + 1))
+                                        FreeImage.SetPixelIndex(fidib, (i - 1) * 64 + k, ihigh - 1 - (j1 + j - 1) * 64 - trcmp(l), mo(vans + 1))
                                         qbyte = qbyte >> nbits
                                         k = k + 1
                                         If k = 64 Then
@@ -334,6 +335,10 @@ Partial Friend Class Form1
                 Next j
 
             Next j1
+            Catch
+                FileClose(ifn)
+                Throw
+            End Try
             FileClose(ifn)
             ' finished reading and displaying - restore color
             redcross(fidib, iwide, ihigh)
@@ -496,6 +501,7 @@ Partial Friend Class Form1
 
         kpos = 0
         lg = 0
+        Try
         For j1 = 1 To i
             ProgressBar1.Value = j1
             ReDim mo(cbit(j1 + 1) - cbit(j1) - 1)
@@ -512,10 +518,11 @@ Partial Friend Class Form1
                     TJPG = FreeImage.LoadFromMemory(FREE_IMAGE_FORMAT.FIF_JPEG, jpgmem, FREE_IMAGE_LOAD_FLAGS.DEFAULT)
                     FreeImage.CloseMemory(jpgmem)
                 Else
-                    Dim tmppath As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "fx4.tmp"
+                    Dim tmppath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "fx4.tmp")
                     File.WriteAllBytes(tmppath, mo)
                     ReDim fbuff((512 * 512 * 3) - 1)
                     unbzip.unbzip2(tmppath, fbuff)
+                    File.Delete(tmppath)
                     Dim transrgb As RGBQUAD
                     TJPG = FreeImage.Allocate(512, 512, 24)
                     transrgb.rgbReserved = 0
@@ -527,9 +534,10 @@ Partial Friend Class Form1
                     Next j
                 End If
             Else
-                Dim tmppath As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "fx4.tmp"
+                Dim tmppath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "fx4.tmp")
                 File.WriteAllBytes(tmppath, mo)
                 unbzip.unbzip2(tmppath, fbuff)
+                File.Delete(tmppath)
                 TJPG = FreeImage.AllocateEx(512, 512, 8, pal(1), FREE_IMAGE_COLOR_OPTIONS.FICO_DEFAULT, pal)
                 For j = 0 To 262143
                     FreeImage.SetPixelIndex(TJPG, j Mod 512, j \ 512, fbuff(j))
@@ -537,7 +545,7 @@ Partial Friend Class Form1
             End If
             ihi = FreeImage.GetHeight(TJPG)
             iwi = FreeImage.GetWidth(TJPG)
-            If kpos + iwi > iwide Then
+            If kpos + iwi >= iwide Then
                 'crop TJPG on the right
                 locjpg = FreeImage.Copy(TJPG, 0, 0, iwide - kpos, ihi)
                 FreeImage.Unload(TJPG)
@@ -562,6 +570,10 @@ Partial Friend Class Form1
             kpos = llbit
             lg = ymo
         Next j1
+        Catch
+            FileClose(ifn)
+            Throw
+        End Try
 
         FileClose(ifn)
         'jpg image file in bmp format - read completed
