@@ -22,6 +22,7 @@ Partial Friend Class Form1
         Dim dx, dy As Integer
         Dim xt(1000), yt(1000), rmpi(1000) As Integer
         Dim dirxt, diryt As Integer
+        Dim firstxm(1000) As Boolean
         Dim iname() As String
         Dim north, west1, south, east1, dw, dh As Double
         Dim xt1(1000), yt1(1000), xt2(1000), yt2(1000) As Double
@@ -47,6 +48,7 @@ Partial Friend Class Form1
         End If
         If fidib.IsNull = False And diba.IsNull = True Then freeimage_unload(fidib)
         FileOpen(ffilei, gfile, OpenMode.Binary, OpenAccess.Read)
+        Try
         a3 = "II"
         i = 0
         k4 = gettlong(ffilei, i, a3)
@@ -171,7 +173,7 @@ Partial Friend Class Form1
                     xt1(0) = min(xt1(j), xt1(0))
                     xt2(0) = max(xt2(j), xt2(0))
                     yt1(0) = min(yt1(j), yt1(0))
-                    yt2(0) = max(yt2(j), yt1(0))
+                    yt2(0) = max(yt2(j), yt2(0))
                 ElseIf dw < dwsc Then
                     dwsc = dw
                     ibest = j
@@ -200,6 +202,8 @@ Partial Friend Class Form1
 
                 'byte offset to start of tiles
                 i += 4
+                dirxt = 0
+                diryt = 0
                 For q = 1 To cptiles
                     k4 = gettlong(ffilei, i, a3)
                     dx = gettlong(ffilei, i, a3)
@@ -212,6 +216,7 @@ Partial Friend Class Form1
                     If k4 = Floor(xt1(j)) + 1 And dx = Floor(yt1(j)) Then diryt = dy
                 Next
                 firstx = dirxt < diryt
+                firstxm(j) = firstx
 
 
                 ' Records longer than 10164 bytes carry a second index block. Its entries are only
@@ -306,7 +311,7 @@ Partial Friend Class Form1
             If InStr(cp2shft, Strings.Left(iname(j), 8), CompareMethod.Text) Then
                 If (Strings.Right(iname(j), 3) = "a00") Then
                     i = il(j)
-                    ProgressBar1.Value = min(jx, ProgressBar1.Maximum)
+                    ProgressBar1.Value = min(j, ProgressBar1.Maximum)
                     cptiles = gettlong(ffilei, i, a3)
                     disptt(iname(j) & " : No of tiles = " & cptiles)
                     jx = 0
@@ -361,7 +366,7 @@ Partial Friend Class Form1
                         End If
                         ' The grid position follows the storage order found from the index,
                         ' wrapping at this map's tile rows or columns.
-                        If firstx Then
+                        If firstxm(rmpi(j)) Then
                             jy += 1
                             If jy >= yt(rmpi(j)) Then
                                 jy = 0
@@ -450,6 +455,9 @@ Partial Friend Class Form1
             redcross(fidib, CInt(iwide), CInt(ihigh))
         End If
 
+        Finally
+            FileClose(ffilei)
+        End Try
     End Sub
 
 
