@@ -110,6 +110,7 @@ Partial Friend Class Form1
             Next i
             If grno = 0 Then
                 Call lmsgbox(gridname & "grid not found")
+                FileClose(inp)
                 Exit Sub
             End If
             p2p.grid = grno
@@ -274,6 +275,7 @@ Partial Friend Class Form1
         buffer = ""
         eoi = False
         Do Until eoi
+            If EOF(inp) Then Exit Do
             buffer = LineInput(inp)
             ' XI and YI hold minute offsets. lat(1) comes from the fourth field and lat(2) from
             ' the second.
