@@ -16,6 +16,7 @@ Partial Friend Class Form1
         Dim fn As Integer, s As String
         fn = FreeFile()
         FileOpen(fn, apath, OpenMode.Binary, OpenAccess.Read)
+        Try
 
         s = "WCI"
         FileGet(fn, s, , False)   'skip WCI header
@@ -119,7 +120,8 @@ lnextb:
                     If k1 > UBound(tcom) Then
                         If line = lastprog Then GoTo lnextc
                         lastprog = line
-                        GoTo deco    'continue compressed structures on next line
+                        FileGet(fn, tcom, nextadd)    'continue compressed structures from the following bytes
+                        k1 = 0
                     End If
                     rlen = tcom(k1)
                     k1 = k1 + 1
@@ -139,7 +141,8 @@ lnextb:
                         If k1 > UBound(tcom) Then
                             If line = lastprog Then GoTo lnextc
                             lastprog = line
-                            GoTo deco
+                            FileGet(fn, tcom, nextadd)
+                            k1 = 0
                         End If
                         rlenn = tcom(k1)
                         k1 = k1 + 1
@@ -149,7 +152,8 @@ lnextb:
                             If k1 > UBound(tcom) Then
                                 If line = lastprog Then GoTo lnextc
                                 lastprog = line
-                                GoTo deco
+                                FileGet(fn, tcom, nextadd)
+                                k1 = 0
                             End If
                             rlenn = tcom(k1)
                             k1 = k1 + 1
@@ -209,6 +213,9 @@ lnextbd:
         'change red to white for print purposes
         redcross(dib1, j, l)
         Return dib1
+        Finally
+            FileClose(fn)
+        End Try
     End Function
 
     Private Sub getpdf(ByVal f As String)
@@ -431,6 +438,7 @@ lnextbd:
             ' there is a ntl file of neatline points, for these to work this needs to be reentrant
             Dim fnum As Integer = FreeFile()
             FileOpen(fnum, fstem & "\" & fname & ".ntl", OpenMode.Input, OpenAccess.Default, -1)
+            Try
             ncvert = 0
             Do Until EOF(fnum)
                 pdata = LineInput(fnum)
@@ -438,14 +446,16 @@ lnextbd:
                 ncvert = ncvert + 1
                 cvlat(ncvert) = Val(args(1))
                 cvlon(ncvert) = Val(args(2))
-                If p2p.grid Then
+                If p2p.grid > 0 Then
                     Call ll2g(grids(p2p.grid), cvlat(ncvert), cvlon(ncvert), d1, d2, True)
                     cvlat(ncvert) = d1
                     cvlon(ncvert) = d2
                 End If
             Loop
 
-            FileClose(fnum)
+            Finally
+                FileClose(fnum)
+            End Try
         End If
         ' if we put a coordinate to the image set the lattice parameters
         ' to keep the numbers from getting out of hand.
@@ -503,7 +513,7 @@ lnextbd:
             text_parse(LCase(Trim(getline(r, fnum, feof))), True, " = ", args)
             If args(1) = "file" Then
                 imgfile = args(4)
-                disptt("filename =" & fname)
+                disptt("filename =" & imgfile)
             End If
             If args(1) = "datum" Then
                 indatn = args(4)
