@@ -171,7 +171,7 @@ Partial Friend Class Form1
             If k = -1 Then          'first row number, save as base
                 k = j
             End If
-            l = ihigh - (j - k)    'dibrows start from bottom 
+            l = ihigh - 1 - (j - k)    'dibrows start from bottom 
             Do While rrmin < iwide
                 cr = get_byte(i)
                 Dim br = cr Mod 128 'needs this redim or screws up cr
