@@ -644,9 +644,12 @@ Partial Friend Class Form1
             Directory.Delete(fstem & "\" & fname & "kmz", True)
         End If
 
-        ZipFile1.Initialize(fstem & "\" & fname & "." & fext)
-        ZipFile1.ExtractAll(fstem & "\" & fname & "kmz", Ionic.Zip.ExtractExistingFileAction.Throw)
-        ZipFile1.Dispose()
+        Try
+            ZipFile1.Initialize(fstem & "\" & fname & "." & fext)
+            ZipFile1.ExtractAll(fstem & "\" & fname & "kmz", Ionic.Zip.ExtractExistingFileAction.Throw)
+        Finally
+            ZipFile1.Dispose()
+        End Try
 
         ' The KMZ folder and name are kept in kmzfstem and kmzfname. From here on, the doc.kml
         ' inside the extracted folder is the file worked on.
@@ -719,6 +722,7 @@ Partial Friend Class Form1
         ' newfilen on.
         FilePut(pngstream, pngsig)
 
+        Try
         filestream = FreeFile()
         FileOpen(filestream, gfile, OpenMode.Binary, OpenAccess.Read)
 
@@ -787,6 +791,10 @@ Partial Friend Class Form1
 
         FileClose(filestream)
         FileClose(pngstream)
+        Catch
+            FileClose(pngstream)
+            Throw
+        End Try
 
         'read header data
         getidata(outmap, iwide, ihigh)
