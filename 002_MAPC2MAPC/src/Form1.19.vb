@@ -18,8 +18,10 @@ Partial Friend Class Form1
         Dim kp As Integer
 
         ttext = temppath & "\mapc2mapc_" & logno & "\norway\"
-        If Not (IO.Directory.Exists(ttext)) Then IO.Directory.CreateDirectory(ttext)
+        If IO.Directory.Exists(ttext) Then IO.Directory.Delete(ttext, True)
+        IO.Directory.CreateDirectory(ttext)
 
+        Try
         zp.Initialize(gfile)
         Dim basefull As String = IO.Path.GetFullPath(ttext)
         For Each ze As ZipEntry In zp
@@ -30,9 +32,11 @@ Partial Friend Class Form1
                 ze.Extract(ttext, ExtractExistingFileAction.OverwriteSilently)
             End If
         Next
-        zp.Dispose()
+        Finally
+            zp.Dispose()
+        End Try
         grno = -1       'after extract look for world file for EPSG code, and any other file eg for legends
-        For Each ss In IO.Directory.GetFiles(ttext)
+        For Each ss In IO.Directory.GetFiles(ttext, "*", IO.SearchOption.AllDirectories)
             If LCase(System.IO.Path.GetExtension(ss)) = ".jgw" Or _
                 LCase(System.IO.Path.GetExtension(ss)) = ".tfw" Or LCase(System.IO.Path.GetExtension(ss)) = ".pgw" Then
                 fext = Mid(LCase(System.IO.Path.GetExtension(ss)), 2, 3)
@@ -55,9 +59,9 @@ Partial Friend Class Form1
                 Loop
                 dname = kstr & " "
                 For iy As Integer = 1 To grcount
-                    ' This is a prefix match and the loop does not stop, so the last matching grid
-                    ' is used.
-                    If kstr = Strings.Left(grids(iy).grname, Len(kstr)) Then
+                    ' The code must be followed by a space or the end of the name; the loop does not
+                    ' stop, so the last matching grid is used.
+                    If dname = Strings.Left(grids(iy).grname & " ", Len(dname)) Then
                         grno = iy
                     End If
                 Next
@@ -85,12 +89,12 @@ Partial Friend Class Form1
         fext = "tif"
         gfile = fstem & "\" & fname & "." & fext
         disptt(gfile)
-        ' End stops the whole application, not just this routine.
-        If Not (IO.File.Exists(gfile)) Then lmsgbox("No TIF file created from input by GDAL_TRANSLATE") : End
+        ' A failed conversion abandons this load only; fext is cleared so loadcal reads nothing.
+        If Not (IO.File.Exists(gfile)) Then lmsgbox("No TIF file created from input by GDAL_TRANSLATE") : jpts = 0 : fext = "" : Exit Sub
         fext = "tfw" : mapchanged = True        'assume new image input was not referenced
         gfile = fstem & "\" & fname & "." & fext
         disptt(gfile)
-        If Not (IO.File.Exists(gfile)) Then lmsgbox("No TFW file created from input by GDAL_TRANSLATE") : End
+        If Not (IO.File.Exists(gfile)) Then lmsgbox("No TFW file created from input by GDAL_TRANSLATE") : jpts = 0 : fext = "" : Exit Sub
     End Sub
     Private Sub getkmlvif(ByVal iwide, ByVal ihigh)
 
