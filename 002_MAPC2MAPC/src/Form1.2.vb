@@ -60,6 +60,7 @@ Partial Friend Class Form1
         If e.KeyCode = Keys.F12 Then
             MsgBox("Debug mode")
             debug = True
+            Exit Sub
         End If
         ' With an empty cache, F2 is ignored.
         If cachfiles = 0 Then Exit Sub
@@ -247,7 +248,9 @@ Partial Friend Class Form1
             aware = False
         End Try
 
-        gdpm = CreateGraphics.DpiX / 0.0254
+        Using g As System.Drawing.Graphics = CreateGraphics()
+            gdpm = g.DpiX / 0.0254
+        End Using
 
         gdpm = dots_per_metre()
         ldisptt("win 8.1 " & win81.ToString)
@@ -451,7 +454,7 @@ Partial Friend Class Form1
             i += 1
         Loop While i <= 10
         cachold = -1
-        Dim j, k As Integer
+        Dim j As Integer, k As Long
         Dim a As String
         For Each a In Directory.GetFiles(cachepath)
             j += 1
@@ -491,7 +494,7 @@ Partial Friend Class Form1
             ts = dlgFileOpen.FileName
             Dim b As Boolean = False
             ' InStr searches the whole filter string, case-insensitively.
-            If InStr(gf_filter, Path.GetExtension(ts)) Then b = True
+            If Path.GetExtension(ts) <> "" AndAlso InStr(gf_filter, Path.GetExtension(ts)) <> 0 Then b = True
             If InStr(gf_filter, "*.*") Then b = True
             If b Then Exit While
             lmsgbox("Invalid file type")
