@@ -77,6 +77,7 @@ Partial Friend Class Form1
 
                 ifile = FreeFile()
                 FileOpen(ifile, xfnam, OpenMode.Input)
+                Try
 
                 xfl = 0
                 xpos = 1
@@ -107,7 +108,7 @@ Partial Friend Class Form1
                                 indatn = "WGS 84"
                                 finddatum(indatn, indati)
 
-                                If InStr(xvalue(1), "http:") <> 0 Then
+                                If InStr(xvalue(1), "http:") <> 0 Or InStr(xvalue(1), "https:") <> 0 Then
                                     iused(iplt) = True
                                     indata = xvalue(1)
                                     xb1 = client.DownloadData(indata)
@@ -282,7 +283,9 @@ Partial Friend Class Form1
                     End If
 
                 Loop
+                Finally
                 FileClose(ifile)
+                End Try
 
             End If
         Next
