@@ -92,11 +92,12 @@ Partial Friend Class Form1
                 If InStr(grids(grno).grname, "EPSG" & xvalue(9) & " ", CompareMethod.Text) Then Exit Do
                 grno = grno + 1
             Loop
+            If grno > gr Then grno = 0
 
         End If
 
-        ' grno is still 0 only when the file gave no idProjection, so a grid is built from the
-        ' projection fields alone.
+        ' grno is 0 when the file gave no idProjection or it matched no loaded grid, so a grid is
+        ' built from the projection fields alone.
         If grno = 0 Then
             'new grid only if ok map has data loaded
             grno = grcount + 1
@@ -146,6 +147,7 @@ Partial Friend Class Form1
             getxml(object1, "grefpnt", "grefpnt", "grefpnt", 4, 0, eof1, filenum)
             If eof1 = True And jpts = 0 Then
                 lmsgbox("No grefpnt in KML")
+                FileClose(filenum)
                 Exit Sub
             End If
             If eof1 = False Then
@@ -265,8 +267,8 @@ Partial Friend Class Form1
                 ElseIf fcoord = 2 Then
                     lon(jpts) = Val(fparams(5))
                     lat(jpts) = Val(fparams(6))
-                    If lat(jpts) > 100 Then
-                        ' Values over 100 cannot be degrees, so they are taken as metres on a
+                    If Math.Abs(lat(jpts)) > 100 Then
+                        ' Values beyond 100 either way cannot be degrees, so they are taken as metres on a
                         ' sphere of radius 6378137 and scaled to radius 1 before inverting;
                         ' northing 0 gives latitude 0.
                         plat(jpts) = lat(jpts) / 6378137
