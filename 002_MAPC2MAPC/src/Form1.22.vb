@@ -45,6 +45,7 @@ Partial Friend Class Form1
                     inproj = LCase(w(3))
                     If inproj = "acc" Or inproj = "ng" Then
                         lmsgbox("Proj mode " & inproj & " not supported")
+                        FileClose(j1)
                         Exit Sub
                     End If
                     If inproj = "utm" Then p2p.grid = -2
@@ -75,8 +76,8 @@ Partial Friend Class Form1
                         Next
                     ElseIf w(4) = "tmerc" Or w(4) = "lcc" Then
                         inproj = w(4)
-                        ' The grid takes the slot after grcount. Its parameters are zeroed before
-                        ' the file's values are applied.
+                        ' The grid takes the slot after grcount. Its parameters are zeroed, with a
+                        ' unit scale factor, before the file's values are applied.
                         grno = grcount + 1
                         p2p.grid = grno
                         If inproj = "tmerc" Then grids(grno).grt = 1
@@ -84,7 +85,7 @@ Partial Friend Class Form1
                         grids(grno).grmade = True
                         grids(grno).grtolat = 0.0#
                         grids(grno).grtolon = 0.0#
-                        grids(grno).grsf = 0#
+                        grids(grno).grsf = 1.0#
                         grids(grno).grfe = 0.0#
                         grids(grno).grfn = 0.0#
                         For k = 5 To i Step 2
@@ -98,6 +99,7 @@ Partial Friend Class Form1
                         Next
                     Else
                         lmsgbox("Proj mode " & w(4) & " not supported")
+                        FileClose(j1)
                         Exit Sub
                     End If
                 End If
