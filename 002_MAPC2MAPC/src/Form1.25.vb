@@ -32,7 +32,7 @@ Partial Class Form1
             rot1 = 90 * Sign(p2ll.tf3)
         End If
 
-        If p2p.rubber Or p2p.grid <> 0 And batchmode = "" And Abs(rot1) > 0.1 Then
+        If (p2p.rubber Or p2p.grid <> 0) And batchmode = "" And Abs(rot1) > 0.1 Then
             i = MsgBox("Result will be more accurate if map is reprojected to Plate Carree" + vbCrLf + "aligned North-South" + vbCrLf + "OK to continue or cancel", vbOKCancel)
             If i = 2 Then Exit Sub
         End If
@@ -179,7 +179,7 @@ Partial Class Form1
         xmlprint(fnum, "<?xml version=""1.0"" encoding=""UTF-8""?>")
         xmlprint(fnum, "<kml xmlns=""http://www.opengis.net/kml/2.2"" xmlns:gx=""http://www.google.com/kml/ext/2.2"" xmlns:kml=""http://www.opengis.net/kml/2.2"" xmlns:atom=""http://www.w3.org/2005/Atom"">")
         xmlprint(fnum, "<Folder>")
-        xmlprint(fnum, " <name>" & fname & "</name>")
+        PrintLine(fnum, " <name>" & System.Security.SecurityElement.Escape(fname) & "</name>")
 
 
         With ProgressBar1
@@ -211,6 +211,8 @@ Partial Class Form1
                     bmp = Image_copy(fidib, CInt(px), CInt(py), min((px + gtw), iwide), min((py + gth), ihigh))
                     If bmp.IsNull Then
                         lmsgbox("Unable to tile map")
+                        FileClose(fnum)
+                        ProgressBar1.Visible = False
                         Exit Sub
                     End If
                     ' Names use the pixel offset, or the tile number when short names are set;
@@ -224,6 +226,9 @@ Partial Class Form1
                     bmp2 = FreeImage.ConvertTo24Bits(bmp)
                     If bmp2.IsNull Then
                         lmsgbox("Unable to tile map 24")
+                        Call freeimage_unload(bmp)
+                        FileClose(fnum)
+                        ProgressBar1.Visible = False
                         Exit Sub
                     End If
 
@@ -238,11 +243,13 @@ Partial Class Form1
                     If Not FreeImage.Save(FREE_IMAGE_FORMAT.FIF_JPEG, bmp2, jname, jo) Then
                         lmsgbox("unable to save " & jname)
                         freeimage_unload(bmp2)
+                        FileClose(fnum)
+                        ProgressBar1.Visible = False
                         Exit Sub
                     End If
                     Call freeimage_unload(bmp2)
 
-                    xmlprint(fnum, "<GroundOverlay> <name>" & fname & kstring & "</name>")
+                    PrintLine(fnum, "<GroundOverlay> <name>" & System.Security.SecurityElement.Escape(fname & kstring) & "</name>")
                     If preftrans Then
                         ' KML colours are aabbggrr, so alpha 80 draws the overlay about half
                         ' transparent.
@@ -251,7 +258,7 @@ Partial Class Form1
                         xmlprint(fnum, "<color>ffffffff</color>")
                     End If
                     xmlprint(fnum, "<drawOrder>" & prefgdo & "</drawOrder>")
-                    xmlprint(fnum, "<Icon> <href>files/" & fname & kstring & ".jpg</href>")
+                    PrintLine(fnum, "<Icon> <href>files/" & System.Security.SecurityElement.Escape(fname & kstring) & ".jpg</href>")
                     xmlprint(fnum, "</Icon> ")
                     xmlprint(fnum, "<LatLonBox> ")
 
