@@ -43,7 +43,7 @@ Partial Friend Class Form1
         Else
             rot = 90 * Math.Sign(p2ll.tf3)
         End If
-        If p2p.rubber Or p2p.grid <> 0 And batchmode = "" And Abs(rot) > 0.1 Then
+        If (p2p.rubber Or p2p.grid <> 0) And batchmode = "" And Abs(rot) > 0.1 Then
             nt = MsgBox("Result will be more accurate if map is reprojected to Plate Carree" + vbNewLine + "OK to continue or cancel", MsgBoxStyle.OkCancel)
             If nt = MsgBoxResult.Cancel Then Exit Sub
         End If
@@ -261,7 +261,7 @@ Partial Friend Class Form1
         If p2ll.tf4 <> 0 Then
             gbm = Atan(p2ll.tf2 / p2ll.tf4) * 180 / Math.PI
         Else
-            rot = 90 * Math.Sign(p2ll.tf2)
+            gbm = 90 * Math.Sign(p2ll.tf2)
         End If
 
         ' Average the two axis angles so skew is split evenly. For example, 2 and -2 give a
@@ -292,7 +292,7 @@ Partial Friend Class Form1
             ' Clamp to the image size, so tiles on the right and bottom edges may be smaller than
             ' the nominal size.
             dib = Image_copy(fidib, xoff, yoff, min(xoff + dw(md), iwide), min(yoff + dh(md), ihigh))
-            If dib.IsNull Then lmsgbox("Unable to tile map") : Exit Sub
+            If dib.IsNull Then lmsgbox("Unable to tile map") : FileClose(wfilen) : Exit Sub
 
             ' The md suffix keeps tile names unique and must match the href written below.
             SizeString = "_" & md
@@ -302,6 +302,8 @@ Partial Friend Class Form1
             dib24 = FreeImage.ConvertTo24Bits(dib)
             If dib24.IsNull Then
                 lmsgbox("Unable to tile map 24")
+                freeimage_unload(dib)
+                FileClose(wfilen)
                 Exit Sub
             End If
 
@@ -320,6 +322,7 @@ Partial Friend Class Form1
             If FreeImage.Save(FREE_IMAGE_FORMAT.FIF_JPEG, dib24, outfile, options) = False Then
                 lmsgbox("unable to save " + outfile)
                 freeimage_unload(dib24)
+                FileClose(wfilen)
                 Exit Sub
             End If
             freeimage_unload(dib24)
