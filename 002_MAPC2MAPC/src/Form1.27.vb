@@ -197,6 +197,9 @@ finish1:
             kpath = fstem + "\" + fname
             If (prefkmzask = True) Then
                 kpath = putfile("KMZ File location", kpath + ".kmz", "KMZ files|*.kmz")
+                If (kpath = "") Then
+                    Return
+                End If
                 ' This strips ".kmz" so that kpath is a stem. ".kmz" and "_tiles" are appended
                 ' later.
                 kpath = Strings.Left(kpath, Len(kpath) - 4)
@@ -243,7 +246,7 @@ finish1:
         If p2ll.tf4 <> 0 Then
             m2 = Atan(p2ll.tf2 / p2ll.tf4) * 180 / PI
         Else
-            m1 = 90 * Sign(p2ll.tf2)
+            m2 = 90 * Sign(p2ll.tf2)
         End If
 
         t = (m1 - m2) / 2
@@ -268,6 +271,7 @@ finish1:
             newdib = Image_copy(fidib, px, py, min(px + tileAw(zp), iwide), min(py + tileAh(zp), ihigh))
             If (newdib.IsNull) Then
                 lmsgbox("Unable to tile map")
+                FileClose(l)
                 Return
             End If
             sd = "_" + CStr(zp)
@@ -279,6 +283,8 @@ finish1:
             hdib = FreeImage.ConvertTo24Bits(newdib)
             If (hdib.IsNull) Then
                 lmsgbox("Unable to tile map 24")
+                freeimage_unload(newdib)
+                FileClose(l)
                 Return
             End If
             freeimage_unload(newdib)
@@ -291,6 +297,7 @@ finish1:
             If Not FreeImage.Save(FREE_IMAGE_FORMAT.FIF_JPEG, hdib, lf, fs) Then
                 lmsgbox("unable to save " + lf)
                 freeimage_unload(hdib)
+                FileClose(l)
                 Return
             End If
             freeimage_unload(hdib)
