@@ -34,7 +34,7 @@ Partial Class Form1
             theta = 90 * Sign(p2ll.tf3)
         End If
 
-        If p2p.rubber Or p2p.grid <> 0 And batchmode = "" And Abs(theta) > 0.1 Then
+        If (p2p.rubber Or p2p.grid <> 0) And batchmode = "" And Abs(theta) > 0.1 Then
             tiles = MsgBox("Result will be more accurate if map is reprojected to Plate Carree" & vbCrLf & "OK to continue or cancel", MsgBoxStyle.OkCancel)
             If tiles = MsgBoxResult.Cancel Then Exit Sub
         End If
@@ -91,8 +91,8 @@ Partial Class Form1
                 Next
             Next
         Next
-        For x = 1 To xlast - 1
-            For y = 1 To ylast - 1
+        For x = 1 To xlast
+            For y = 1 To ylast
                 If (tbig(x, y) And 2) = 2 Then
                     tbig(x, y) = 1
                 End If
@@ -293,7 +293,7 @@ Partial Class Form1
         If p2ll.tf4 <> 0 Then
             theta2 = Atan(p2ll.tf2 / p2ll.tf4) * 180 / 3.14159265358979
         Else
-            theta = 90 * Sign(p2ll.tf2)
+            theta2 = 90 * Sign(p2ll.tf2)
         End If
 
         ' Averages the angles of both transform axes, in degrees.
@@ -308,7 +308,7 @@ Partial Class Form1
         xmlprint(cmd, "<?xml version=""1.0"" encoding=""UTF-8""?>")
         xmlprint(cmd, "<kml xmlns=""http://www.opengis.net/kml/2.2"" xmlns:gx=""http://www.google.com/kml/ext/2.2"" xmlns:kml=""http://www.opengis.net/kml/2.2"" xmlns:atom=""http://www.w3.org/2005/Atom"">")
         xmlprint(cmd, "<Folder>")
-        xmlprint(cmd, " <name>" & fname & "</name>")
+        PrintLine(cmd, " <name>" & System.Security.SecurityElement.Escape(fname) & "</name>")
 
         ProgressBar1.Minimum = 0
         ProgressBar1.Maximum = tiles
@@ -330,6 +330,7 @@ Partial Class Form1
 
             If dib3.IsNull Then
                 lmsgbox("Unable to tile map")
+                FileClose(cmd)
                 Exit Sub
             End If
             textension = "_" & Tile
@@ -341,6 +342,8 @@ Partial Class Form1
             dib4 = FreeImage.ConvertTo24Bits(dib3)
             If dib4.IsNull Then
                 lmsgbox("Unable to tile map 24")
+                freeimage_unload(dib3)
+                FileClose(cmd)
                 Exit Sub
             End If
             ' The 32-bit or other source copy is no longer needed once the 24-bit copy exists.
@@ -354,10 +357,11 @@ Partial Class Form1
                 lmsgbox("unable to save " & ipath)
                 ' dib4 is unloaded on both the failure path and the success path.
                 freeimage_unload(dib4)
+                FileClose(cmd)
                 Exit Sub
             End If
             freeimage_unload(dib4)
-            xmlprint(cmd, "<GroundOverlay> <name>" & fname & textension & "</name>")
+            PrintLine(cmd, "<GroundOverlay> <name>" & System.Security.SecurityElement.Escape(fname & textension) & "</name>")
             If preftrans Then
                 ' KML colours are aabbggrr; an alpha of 80 draws the tile at about half opacity.
                 xmlprint(cmd, "<color>80ffffff</color>")
@@ -366,7 +370,7 @@ Partial Class Form1
             End If
 
             xmlprint(cmd, "<drawOrder>" & prefgdo & "</drawOrder>")
-            xmlprint(cmd, "<Icon> <href>files/" & fname & textension & ".jpg" & "</href>")
+            PrintLine(cmd, "<Icon> <href>files/" & System.Security.SecurityElement.Escape(fname & textension) & ".jpg" & "</href>")
 
             xmlprint(cmd, "</Icon> ")
             xmlprint(cmd, "<LatLonBox> ")
@@ -462,7 +466,7 @@ Partial Class Form1
         If p2ll.tf4 <> 0 Then
             theta2 = Atan(p2ll.tf2 / p2ll.tf4) * 180 / 3.14159265358979
         Else
-            theta = 90 * Sign(p2ll.tf2)
+            theta2 = 90 * Sign(p2ll.tf2)
         End If
 
         rotation = (theta - theta2) / 2 'works if upside down
@@ -478,8 +482,8 @@ Partial Class Form1
         xmlprint(cmd, "<?xml version=""1.0"" encoding=""UTF-8""?>")
         xmlprint(cmd, "<kml xmlns=""http://www.opengis.net/kml/2.2"" xmlns:gx=""http://www.google.com/kml/ext/2.2"" xmlns:kml=""http://www.opengis.net/kml/2.2"" xmlns:atom=""http://www.w3.org/2005/Atom"">")
         xmlprint(cmd, "<Folder>")
-        xmlprint(cmd, " <name>" & fname & "</name>")
-        xmlprint(cmd, "<GroundOverlay> <name>" & fname & "</name>")
+        PrintLine(cmd, " <name>" & System.Security.SecurityElement.Escape(fname) & "</name>")
+        PrintLine(cmd, "<GroundOverlay> <name>" & System.Security.SecurityElement.Escape(fname) & "</name>")
         If preftrans Then
             xmlprint(cmd, "<color>80ffffff</color>")
         Else
@@ -487,7 +491,7 @@ Partial Class Form1
         End If
         xmlprint(cmd, "<drawOrder>" & prefgdo & "</drawOrder>")
         ' Only the file name is written, so the image must be placed beside the KML file.
-        xmlprint(cmd, "<Icon> <href>" & Path.GetFileName(ipath) & "</href>")
+        PrintLine(cmd, "<Icon> <href>" & System.Security.SecurityElement.Escape(Path.GetFileName(ipath)) & "</href>")
 
         xmlprint(cmd, "</Icon> ")
         xmlprint(cmd, "<LatLonBox> ")
