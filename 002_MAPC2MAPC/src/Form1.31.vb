@@ -192,10 +192,10 @@ End Sub
         Dim s As String
         ' Single quotes are doubled so the file name can sit inside the SQL string literals.
         Dim fn As String = Replace(Path.GetFileNameWithoutExtension(mpath), "'", "''")
-        s = "--MXMARINER-DBVERSION:3^DELETE from regions WHERE name='PQR';^INSERT into [regions] ([name], [description], [image], [size], [installeddate] ) VALUES ('PQR', 'stu', 'pqr', '1887492', '1410947572');^DELETE from charts where region='PQR';^"
-        s = Replace(s, "PQR", UCase(fn))
-        s = Replace(s, "pqr", LCase(fn))
-        s = Replace(s, "stu", LCase(fn))
+        s = "--MXMARINER-DBVERSION:3^DELETE from regions WHERE name='{0}';^INSERT into [regions] ([name], [description], [image], [size], [installeddate] ) VALUES ('{0}', '{1}', '{0}', '1887492', '1410947572');^DELETE from charts where region='{0}';^"
+        ' The names are filled in a single pass, so no inserted name is matched again. Name and
+        ' image are upper case, the description lower case.
+        s = String.Format(s, UCase(fn), LCase(fn))
         s = Replace(s, "1887492", CStr(FileLen(mpath)))
         ' The installed time is whole seconds since the 1970 epoch, counted from local time.
         s = Replace(s, "1410947572", CStr(DateDiff("s", "1970/01/01 00:00:00", Now)))
