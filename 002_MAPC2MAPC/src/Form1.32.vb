@@ -199,6 +199,8 @@ Partial Friend Class Form1
                     DlgFileSave.FileName = fname & ".aqm" : savefile = putfile("Save mobile atlas", "*.aqm", "AQM files (*.aqm)|*.aqm")
                     If savefile = "" Then Exit Sub
                     alpfn = savefile
+                    mpath = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\alpine"
+                    If Directory.Exists(mpath) Then Directory.Delete(mpath, True)
                 ElseIf mobat = 10 Then
                     DlgFileSave.FileName = "cache.conf" : savefile = putfile("Save mobile atlas", "cache.conf", "Conf files (*.conf)|*.conf")
                     If savefile = "" Then Exit Sub
@@ -748,6 +750,7 @@ Partial Friend Class Form1
                                                 If mt_started Then t1.Join() : mt_started = False  '------tmarley
                                                 Call gemf_no_tile()
                                             End If
+                                            Call freeimage_unload(iu3)
                                         Else
                                             ' The mt_* fields hold one tile job at a time. They
                                             ' may only be refilled after the previous thread has
@@ -812,7 +815,8 @@ Partial Friend Class Form1
                         ' 300 = 724.
                         alpy(alpcount) = (2 ^ zl - tl4)
                         tl1 = mpath & "\" & zlc & "\" & tl1c
-
+                        If aleut Then tl1 = mpath & "\" & zlc & "\" & (tl1c Mod (2 ^ zl))
+                        If Not File.Exists(tl1 & "\" & alpy(alpcount) & ".png") Then alpcount = alpcount - 1 : Continue For
                         alpl(alpcount) = FileLen(tl1 & "\" & alpy(alpcount) & ".png")
                         ' Each packed record is the length as decimal text, a NUL, then the PNG
                         ' bytes. For example, a 1500-byte tile at offset 0 puts the next one at 0
@@ -885,6 +889,7 @@ Partial Friend Class Form1
                     FilePut(altt, "0" & vbNullChar)
                 End If
                 tl1 = mpath & "\" & alpz(tl3) & "\" & alpx(tl3) & "\" & alpy(tl3) & ".png"
+                If aleut Then tl1 = mpath & "\" & alpz(tl3) & "\" & (alpx(tl3) Mod (2 ^ alpz(tl3))) & "\" & alpy(tl3) & ".png"
                 Dim alpir As Integer
                 alpir = FreeFile()
                 ReDim alpic(FileLen(tl1) - 1)
