@@ -506,6 +506,8 @@ Exitl:
                 gentile = VMImage.Image_copy(fidib, tilexpos, tileypos, min(tilexpos + preftw, iwide), min(tileypos + prefth, ihigh))
                 If gentile.IsNull Then
                     lmsgbox("Unable to tile Trekbuddy map")
+                    FileClose(ff)
+                    ProgressBar1.Visible = False
                     Exit Sub
                 End If
                 ' Names carry pixel offsets, not tile indices, e.g. fname_512_256.png, and each is
@@ -516,6 +518,8 @@ Exitl:
                 If Not resok Then
                     lmsgbox("unable to save " & tilepath)
                     freeimage_unload(gentile)
+                    FileClose(ff)
+                    ProgressBar1.Visible = False
                     Exit Sub
                 End If
                 freeimage_unload(gentile)
