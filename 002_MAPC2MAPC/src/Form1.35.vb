@@ -292,9 +292,9 @@ Partial Friend Class Form1
             s = Replace(s, "bbb", sx)
             ' CSng keeps only about seven significant digits, coarser than the six decimals
             ' written in the other formats.
-            a = CSng(lat(j))
-            s = Replace(s, "ccc", a)
             a = CSng(lon(j))
+            s = Replace(s, "ccc", a)
+            a = CSng(lat(j))
             s = Replace(s, "ddd", a)
             PrintLine(rffil, s)
         Next
