@@ -112,6 +112,7 @@ Partial Friend Class Form1
         s_jscale = 0 'let it work out most efficent scale
 
         warp_calc()
+        If mb.grid = -2 And Not (Int((maxlona + 186) / 6) = Int((minlona + 186) / 6)) Then Exit Sub
         ' A virtual-memory map is written straight to a TIFF file. Any other map is built in
         ' memory in one piece.
         If fidib = VMImage.FIDIBVM Then
@@ -122,11 +123,14 @@ Partial Friend Class Form1
             tiffwrite.write_tiff(1)
         Else
 
-            ' Memory is freed before the full-size allocation.
+            ' Managed memory is collected before the full-size allocation. The old bitmap is freed
+            ' once the warp has read it, unless save_undo keeps it for Undo.
             GC.Collect()
             Cursor.Current = Cursors.WaitCursor
 
+            Dim oldfib As FIBITMAP = fidib
             fidib = warp_piece(0, widew - 1, 0, highw - 1, iksw, 24, preftransrgb, True)
+            If oldfib <> undodib Then freeimage_unload(oldfib)
 
             Cursor.Current = Cursors.Default
             FreeImage.SetTransparent(fidib, True)
@@ -411,12 +415,13 @@ Partial Friend Class Form1
                     srcy = starty + (endy - starty) * (ix Mod istep) / istep
                     fastcount = fastcount + 1
                 ElseIf ix Mod istep = 0 Then
+                    spanok = False
                     If usegrid Then
                         xy2g(ix, iy, pla, plo, p2pw)
                     Else
                         xy2ll(ix, iy, pla, plo, p2pw)
                     End If
-                    If pla >= minlata AndAlso pla <= maxlata AndAlso plo >= minlona AndAlso plo <= maxlona Then
+                    If usegrid OrElse (pla >= minlata AndAlso pla <= maxlata AndAlso plo >= minlona AndAlso plo <= maxlona) Then
                         inbounds = True
                     Else
                         inbounds = False
@@ -434,7 +439,7 @@ Partial Friend Class Form1
                         End If
                         ' The tolerance lets a span end a hair outside the bounding box and still
                         ' count as valid.
-                        If pla >= minlata - tol AndAlso pla <= maxlata + tol AndAlso plo >= minlona - tol AndAlso plo <= maxlona + tol Then
+                        If usegrid OrElse (pla >= minlata - tol AndAlso pla <= maxlata + tol AndAlso plo >= minlona - tol AndAlso plo <= maxlona + tol) Then
                             spanok = True
                         Else
                             spanok = False
@@ -458,7 +463,7 @@ Partial Friend Class Form1
                     Else
                         xy2ll(ix, iy, pla, plo, p2pw)
                     End If
-                    If pla >= minlata - tol AndAlso pla <= maxlata + tol AndAlso plo >= minlona - tol AndAlso plo <= maxlona + tol Then
+                    If usegrid OrElse (pla >= minlata - tol AndAlso pla <= maxlata + tol AndAlso plo >= minlona - tol AndAlso plo <= maxlona + tol) Then
                         inbounds = True
                     Else
                         inbounds = False
