@@ -83,6 +83,7 @@ Partial Friend Class Form1
             inewdib = FreeImage.ConvertTo24Bits(fidib)
             If inewdib.IsNull Then
                 lmsgbox("Unable to convert map to 24 bits")
+                unload_poi_icons(poipc, poipw, poipk, poich, poiph, poilk)
                 Exit Sub
             End If
             freeimage_unload(fidib)
@@ -226,11 +227,17 @@ Partial Friend Class Form1
 
         ' Fully opaque line colour.
         tcolour.rgbReserved = 255
-        If filenm = "" Then Exit Sub
+        If filenm = "" Then
+            tthresh = utthresh
+            unload_poi_icons(poipc, poipw, poipk, poich, poiph, poilk)
+            Exit Sub
+        End If
         If Not (System.IO.File.Exists(filenm)) Then
             If batchmode = "-os" Then
                 ldisptt(filenm & " missing")
             End If
+            tthresh = utthresh
+            unload_poi_icons(poipc, poipw, poipk, poich, poiph, poilk)
             Exit Sub
         End If
 
@@ -242,11 +249,13 @@ Partial Friend Class Form1
                             prefpoi, FREE_IMAGE_LOAD_FLAGS.DEFAULT)
             If piconnew.IsNull Then
                 lmsgbox("Unable to load " & prefpoi)
+                tthresh = utthresh
                 Exit Sub
             End If
             inewdib = FreeImage.ConvertTo32Bits(piconnew)
             If inewdib.IsNull Then
                 lmsgbox("Unable to convert " & prefpoi)
+                tthresh = utthresh
                 Exit Sub
             End If
             freeimage_unload(piconnew)
@@ -471,11 +480,15 @@ Partial Friend Class Form1
                                 Replace(prefpoi, "99", np, , , vbTextCompare), FREE_IMAGE_LOAD_FLAGS.DEFAULT)
                             If piconnew.IsNull Then
                                 lmsgbox("Unable to load " & Replace(prefpoi, "99", np, , , vbTextCompare))
+                                FileClose(g)
+                                tthresh = utthresh
                                 Exit Sub
                             End If
                             inewdib = FreeImage.ConvertTo32Bits(piconnew)
                             If inewdib.IsNull Then
                                 lmsgbox("Unable to convert " & Replace(prefpoi, "99", np, , , vbTextCompare))
+                                FileClose(g)
+                                tthresh = utthresh
                                 Exit Sub
                             End If
                             freeimage_unload(piconnew)
@@ -513,11 +526,15 @@ Partial Friend Class Form1
                     Replace(prefpoi, "99", np, , , vbTextCompare), FREE_IMAGE_LOAD_FLAGS.DEFAULT)
                         If piconnew.IsNull Then
                             lmsgbox("Unable to load " & Replace(prefpoi, "99", np, , , vbTextCompare))
+                            FileClose(g)
+                            tthresh = utthresh
                             Exit Sub
                         End If
                         gwdib(ngw) = FreeImage.ConvertTo32Bits(piconnew)
                         If gwdib(ngw).IsNull Then
                             lmsgbox("Unable to convert " & Replace(prefpoi, "99", np, , , vbTextCompare))
+                            FileClose(g)
+                            tthresh = utthresh
                             Exit Sub
                         End If
                         freeimage_unload(piconnew)
@@ -566,6 +583,10 @@ Partial Friend Class Form1
             np = 0
             ngw = 0
             Do Until eoftr
+                If ngw > 98 Then
+                    lmsgbox("too many points in WPT file")
+                    Exit Do
+                End If
                 np += 1
 
                 s = getline(bline, g, eoftr)
@@ -717,9 +738,10 @@ Partial Friend Class Form1
         End If
         FileClose(g)
         ' Releases the shared icon loaded before parsing. Per-point icons were already released.
-        If ttype = 5 And InStr(prefpoi, "99.") = 0 Then
+        If (ttype = 5 And InStr(prefpoi, "99.") = 0 And batchmode <> "-os") Or ttype = 7 Then
             freeimage_unload(inewdib)
         End If
+        unload_poi_icons(poipc, poipw, poipk, poich, poiph, poilk)
         mapchanged = True
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
         overlaid = True
@@ -731,6 +753,12 @@ Partial Friend Class Form1
         tthresh = utthresh
         If prefeditsave Then write_cals()
 GetOut:
+    End Sub
+
+    Private Sub unload_poi_icons(ByVal ParamArray icons() As FIBITMAP)
+        For k As Integer = 0 To icons.Length - 1
+            If Not icons(k).IsNull Then freeimage_unload(icons(k))
+        Next
     End Sub
 #End Region
 
