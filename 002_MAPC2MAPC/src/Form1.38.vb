@@ -284,7 +284,7 @@ Partial Friend Class Form1
                     End If
                     text_parse(st1, False, ",,,", wds)
                     ' At most 100 points are accepted.
-                    cj = cj + 1 : If cj > 100 Then lmsgbox("Too many points") : Exit Function
+                    cj = cj + 1 : If cj > 100 Then lmsgbox("Too many points") : FileClose(cfileno) : Exit Function
                     clat(cj) = Val(wds(2)) : clon(cj) = Val(wds(1)) : cname(cj) = xvalue(2)
                 Loop
             Loop
@@ -294,7 +294,7 @@ Partial Friend Class Form1
                 st1 = getxml(ctxt, "trkpt", "wpt", "rtept", 2, 2, fineof, cfileno)
                 If Not fineof Then
                     text_parse(st1, True, Chr(34) & Chr(34) & Chr(34) & Chr(34) & "@@@", wds)
-                    cj = cj + 1 : If cj > 100 Then lmsgbox("Too many points") : Exit Function
+                    cj = cj + 1 : If cj > 100 Then lmsgbox("Too many points") : FileClose(cfileno) : Exit Function
                     ' Handles lat and lon attributes in either order.
                     If InStr(LCase(wds(3)), "lon") Then
                         clat(cj) = Val(wds(2)) : clon(cj) = Val(wds(4))
@@ -310,7 +310,7 @@ Partial Friend Class Form1
             Do Until fineof
                 st1 = getline(ctxt, cfileno, fineof)
                 If Len(st1) > 5 Then
-                    If cj = 100 Then lmsgbox("Too many points") : Exit Function
+                    If cj = 100 Then lmsgbox("Too many points") : FileClose(cfileno) : Exit Function
                     text_parse(st1, True, ",,,,,,,,,,,,,,,,,,,", wds)
                     cj = cj + 1 : clat(cj) = Val(wds(1)) : clon(cj) = Val(wds(2)) : cname(cj) = wds(3)
                 End If
@@ -363,7 +363,7 @@ Partial Friend Class Form1
 
         ' Option Compare Text makes these comparisons case-insensitive, so .PDF matches too.
         If Path.GetExtension(ipath) = ".pdf" OrElse Path.GetExtension(ipath) = ".sid" OrElse Path.GetExtension(ipath) = ".ecw" Then
-            If no_gdal() Then Exit Sub
+            If no_gdal() Then ipath = "" : Exit Sub
             pdftemp = Path.GetTempPath & "pdftemp" & logno & "\"
             If Directory.Exists(pdftemp) Then Directory.Delete(pdftemp, True)
             Directory.CreateDirectory(pdftemp)
@@ -409,7 +409,7 @@ Partial Friend Class Form1
                 End If
                 Form50.ShowDialog()
                 ' A page of 0 means the page choice was cancelled.
-                If form50page = 0 Then Exit Sub
+                If form50page = 0 Then Cursor.Current = Cursors.Default : ipath = "" : Exit Sub
             End If
 
             If mxftif Then wtif1 = Replace(wtif1, ".tif", "_" & form50page & ".tif", , , CompareMethod.Text)
