@@ -259,6 +259,7 @@ Partial Friend Class Form1
                 If File.Exists(crcfile) Then Kill(crcfile)
                 cfn = FreeFile()
                 FileOpen(cfn, crcfile, OpenMode.Binary)
+                cf = 1
                 pos = 1
                 Seek(jfn, pos)
 
