@@ -161,7 +161,7 @@ Partial Friend Class Form1
             If prefsharp Then unsharp(tdib2)
             If prefwjpg Then
                 If preftile Then
-                    FreeImage.Save(FREE_IMAGE_FORMAT.FIF_PNG, qdib, spath & "\" & qy & ".tile", 0)
+                    FreeImage.Save(FREE_IMAGE_FORMAT.FIF_JPEG, tdib2, spath & "\" & qy & ".tile", jq)
                 Else
                     FreeImage.Save(FREE_IMAGE_FORMAT.FIF_JPEG, tdib2, spath & "\" & qy & ".jpg", jq)
                 End If
