@@ -263,7 +263,7 @@ Partial Class Form1
                 loadcal(hugefilewd)
                 ' No points read from the world file means no calibration, so no further pieces
                 ' are made.
-                If jpts = 0 Then Exit Sub
+                If jpts = 0 Then batchmode = "" : prefvmread = v : Exit Sub
 
                 calccal(False)
 
@@ -387,7 +387,7 @@ Partial Class Form1
     Private Sub RemoveReprojectionArtefactsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RemoveReprojectionArtefactsToolStripMenuItem.Click
         If dont_edit(False) Then Exit Sub
         ' Only grid 0, -3 or -8 with tf2 equal to zero count as reprojected maps.
-        If (p2p.grid <> 0 And p2p.grid <> -3 And p2p.grid <> -8) Or p2p.tf2 <> 0 Then lmsgbox("Only valid for reprojected maps")
+        If (p2p.grid <> 0 And p2p.grid <> -3 And p2p.grid <> -8) Or p2p.tf2 <> 0 Then lmsgbox("Only valid for reprojected maps") : Exit Sub
         disptt("---------- Crop Map")
         crop_reproj()
     End Sub
