@@ -102,6 +102,7 @@ Partial Friend Class Form1
         ' it returns an empty string.
         Do
             buildstr = gutprj("PARAMETER", prjdata)
+            If buildstr = "" Then Exit Do
             ldisptt(buildstr)
             text_parse(buildstr, True, ",,", dstr)
 
@@ -120,7 +121,7 @@ Partial Friend Class Form1
             ' a WGS84 spheroid gives both as about 0.
             datums(indati).da = 6378137 - Val(dstr(2))
             ldisptt("da " & datums(indati).da)
-            datums(indati).df = 0.003352811 - 1 / Val(dstr(3))
+            If Val(dstr(3)) = 0 Then datums(indati).df = 0.003352811 Else datums(indati).df = 0.003352811 - 1 / Val(dstr(3))
             ldisptt("df " & datums(indati).df)
             buildstr = gutprj("DATUM", prjdata)
             finddatum(buildstr, indat)
@@ -231,6 +232,7 @@ Partial Friend Class Form1
                                     FreeImageAPI.FreeImage.CloseMemory(Stream)
                                     If fidib.IsNull Then
                                         lmsgbox("unable to load ESRI tile " & i & " " & j)
+                                        Continue For
                                     End If
                                     ' Compact-cache tiles are taken as 256 x 256, which trim_blank
                                     ' also assumes.
@@ -254,6 +256,7 @@ Partial Friend Class Form1
                                     fidib = fidib2
                                     If fidib.IsNull Then
                                         lmsgbox("unable to convert ESRI tile " & i & " " & j)
+                                        Continue For
                                     End If
                                     p2p.tf1 = ttitle
                                     p2p.tf2 = 0
@@ -315,7 +318,7 @@ Partial Friend Class Form1
             Else
                 Dim tiles As String() = Directory.GetDirectories(dirname)
                 ProgressBar1.Minimum = 0
-                ProgressBar1.Maximum = UBound(tiles)
+                ProgressBar1.Maximum = max(0, UBound(tiles))
                 ProgressBar1.Visible = True
 
                 For i = 0 To UBound(tiles)
