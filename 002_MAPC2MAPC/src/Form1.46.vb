@@ -71,7 +71,7 @@ Partial Friend Class Form1
             layerlevel = Val(gutxml("layerLevel", zline))
             map_width = gutxml("img_width", xvalue(1))
             Dim map_height As Integer = gutxml("img_height", xvalue(1))
-            If map_width <> map_height Then MsgBox("square tiles only at present" & xvalue(1)) : Exit Sub
+            If map_width <> map_height Then MsgBox("square tiles only at present" & xvalue(1)) : FileClose(infile) : Exit Sub
             oorxt = map_width
             orxt = 256
             ihigh = Val(gutxml("height", xvalue(2)))
@@ -88,7 +88,7 @@ Partial Friend Class Form1
             iwide = ((iwide + map_width - 1) \ map_width) * map_width
             pts = Split(xvalue(4), "^")
             ' Exactly four "^"-separated calibration points are required, one per corner.
-            If UBound(pts) <> 3 Then MsgBox("Invalid calibration points " & xvalue(4)) : Exit Sub
+            If UBound(pts) <> 3 Then MsgBox("Invalid calibration points " & xvalue(4)) : FileClose(infile) : Exit Sub
 
             indatn = gutxml("datum", xvalue(1))
 
