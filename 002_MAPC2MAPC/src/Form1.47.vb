@@ -280,8 +280,8 @@ Partial Friend Class Form1
                             ' is the bottom, so each tile buffer starts with its bottom row.
                             tbyte = FreeImage.GetPixelIndex(ndib, i, j, cinbufa(f))
                             p = (x - 1) * 64 + i : q = (y - 1) * 64 + j
-                            ' Row 64 - j flips the sample so ra and rb are stored top row first.
-                            tbyte2 = FreeImage.GetPixelIndex(ndib, i, (64 - j), rdx)
+                            ' Row 63 - j flips the sample so ra and rb are stored top row first.
+                            tbyte2 = FreeImage.GetPixelIndex(ndib, i, (63 - j), rdx)
                             Try
                                 ' Edge blocks extend past the image, and their scaled indices can
                                 ' exceed the array bounds. Those samples are dropped.
@@ -305,10 +305,11 @@ Partial Friend Class Form1
                         ndib = FreeImage.ColorQuantizeEx(vdib, FREE_IMAGE_QUANTIZE.FIQ_NNQUANT, 255, 255, pal)
                         For j = 0 To 63
                             For i = 0 To 63
-                                If ii + i < iwide And jj - j < ihigh Then
+                                If ii + i < iwide Then
                                     tbyte = FreeImage.GetPixelIndex(ndib, i, j, cinbufa(f))
+                                    If jj + 63 - j >= ihigh Then cinbufa(f) = 0
                                     p = (ii + i) : q = (jj + j)
-                                    If p Mod nw = 0 OrElse p Mod mw = 0 Then tbyte2 = FreeImage.GetPixelIndex(ndib, i, (64 - j), rdx)
+                                    If p Mod nw = 0 OrElse p Mod mw = 0 Then tbyte2 = FreeImage.GetPixelIndex(ndib, i, (63 - j), rdx)
                                     If (p Mod nw = 0 AndAlso q Mod nz = 0 AndAlso q <= ihigh) Then ra((p * UBound(ra, 1) / iwide), (q * UBound(ra, 2) / ihigh)) = rdx
                                     If (p Mod mw = 0 AndAlso q Mod mz = 0 AndAlso q <= ihigh) Then rb((p * UBound(rb, 1) / iwide), (q * UBound(rb, 2) / ihigh)) = rdx
                                 Else
@@ -321,9 +322,10 @@ Partial Friend Class Form1
                         freeimage_unload(vdib)
                         freeimage_unload(ndib)
                     Else
+                        vdib = fidib
                         For j = 0 To 63
                             For i = 0 To 63
-                                If (ii + i < iwide And jj + 64 - j < ihigh) Then
+                                If (ii + i < iwide And jj + 64 - j <= ihigh) Then
 
                                     ' The paletted source is read directly. Row ihigh - (jj + 64 -
                                     ' j) puts the block's bottom row first, matching the quantized
@@ -331,7 +333,7 @@ Partial Friend Class Form1
                                     tbyte = FreeImage.GetPixelIndex(vdib, ii + i, ihigh - (jj + 64 - j), cinbufa(f))
                                     p = ii + i : q = jj + j
                                     If (jj + j) < ihigh Then
-                                        If p Mod nw = 0 OrElse p Mod mw = 0 Then tbyte2 = FreeImage.GetPixelIndex(vdib, ii + i, ihigh - (jj + j), rdx)
+                                        If p Mod nw = 0 OrElse p Mod mw = 0 Then tbyte2 = FreeImage.GetPixelIndex(vdib, ii + i, ihigh - 1 - (jj + j), rdx)
                                     End If
                                     If (p Mod nw = 0 AndAlso q Mod nz = 0 AndAlso q <= ihigh) Then ra((p * UBound(ra, 1) / iwide), (q * UBound(ra, 2) / ihigh)) = rdx
                                     If (p Mod mw = 0 AndAlso q Mod mz = 0 AndAlso q <= ihigh) Then rb((p * UBound(rb, 1) / iwide), (q * UBound(rb, 2) / ihigh)) = rdx
