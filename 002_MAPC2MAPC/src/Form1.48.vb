@@ -180,6 +180,7 @@ Partial Class Form1
         ' All tiles go into one transaction that is committed only after the last file.
         sqlstart(mpath, False)
         sqlbegin()
+        Try
         For Each gfolder In Directory.GetDirectories(gdir)
             For Each gfile In Directory.GetFiles(gfolder)
                 ns = ns + 1
@@ -196,10 +197,12 @@ Partial Class Form1
             Application.DoEvents()
             qmap(gfile)
         Next gfile
-        ProgressBar1.Visible = False
-        sqlcommit()
-        sqlend(False)
-        Cursor.Current = Cursors.Default
+            sqlcommit()
+        Finally
+            ProgressBar1.Visible = False
+            sqlend(False)
+            Cursor.Current = Cursors.Default
+        End Try
         disptt("Done Quadmaps to SQLITEDB")
     End Sub
     Private Sub ConvertQuadMapsToSQLITEDBToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ConvertQuadMapsToSQLITEDBToolStripMenuItem.Click
