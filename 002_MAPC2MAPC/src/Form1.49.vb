@@ -327,7 +327,10 @@ Partial Class Form1
         ProgressBar1.Visible = False
         mpath = putfile("Save GEMF file", "*.gemf", "GEMF files (*.gemf)|*.gemf")
 
-        If mpath = "" Then Exit Sub
+        If mpath = "" Then
+            If Directory.Exists(startdir) Then Directory.Delete(startdir, True)
+            Exit Sub
+        End If
 
         buildmxgemf(startdir, mpath)
         disptt("Done Quilted Chart")
@@ -370,7 +373,7 @@ Partial Class Form1
                     p = min(p, sqlx)
                     n = max(n, sqlx)
                 Next
-                Form38.ProgressBar1.Minimum = 0 : Form38.ProgressBar1.Maximum = n - p : Form38.ProgressBar1.Value = 0 : Form38.ProgressBar1.Visible = True
+                Form38.ProgressBar1.Minimum = 0 : Form38.ProgressBar1.Maximum = max(0, n - p) : Form38.ProgressBar1.Value = 0 : Form38.ProgressBar1.Visible = True
 
                 sqlx = Val(Mid$(listt, Len(currentFile) + 2))
 
