@@ -74,7 +74,10 @@ Partial Friend Class Form1
         inproj = ""
         ' no_gdal returning True aborts the load.
         If gft = 2 Then
-            If no_gdal() Then Return
+            If no_gdal() Then
+                gft = 1
+                Return
+            End If
             inext = "tfw"
             getecw(gfile)
         End If
