@@ -36,6 +36,7 @@ Partial Class Form1
             Kill(fstem & "\" & fname & ".rx6")
         End If
         FileOpen(fr, fstem & "\" & fname & ".rx6", OpenMode.Binary, OpenAccess.Write)
+        Try
         fo = FreeFile()
         FileOpen(fo, ("D:\mtest\jun18\rx6\FisherReef.rx6"), OpenMode.Binary, OpenAccess.Read)
         ' Copies 93 Int32 values, bytes 0 to 371, from the template opened on fo. This is why the
@@ -85,8 +86,10 @@ Partial Class Form1
         xvo = xvo + 809341 - 808801
         FilePut(fr, xvo, 137)
 
+        Finally
         FileClose(fo)
         FileClose(fr)
+        End Try
         ' The temporary tile store is removed once its PNGs are copied into the .rx6.
         If IO.Directory.Exists(zpath) Then Directory.Delete(zpath, True)
         mstring = "Done RX6"
