@@ -27,6 +27,7 @@ Partial Friend Class Form1
         Dim os5 As String
         Dim os4, ose As Double
         Dim lat1, lon1, l10, l1plon, dp, dpp, tp, tp2 As Double
+        Dim refit As Boolean = False
         disptt("Input datum is " + datums(p2p.datum).name)
 
         If grno > 0 And inext <> "p2g" And inext <> "tab" Then
@@ -148,12 +149,14 @@ Partial Friend Class Form1
                 If aleu And p2p.grid <> 0 And prefstretch Then xy2ll(pix(3), piy(3), lat(3), lon(3), p2p)
                 Dim el As Boolean = False
                 If inext <> "qct" Then el = Not fit(lat, lon, pix, piy, p2ll, "L", jpts)
-                ' When the lat/lon fit fails, the loop runs again with two points and stretching
-                ' off.
+                ' When the lat/lon fit fails, the loop runs once more with two points and
+                ' stretching off; if that fails too, the two-point solution is used.
                 If Not el Then Exit Do
+                If refit Then jpts = 2 : GoTo l0
                 lmsgbox("Unable to calculate fit : result may not be accurate")
                 jpts = 2
                 prefstretch = False
+                refit = True
             Else
                 GoTo l0
             End If
