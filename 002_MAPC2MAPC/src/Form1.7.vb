@@ -54,6 +54,7 @@ Partial Friend Class Form1
                 ' Option Compare Text makes this header test, and every other plain string
                 ' comparison in this file, ignore case.
                 If Strings.Left(cline, 11) <> "OziExplorer" Then
+                    FileClose(fno)
                     lmsgbox("Wrong file header - not OZI Explorer") : jpts = 0 : Exit Sub
                 End If
             End If
@@ -67,7 +68,7 @@ Partial Friend Class Form1
                 If InStr(cline, "\") = 0 Then cline = fstem & "\" & cline
                 ' These image formats cannot be used directly and must first be converted to TIFF.
                 If Strings.Right(LCase(ifnopath), 5) = "ozfx3" Or Strings.Right(LCase(ifnopath), 4) = "ozf2" Or Strings.Right(LCase(ifnopath), 3) = "ecw" Or Strings.Right(LCase(ifnopath), 3) = "sid" Then
-                    If no_gdal() Then Exit Sub
+                    If no_gdal() Then FileClose(fno) : Exit Sub
                     ' If the stored path is missing, the same file name is tried in the fstem
                     ' folder before asking the user.
                     If Not System.IO.File.Exists(cline) And System.IO.File.Exists(fstem & "\" & System.IO.Path.GetFileName(cline)) Then cline = fstem & "\" & System.IO.Path.GetFileName(cline)
@@ -77,6 +78,7 @@ Partial Friend Class Form1
                         cline = getfile("Open image file", cline, "Image files(*" & gext & ")|*" & gext, map_dir)
                         ' Cancelling the file dialog abandons loading the map.
                         If cline = "" Then
+                            FileClose(fno)
                             Exit Sub
                         End If
                     End If
@@ -89,8 +91,9 @@ Partial Friend Class Form1
                         mymsg = cmdshell("""" + prefgdal + """", args) : disptt(mymsg)
                         fext = "tif" : mymsg = gfile : disptt(mymsg)
                         If Not System.IO.File.Exists(gfile) Then
-                            ' End stops the whole application, not just this load.
-                            lmsgbox("No TIF file created from input by GDAL_TRANSLATE") : End
+                            ' A failed conversion abandons this load only.
+                            FileClose(fno)
+                            lmsgbox("No TIF file created from input by GDAL_TRANSLATE") : jpts = 0 : Exit Sub
                         End If
                     End If
                 End If
