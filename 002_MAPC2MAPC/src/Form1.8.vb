@@ -286,6 +286,7 @@ Partial Friend Class Form1
 
             Do        ' now get all the projparameters
                 gproj5 = gutprj("PARAMETER", prjdata)
+                If gproj5 = "" Then Exit Do
                 ldisptt(gproj5)
                 text_parse(gproj5, True, ",,", gfields)
                 ' Val gives 0 for text that is not a number. A value of 0 is only accepted when
@@ -303,8 +304,8 @@ Partial Friend Class Form1
                 ' 0.003352811). For example, Clarke 1866 with a = 6378206.4 gives da = -69.4.
                 datums(indati).da = 6378137 - Val(gfields(2))
                 ldisptt("da " & CStr(datums(indati).da))
-                ' An inverse flattening of 0 gives a division by zero here.
-                datums(indati).df = 0.003352811 - (1 / Val(gfields(3)))
+                ' An inverse flattening of 0 marks a sphere, whose flattening is 0.
+                If Val(gfields(3)) = 0 Then datums(indati).df = 0.003352811 Else datums(indati).df = 0.003352811 - (1 / Val(gfields(3)))
                 ldisptt("df " & CStr(datums(indati).df))
             End If
             ' The prime meridian offset is added to the central longitude.
