@@ -76,6 +76,7 @@ Public Class Form23
         Form1.dlgFileOpen.Multiselect = True
         gfile = getfile23()
         If gfile <> "" Then
+            Button3.Enabled = False
             gfiles = OpenFileDialog1.FileNames
             For i = 0 To UBound(gfiles)
                 ' This is a substring test against one joined string, so any extension that
@@ -88,6 +89,7 @@ Public Class Form23
             Next
 
             If CheckBox5.Checked Then
+                state = 1
                 dirs = Split(gfile, "\")
                 ListBox1.Items.Clear()
                 ListBox1.Visible = True
@@ -102,6 +104,7 @@ Public Class Form23
                 ' batchlist slot 0 is never used; matchfiles appends from index 1 using ib, which
                 ' Button1 resets to 0.
                 ReDim batchlist(0)
+                If state = 1 Then ListBox1.Items.Clear()
                 matchfiles(Path.GetDirectoryName(gfile))
                 button1_click2()
             End If
@@ -176,6 +179,7 @@ Public Class Form23
             For i = 1 To ListBox1.SelectedIndex
                 fname = fname & "\" & ListBox1.Items(i)
             Next
+            If Microsoft.VisualBasic.Right(fname, 1) = ":" Then fname = fname & "\"
             Cursor.Current = Cursors.WaitCursor
             ReDim batchlist(0)
             matchfiles(fname)
