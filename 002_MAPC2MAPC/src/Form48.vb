@@ -63,6 +63,7 @@ Public Class Form48
             TextBox3.Text = ""
             TextBox4.Text = ""
             TextBox5.Text = ""
+            TextBox6.Text = ""
             ' Adds one slot each time New is pressed, so the entry added on Update has room.
             ReDim Preserve localdatums(UBound(localdatums) + 1)
 
