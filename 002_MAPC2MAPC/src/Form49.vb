@@ -11,6 +11,7 @@ Public Class Form49
     Dim n1, e1, lat1, lat2, lon1, lon2, latoff As Double
     Dim q1 As String
     Dim newt As Boolean
+    Dim cstop As Boolean
     Dim v1, v2 As Double
     Dim np As Integer
     Dim minlat, maxlat, minlon, maxlon, avlat, avlon As Double
@@ -121,6 +122,7 @@ Public Class Form49
         End If
     End Sub
     Private Sub convert()
+        If cstop Then Exit Sub
         ' For unregistered users segcount counts segments; once it reaches 10 every later point is
         ' dropped.
         If segcount < 10 Then
@@ -174,8 +176,7 @@ Public Class Form49
 
             If lat2 < -90 Or lat2 > 90 Or lon2 < -180 Or lon2 > 180 Then
                 MsgBox("Invalid Coordinates" & vbCrLf & "Output terminated")
-                FileClose(filenod)
-                FileClose(filenoc)
+                cstop = True
                 Exit Sub
             End If
 
@@ -284,7 +285,9 @@ Public Class Form49
 
             filenod = FreeFile()
             FileOpen(filenod, dfile, OpenMode.Input)
+            Try
             segcount = 0
+            cstop = False
             newt = True
 
             If Path.GetExtension(LCase(dfile)) = ".txt" Then
@@ -346,6 +349,7 @@ Public Class Form49
                                             If dxcode = "20" Then v2 = Val(dxval) : Call convert()
                                             Call getcodes(filenod)
                                         Loop Until dxcode = "0"
+                                        Continue Do
                                     Case "LINE"
                                         Call getcodes(filenod)
                                         Do
@@ -358,6 +362,7 @@ Public Class Form49
                                             If dxcode = "21" Then v2 = Val(dxval) : Call convert()
                                             Call getcodes(filenod)
                                         Loop Until dxcode = "0"
+                                        Continue Do
                                 End Select
 
                             End If
@@ -369,10 +374,11 @@ Public Class Form49
             ElseIf Path.GetExtension(LCase(dfile)) = ".kml" Then
                 'KML/KMZ file
                 Dim ds As String = ""
-                If (s1 <> 0) Then MsgBox("KML/KMZ always uses Latitude/Longitude WGS 84")
+                If (s1 <> 0) Then MsgBox("KML/KMZ always uses Latitude/Longitude WGS 84") : ListBox1.SelectedIndex = 0
+                ListBox2.SelectedIndex = wgs84 - 1
                 ' s needs to be 0 (latitude/longitude/text)
-                'not set from listbox at present
-                'datum already read from listbox2 =wgs84
+                'set from listbox1 when it is not
+                'datum set in listbox2 to wgs84
                 portend = False
                 xfield(1) = "coordinates"
                 xfield(2) = "when"
@@ -419,7 +425,7 @@ Public Class Form49
                 avlat /= np : avlon /= np
 
                 ' The .cfg sits beside the chart under the same name stem.
-                cfile = Replace(cfile, ".cht", ".cfg")
+                cfile = Replace(cfile, ".cht", ".cfg", 1, -1, CompareMethod.Text)
                 filenoc = FreeFile()
                 FileOpen(filenoc, cfile, OpenMode.Output)
                 PrintLine(filenoc, avlat)
@@ -438,6 +444,10 @@ Public Class Form49
 
             ' The hemisphere choice is kept in hemis only after a save runs to the end.
             hemis = CheckBox1.Checked
+            Finally
+                FileClose(filenod)
+                FileClose(filenoc)
+            End Try
         End If
     End Sub
     ''' <summary>
@@ -457,9 +467,12 @@ Public Class Form49
         If Directory.Exists(dsp & "kmz") Then
             Directory.Delete(dsp & "kmz", True)
         End If
-        zipt.Initialize(dfile)
-        zipt.ExtractAll(dsp & "kmz", Ionic.Zip.ExtractExistingFileAction.Throw)
-        zipt.Dispose()
+        Try
+            zipt.Initialize(dfile)
+            zipt.ExtractAll(dsp & "kmz", Ionic.Zip.ExtractExistingFileAction.Throw)
+        Finally
+            zipt.Dispose()
+        End Try
         fstem = dsp & "kmz"
         kmz2kml = fstem & "\doc.kml"
     End Function
