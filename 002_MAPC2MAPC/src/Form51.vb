@@ -73,7 +73,7 @@ Public Class Form51
             Exit Sub
         End If
         ' Val gives 0 for blank or non-numeric text, so both are rejected here.
-        If Val(TextBox2.Text) = 0 Then
+        If CInt(Val(TextBox2.Text)) <= 0 Then
             MsgBox("Invalid font size")
             Exit Sub
         End If
@@ -166,6 +166,7 @@ Public Class Form51
         a = spxx * 2
 
         Dim myFont As New Font("Arial", Int(a / 2))
+        myFont.Dispose()
         If pfont = "an" Then
             myFont = New Font("Arial Narrow", Int(a / 2), FontStyle.Regular, GraphicsUnit.Point)
             style = "an^r^" & Int(a / 2)
@@ -181,6 +182,7 @@ Public Class Form51
         Dim myBrush2 As New SolidBrush(Color.Yellow)
 
         ' Any colour code not matched here, including "b", draws black.
+        myBrush.Dispose()
         If Strings.Left(pcolour, 2) = "bl" Then
             myBrush = New SolidBrush(Color.Blue)
             style = "bl^" & style
@@ -194,10 +196,12 @@ Public Class Form51
             myBrush = New SolidBrush(Color.Black)
             style = "b^" & style
         End If
+        myBrush2.Dispose()
         myBrush2 = New SolidBrush(Color.White)
 
         Dim pointF1 As New PointF(0.0, 0.0)
-        Dim g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(New System.Drawing.Bitmap(100, 100))
+        Dim bm1 As New System.Drawing.Bitmap(100, 100)
+        Dim g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(bm1)
         Dim rc As New Rectangle
         Dim stringF As New StringFormat()
 
@@ -210,6 +214,8 @@ Public Class Form51
 
         ' The measured size becomes the bitmap size, so the text fills the bitmap exactly.
         layoutRectangle1 = g.MeasureString(ss, myFont, layoutRectangle1, stringF, pcha, plin)
+        g.Dispose()
+        bm1.Dispose()
 
         Dim bm2 As New Bitmap(CInt(layoutRectangle1.Width), CInt(layoutRectangle1.Height))
         Dim g2 As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(bm2)
@@ -222,10 +228,15 @@ Public Class Form51
         pointF1.Y = 0
         stringF.Alignment = StringAlignment.Near
         g2.DrawString(ss, myFont, myBrush, pointF1, stringF)
+        g2.Dispose()
+        myFont.Dispose()
+        myBrush.Dispose()
+        myBrush2.Dispose()
 
         Dim TDIR As String = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
         ' The bitmap reaches FreeImage through a PNG file, which is overwritten on each call.
         bm2.Save(TDIR & "\timage.png")
+        bm2.Dispose()
 
         Dim dib2 As FreeImageAPI.FIBITMAP
         Dim dib3 As FreeImageAPI.FIBITMAP = FreeImageAPI.FreeImage.Load(FreeImageAPI.FREE_IMAGE_FORMAT.FIF_PNG, TDIR & "\timage.png", FreeImageAPI.FREE_IMAGE_LOAD_FLAGS.DEFAULT)
