@@ -163,7 +163,9 @@ Partial Friend Class Form7
         TextBox2.Text = pix(ni)
         ' GetHeight is passed along with the coordinates, which are relative to the excerpt.
         crosshairs(ndib, FreeImageAPI.FreeImage.GetHeight(ndib), pix(ni) - nx + nox, piy(ni) - ny + noy)
+        Dim oldimg As System.Drawing.Image = Picture1.Image
         Picture1.Image = FreeImageAPI.FreeImage.GetBitmap(ndib)
+        If oldimg IsNot Nothing Then oldimg.Dispose()
         FreeImageAPI.FreeImage.Unload(ndib)
     End Sub
 
@@ -203,6 +205,7 @@ Partial Friend Class Form7
             FreeImageAPI.FreeImage.Paste(ndib, zp, 214, 10, 256)
             crosshairs(ndib, 256, 128, 128)
             Picture2.BackgroundImageLayout = Windows.Forms.ImageLayout.None
+            If Picture2.BackgroundImage IsNot Nothing Then Picture2.BackgroundImage.Dispose()
             Picture2.BackgroundImage = FreeImageAPI.FreeImage.GetBitmap(ndib)
             FreeImageAPI.FreeImage.Unload(ndib)
             Label5.Visible = False
@@ -220,7 +223,12 @@ Partial Friend Class Form7
             End If
             ldisptt(thurl)
             Dim by() As Byte
-            by = X.DownloadData(thurl)
+            Try
+                by = X.DownloadData(thurl)
+            Catch
+                Label5.Visible = True
+                Exit Sub
+            End Try
             ' The download goes through a temporary PNG so FreeImage can load it from a file.
             System.IO.File.WriteAllBytes(System.IO.Path.GetTempPath & "\thumb" & logno & ".png", by)
             Dim pdib1 As FreeImageAPI.FIBITMAP
@@ -233,6 +241,7 @@ Partial Friend Class Form7
             crosshairs(ndib1, 256, 128, 128)
             FreeImageAPI.FreeImage.Unload(pdib1)
             Picture2.BackgroundImageLayout = Windows.Forms.ImageLayout.None
+            If Picture2.BackgroundImage IsNot Nothing Then Picture2.BackgroundImage.Dispose()
             Picture2.BackgroundImage = FreeImageAPI.FreeImage.GetBitmap(ndib1)
             FreeImageAPI.FreeImage.Unload(ndib1)
             Label5.Visible = False
@@ -258,7 +267,7 @@ L0:
             End If
             showthumb()
             Exit Sub
-        ElseIf wx >= 218 And wx <= 246 And wy >= 10 And wy <= 42 Then ' +
+        ElseIf wx >= 214 And wx <= 246 And wy >= 10 And wy <= 42 Then ' +
             If thz < 17 Then
                 thz = thz + 1
             End If
