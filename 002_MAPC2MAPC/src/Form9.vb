@@ -133,7 +133,7 @@ Friend Class Form9
                 If pixel_colour(fidib, lx, c - ly, cc) Then
                     ' FreeImage stores rows bottom-up, so the y coordinate is flipped here and on
                     ' the source side.
-                    FreeImage.SetPixelColor(dib, x, ihigh * jscale - y, cc)
+                    FreeImage.SetPixelColor(dib, x, ihigh * jscale - 1 - y, cc)
                 End If
 
             Next
@@ -223,7 +223,9 @@ Friend Class Form9
         If gth9 * gtw9 > gth * gtw Then
             Label3.Text = Label3.Text & Chr(13) & "  Tiles too big?? "
         End If
+        Dim oldimg As Image = Picture1.Image
         Picture1.Image = FreeImage.GetBitmap(dab)
+        If oldimg IsNot Nothing Then oldimg.Dispose()
         FreeImage.Unload(dab)
     End Sub
     Private Sub Form9_FormClosed(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
