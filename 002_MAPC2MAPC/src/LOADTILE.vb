@@ -62,7 +62,7 @@ Module loadtile
                 If Right(d, Len(mgsuffix)) = mgsuffix Then mgfdir = d : Exit For
             Next
             ' This template has no http prefix, so load_do treats it as a local file path.
-            mgturl = mgxpath & "\{x}\{y}.png"
+            mgturl = mgxpath & "\{z}\{x}\{y}.png"
 
             Return mgturl
         End If
@@ -109,6 +109,7 @@ Module loadtile
 
         ulurl = Replace(ulurl, "{b}", lsstr(ul) + "," + lsstr(ll) + "," + lsstr(lr) + "," + lsstr(ur))
         ulurl = Replace(ulurl, "{v}", lsstr(ll) + "," + lsstr(ul) + "," + lsstr(ur) + "," + lsstr(lr))
+        ulurl = Replace(ulurl, "{m}", lsstr(ul * 6378137.0 * kdeg2rad) + "," + lsstr(lat2sph(ll) * 6378137.0) + "," + lsstr(lr * 6378137.0 * kdeg2rad) + "," + lsstr(lat2sph(ur) * 6378137.0))
         If tdouble Then
             ulurl = Replace(ulurl, "256x256", "256x512")
             ulurl = Replace(ulurl, "{g}", lsstr(ll) + "," + lsstr((lr + ul) / 2))
@@ -350,7 +351,11 @@ Module loadtile
                 ' 8x8 block around the tile is unpacked before one retry.
                 mgin = InStrRev(mgfdir, "_")
                 mgfdir = Left(mgfdir, mgin) & sz
+                ' Each zoom is unpacked into its own folder mgxpath\sz, as mgturl names it.
+                Dim mgbase As String = mgxpath
+                mgxpath = mgbase & "\" & sz
                 mgmexplode(mgfdir, sx \ 8, sy \ 8, False)
+                mgxpath = mgbase
                 mtile = load_do(sz, sx, sy, mgturl, "")
             End If
         Else
