@@ -35,6 +35,7 @@ Module Module2
     End Function
 
     Private stdout As String
+    Private ReadOnly stdoutLock As New Object()
 
     Public Function cmdshell(cmd1 As String, cmd2 As String) As String
         Dim proc As New Process()
@@ -55,6 +56,7 @@ Module Module2
         proc.BeginErrorReadLine()
         proc.WaitForExit()
         Application.DoEvents()
+        proc.Dispose()
         Return stdout
     End Function
 
@@ -62,13 +64,17 @@ Module Module2
         If (Not String.IsNullOrEmpty(outLine.Data)) Then
             ' Both streams append to the same string, so their lines can interleave. Blank lines
             ' are dropped, and each kept line ends with ^ and CRLF.
-            stdout += (outLine.Data + ("^" + vbCrLf))
+            SyncLock stdoutLock
+                stdout += (outLine.Data + ("^" + vbCrLf))
+            End SyncLock
         End If
     End Sub
 
     Private Sub errOutputHandler(sendingProcess As Object, outLine As DataReceivedEventArgs)
         If (Not String.IsNullOrEmpty(outLine.Data)) Then
-            stdout += (outLine.Data + ("^" + vbCrLf))
+            SyncLock stdoutLock
+                stdout += (outLine.Data + ("^" + vbCrLf))
+            End SyncLock
         End If
     End Sub
 
