@@ -53,6 +53,7 @@ Module Module5
                 ' count drops the file, and its slot is reused by the next one.
                 If UBound(ss) <> 7 Then
                     Form1.disptt(ovfile + "skipped")
+                    FreeImage.Unload(ovdibs(nov))
                     nov -= 1
                 Else
                     ovlat(nov) = Val(ss(0))
