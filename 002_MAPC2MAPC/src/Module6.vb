@@ -53,6 +53,7 @@ Module Module6
 
         wide = 0
         high = 0
+        loadini()
 
         'open the jnx file for reading---------------------------------
 
@@ -60,7 +61,7 @@ Module Module6
         FileOpen(fileno2, gfile, OpenMode.Binary)
 
         FileNo3 = FreeFile() 'for the log file
-        logfile = Replace(gfile, ".jnx", ".log")
+        logfile = Replace(gfile, ".jnx", ".log", 1, -1, CompareMethod.Text)
         FileOpen(FileNo3, logfile, OpenMode.Output)
 
         bimu = "II"
