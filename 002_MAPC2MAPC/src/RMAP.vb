@@ -20,6 +20,7 @@ Module RMAP
             If MsgBox("OK to overwrite " & rfile, MsgBoxStyle.OkCancel) = MsgBoxResult.Cancel Then Exit Sub
             Kill(rfile)
         End If
+        If File.Exists(rfile) Then Kill(rfile)
 
         ma = p2p
 
