@@ -146,10 +146,15 @@ Module bi_linear
         cc = BLAT * lon2 - BLON * lat2 _
              - LAT0 * lon2 + LAT2 * lon0
 
-        ' Both roots are tried. If aa = 0 or the discriminant is negative, NaN or infinity results
-        ' and every check below fails.
-        dd = (-bb - Math.Sqrt(bb * bb - 4 * aa * cc)) / (2 * aa)
-        ee = (-bb + Math.Sqrt(bb * bb - 4 * aa * cc)) / (2 * aa)
+        ' Both roots are tried. If aa = 0 the equation is linear and its single root is used for
+        ' both. If the discriminant is negative, NaN results and every check below fails.
+        If aa = 0 Then
+            dd = -cc / bb
+            ee = dd
+        Else
+            dd = (-bb - Math.Sqrt(bb * bb - 4 * aa * cc)) / (2 * aa)
+            ee = (-bb + Math.Sqrt(bb * bb - 4 * aa * cc)) / (2 * aa)
+        End If
 
         B1 = (BLAT - LAT0 - LAT1 * dd) / (LAT2 + LAT3 * dd)
         B2 = (BLAT - LAT0 - LAT1 * ee) / (LAT2 + LAT3 * ee)
