@@ -19,13 +19,15 @@ Module donavi
         If ofd.ShowDialog() = DialogResult.OK Then
             spath = System.IO.Path.GetDirectoryName(ofd.FileName)
             ffname = System.IO.Path.GetFileNameWithoutExtension(ofd.FileName)
+            lastz = -1
             Dim sqlconnection As New System.Data.SQLite.SQLiteConnection
             Dim sqlcommand As System.Data.SQLite.SQLiteCommand
             Dim sqlreader As System.Data.SQLite.SQLiteDataReader
             sqlconnection.ConnectionString = "Data Source=" & ofd.FileName & ";"
             sqlconnection.Open()
+            Try
             sqlcommand = sqlconnection.CreateCommand
-            sqlcommand.CommandText = "SELECT * FROM tiles  "
+            sqlcommand.CommandText = "SELECT * FROM tiles ORDER BY 2"
             sqlreader = sqlcommand.ExecuteReader()
 
             Dim image() As Byte, csvx As String, csvy As String, z As String
@@ -38,14 +40,15 @@ Module donavi
                 Dim y As Long = (tilecode - csvx) \ 1048576
                 csvy = y Mod 1048576
                 z = (y - csvy) \ 1048576
-                ' A change of z turns the tiles gathered so far into maps, so rows of one zoom are
-                ' expected to arrive together.
+                ' A change of z turns the tiles gathered so far into maps. ORDER BY 2 sorts on the
+                ' tile code, whose highest field is z, so rows of one zoom arrive together.
                 If z <> lastz Then
                     If lastz <> -1 Then endz()
                     lastz = CInt(z)
                     nts = 0
                 End If
                 nts += 1
+                If nts > UBound(tstore) Then ReDim Preserve tstore(nts * 2)
                 ' x goes in the high field here, the reverse of tilecode's order. endz decodes it
                 ' this way.
                 tstore(nts) = CDbl(csvx) * 1048576 + CDbl(csvy)
@@ -62,11 +65,14 @@ Module donavi
                 Form1.Label2.Text = xpath & "\" & csvy & ".png"
                 Form1.Refresh()
             End While
-            ' The last zoom level has no following change of z to trigger it.
-            endz()
+            ' The last zoom level has no following change of z to trigger it. An empty table has none.
+            If lastz <> -1 Then endz()
             Form1.Refresh()
-            sqlcommand.Dispose()
-            sqlconnection.Close()
+            Finally
+                If sqlreader IsNot Nothing Then sqlreader.Close()
+                If sqlcommand IsNot Nothing Then sqlcommand.Dispose()
+                sqlconnection.Close()
+            End Try
             Form1.Label2.Text = ""
             Form1.disptt("Done charts to maps")
         End If
