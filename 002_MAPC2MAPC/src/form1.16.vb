@@ -65,7 +65,6 @@ Partial Friend Class Form1
         pal(0).rgbRed = preftransrgb.rgbRed
         pal(0).rgbGreen = preftransrgb.rgbGreen
         pal(0).rgbBlue = preftransrgb.rgbBlue
-        pal(0).rgbBlue = 0
         pal(0).rgbReserved = 0
         If LCase(KAPzbase) = "n" Or LCase(KAPzbase) = "w" Then
             jpc = 1
@@ -444,7 +443,7 @@ Partial Friend Class Form1
                 xi = xi + ([char] Mod 128)
             Loop
             If yi = -1 Then yi = xi
-            j = (ihigh - (xi - yi))
+            j = (ihigh - 1 - (xi - yi))
 
             Do While k < iwide
 
