@@ -235,7 +235,7 @@ jtdv:   If dlgfileopent.ShowDialog() = DialogResult.Cancel Then Return ""
         Button3.Visible = False
         ' List rows are 0-based and track arrays are 1-based.
         If CheckedListBox1.SelectedIndex <> -1 Then tsdel(CheckedListBox1.SelectedIndex + 1)
-        Call load_list()
+        Call load_list() : Button9.Visible = False
     End Sub
 
     Private Function save_track(ByVal t As Int32, ByVal pfile As String) As String
@@ -253,7 +253,7 @@ jtdv:   If dlgfileopent.ShowDialog() = DialogResult.Cancel Then Return ""
         If hiddt = 1 Then PrintLine(i, "<rte>") Else PrintLine(i, "<trk><name><![CDATA[" & System.IO.Path.GetFileNameWithoutExtension(pfile) & "]]></name><trkseg>")
         If hiddt = 1 Then PrintLine(i, "<name><![CDATA[" & System.IO.Path.GetFileNameWithoutExtension(pfile) & "]]></name>")
         p = tlpoint(t) : lc = 0
-        Do
+        Do While p <> 0
             ' A point flagged as a new segment, other than the first, closes the current rte or
             ' trk and opens a new, unnamed one.
             lc = lc + 1 : If lc > 1 AndAlso tsnewt(p) Then
@@ -267,7 +267,7 @@ jtdv:   If dlgfileopent.ShowDialog() = DialogResult.Cancel Then Return ""
             PrintLine(i, "<name><![CDATA[" & lc & "]]></name>")
             If hiddt = 1 Then PrintLine(i, "</rtept>") Else PrintLine(i, "</trkpt>")
             p = tspoint(p)
-        Loop While p <> 0
+        Loop
         If hiddt = 1 Then PrintLine(i, "</rte>") Else PrintLine(i, "</trkseg></trk>")
         PrintLine(i, "</gpx>")
         FileClose(i)
@@ -297,7 +297,7 @@ jtdv:   If dlgfilesavet.ShowDialog() = DialogResult.Cancel Then GoTo L1
         ' any name.
         If LCase(Strings.Right(dlgfilesavet.FileName, Len(pf_valid))) = LCase(pf_valid) Then pf_ok = True
         If pf_ok = False And Len(pf_valid) > 0 Then MsgBox("Invalid file type") : GoTo jtdv
-        dlgfilesavet.InitialDirectory = System.IO.Path.GetDirectoryName(dlgfilesavet.FileName)
+        initdir = System.IO.Path.GetDirectoryName(dlgfilesavet.FileName) : dlgfilesavet.InitialDirectory = initdir
         Return puttfile
 L1:     puttfile = ""
 
@@ -350,7 +350,7 @@ L1:     puttfile = ""
             ' Starting an edit closes this window. Stopping an edit keeps it open and refreshes
             ' the list.
             If tledit(tli) Then Me.Close()
-            Call load_list()
+            Call load_list() : Button9.Visible = False
         End If
 
     End Sub
