@@ -560,7 +560,7 @@ Module imgtosql
                                         pptype = pptype * 256 + ptype2
                                         ipoistart = ipoistart + 9
                                     Else
-                                        pptype = (ptype And 127)
+                                        pptype = (ptype And 127) * 256
                                         ipoistart = ipoistart + 8
                                     End If
                                     plab = labeltext(plbl)
@@ -1371,6 +1371,10 @@ Module imgtosql
             Next
             FreeImageAPI.FreeImage.Unload(dib)
         Next
+        ff.Dispose()
+        b.Dispose()
+        g.Dispose()
+        sf.Dispose()
     End Sub
 
     Public Sub textline(ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double, ByVal cc As String, ByVal tcolour As FreeImageAPI.RGBQUAD)
@@ -1542,7 +1546,6 @@ Module imgtosql
             ty11 = txy1(tbi)
             tx1 = txx2(tbi)
             ty1 = txy2(tbi)
-            tcolour = txc(tbi)
             tstring = tcase(txs(tbi))
             msizef.Width = 1000
             msizef.Height = 100
@@ -1591,6 +1594,7 @@ Module imgtosql
             FreeImageAPI.FreeImage.Unload(ftext)
             ty2 = maxy
             If tx_started Then tx_thread.Join() : tx_started = False
+            tcolour = txc(tbi)
             txdibrot = txrot
             txtexthigh = ty2
             txptx = ptx
@@ -1600,6 +1604,10 @@ Module imgtosql
             tx_thread.Start()
         Next
         If tx_started Then tx_thread.Join() : tx_started = False
+        ff.Dispose()
+        b.Dispose()
+        g.Dispose()
+        sf.Dispose()
     End Sub
 
     Private Sub textthread()
@@ -1798,6 +1806,10 @@ Module imgtosql
             End If
 
         Next
+        ff.Dispose()
+        b.Dispose()
+        g.Dispose()
+        sf.Dispose()
     End Sub
     Public Function labeltext(ByVal lptr As Integer) As String
         Dim cstr3, fval As Integer
@@ -1876,7 +1888,7 @@ Module imgtosql
         End If
         zmin = mlds(1).bitscoord - 8 - zoff
         zmax = mlds(UBound(mlds)).bitscoord - 8 - zoff
-        zlevels(1) = 1
+        zlevels(zmin) = 1
         For z = zmin + 1 To zmax
             zlevels(z) = zlevels(z - 1)
             For zji As Integer = 1 To UBound(mlds)
