@@ -54,6 +54,7 @@ Module jpg2gps
         lon = 0.0#
         fileno2 = FreeFile()
         FileOpen(fileno2, gfile, OpenMode.Binary, OpenAccess.Read, OpenShare.Shared)
+        Try
 
         ' Pass 1 walks the IFD0 chain and then the Exif IFD to get the dates. Pass 2 rescans and
         ' follows the GPS IFD. Each pass can follow only one sub-IFD, because both branches jump
@@ -194,6 +195,10 @@ topfile2:
 
 xit2:
         Next
+        Catch
+            FileClose(fileno2)
+            Throw
+        End Try
 
         FileClose(fileno2)
 
@@ -237,7 +242,7 @@ topscan:
 
                 ElseIf ch = Chr(255) & Chr(221) Then
 
-                    z = z + 2
+                    z = z + 4
 
                 ElseIf ch >= Chr(255) & Chr(208) And ch <= Chr(255) & Chr(215) Then
 
