@@ -41,7 +41,7 @@ Module module4
             Form1.ProgressBar1.Value = j
             ' FreeImage stores rows bottom-up, so image row j from the top is scan line ihigh-1-j.
             addr = FreeImage.GetScanLine(Module1.fidib, Module1.ihigh - 1 - j)
-            FreeImage.CopyMemory(rgbs, addr, Module1.iwide * 3 - 3)
+            FreeImage.CopyMemory(rgbs, addr, Module1.iwide * 3)
             For i = 0 To Module1.iwide - 1
                 xy2ll(i, j, lat, lon, p2p)
                 ll2os(lat, lon, datn, y, x)
@@ -69,7 +69,7 @@ Module module4
                 rgbs(i).rgbtGreen = CByte(CInt(rgbs(i).rgbtGreen) * crgb(v3).rgbtGreen / 255)
                 rgbs(i).rgbtBlue = CByte(CInt(rgbs(i).rgbtBlue) * crgb(v3).rgbtBlue / 255)
             Next
-            FreeImage.CopyMemory(addr, rgbs, Module1.iwide * 3 - 3)
+            FreeImage.CopyMemory(addr, rgbs, Module1.iwide * 3)
         Next
         mapchanged = True
         If Not vcdib.IsNull Then Call freeimage_unload(vcdib)
