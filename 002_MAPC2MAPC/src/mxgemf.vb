@@ -161,6 +161,7 @@ Loop11:
         mpath = System.IO.Path.GetDirectoryName(mpath) & "\" & smx & ".gemf"
         gfs = New System.IO.FileStream(mpath, IO.FileMode.Create, System.IO.FileAccess.Write)
         fbin = New System.IO.BinaryWriter(gfs)
+        Try
         ' dd counts write positions from 1, so every Seek uses dd - 1.
         bb = 4
         dd = 1
@@ -252,7 +253,9 @@ Loop11:
                 Next
             Next
         Next
-        fbin.Close()
+        Finally
+            fbin.Close()
+        End Try
         ReDim ch(1, 1)
         ReDim mrects(1)
         Form1.ProgressBar1.Visible = False
