@@ -102,7 +102,7 @@ Module ozitrans
     Friend Function oziname(ByVal i As String) As String
         ' CDbl throws on a non-numeric string, CInt rounds a fractional code, and codes outside
         ' the tested range give "".
-        If CDbl(i) > 0 And CDbl(i) < UBound(myproj) Then
+        If CDbl(i) > 0 And CDbl(i) <= UBound(myproj) Then
             oziname = myproj(CInt(i))
         Else
             oziname = ""
