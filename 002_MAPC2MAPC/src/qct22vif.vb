@@ -72,7 +72,12 @@ Module qct22vif
 
         FileOpen(filenov, vfile, OpenMode.Binary, OpenAccess.ReadWrite)
 
-        b = vmImage_fromqct(filenov, ifile)
+        Try
+            b = vmImage_fromqct(filenov, ifile)
+        Catch
+            FileClose(filenov)
+            Throw
+        End Try
 
         FileClose(filenov)
         ' Shrinks the module-level arrays so the large buffers are not kept after the conversion.
@@ -166,6 +171,7 @@ Module qct22vif
 
         gfile_no = FreeFile()
         FileOpen(gfile_no, gfile, OpenMode.Binary, OpenAccess.Read)
+        Try
 
         garray = &H4580 'address of first offset
         flen = FileLen(gfile)
@@ -187,7 +193,7 @@ Module qct22vif
         ' Holds exactly one row of chart tiles: 64 pixel rows across the full width.
         ReDim raster(64 * iwide - 1)
 
-        For pcs = 1 To (ihigh + 1023) / 1024
+        For pcs = 1 To (ihigh + 1023) \ 1024
 
             Form1.ProgressBar1.Value = min((pcs - 1) * 1024, ihigh)
             Application.DoEvents()
@@ -416,6 +422,16 @@ Module qct22vif
         Form1.ProgressBar1.Visible = False
 
         Return True
+        Catch
+            For c = 0 To ntilex
+                If vmtilefileopen(c) Then
+                    FileClose(vmtilefile(c))
+                    vmtilefileopen(c) = False
+                End If
+            Next c
+            FileClose(gfile_no)
+            Throw
+        End Try
 
     End Function
 
