@@ -49,10 +49,10 @@ Module rmapcalmodule
                 lon(np) = Val(para(5))
                 lat(np) = Val(para(6))
                 If inproj = "mercator" Then
-                    ' Values above 100 cannot be degrees of latitude, so they are taken as
+                    ' Values whose magnitude is above 100 cannot be degrees of latitude, so they are taken as
                     ' spherical Mercator metres on a radius of 6378137. For example, 0 m gives 0
                     ' degrees.
-                    If (lat(np) > 100) Then
+                    If (Math.Abs(lat(np)) > 100) Then
                         plat(np) = lat(np) / 6378137
                         plon(np) = lon(np) / 6378137
                         'start check on co-ordinate sense
@@ -75,7 +75,7 @@ Module rmapcalmodule
                     p2p.grid = -2
                     p2p.zone = CStr(no)
                     utmx2ll(no, plat(np), plon(np), datums(indati).da, datums(indati).df, lat(np), lon(np))
-                ElseIf inproj = "lambert 94" Then
+                ElseIf inproj = "lambert 93" Then
                     plat(np) = lat(np)
                     plon(np) = lon(np)
                     g2ll(grids(p2p.grid), "X", plat(np), plon(np), lat(np), lon(np))
@@ -101,6 +101,7 @@ Module rmapcalmodule
                                 datummatch.add(inproj, grids(grno).grname)
                             Else
                                 grno = no
+                                p2p.grid = no
                             End If
                             Form1.finddatum(grids(grno).grdatum.name, p2p.datum)
                             g2ll(grids(p2p.grid), "X", plat(np), plon(np), lat(np), lon(np))
