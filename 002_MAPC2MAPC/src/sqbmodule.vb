@@ -38,10 +38,11 @@ Module sqbmodule
         If File.Exists(sqlpath) Then
             sqlconnect.Open()
 
+            Dim sqlreader As SQLiteDataReader = Nothing
             Try
                 sqlcommand.CommandText = "SELECT * FROM metadata;  "
 
-                Dim sqlreader As SQLiteDataReader = sqlcommand.ExecuteReader()
+                sqlreader = sqlcommand.ExecuteReader()
                 While sqlreader.Read()
                     If sqlreader.Item(0) = "minzoom" Then
                         ' Val returns 0 for a non-numeric value.
@@ -62,6 +63,7 @@ Module sqbmodule
                 End While
                 sqlreader.Close()
             Catch
+                If sqlreader IsNot Nothing Then sqlreader.Close()
                 ' Cancel ends the program. OK continues with the inverted default limits.
                 If MsgBox(sqlpath & " invalid, metadata table missing",
                       MsgBoxStyle.OkCancel) = vbCancel Then End
@@ -375,8 +377,8 @@ Module sqbmodule
             sqlx = sqlreader.Item(1)
             sqly = Val(sqlreader.Item(2))
             sqly = CInt(2 ^ sqlz - 1 - sqly)
-            sqlreader.Close()
         End If
+        sqlreader.Close()
     End Sub
 
     Sub sqbputtile()
@@ -396,6 +398,7 @@ Module sqbmodule
         Dim qstring As String = "tile_column=" & CStr(sqlx) & " AND tile_row = " & CStr(sqly) & " AND zoom_level = " &
             CStr(sqlz)
 
+        sqlcommand.Dispose()
         sqlcommand = sqlconnect.CreateCommand
 
         If CStr(wtmode) = "W" Then
@@ -419,6 +422,7 @@ Module sqbmodule
     Sub sqbputdib(ByVal dib As FIBITMAP, ByVal wtype As Char)
         Dim qstring As String = "tile_column=" & CStr(sqlx) & " AND tile_row = " & CStr(sqly) & " AND zoom_level = " &
             CStr(sqlz)
+        sqlcommand.Dispose()
         sqlcommand = sqlconnect.CreateCommand
         If CStr(wtype) = "W" Then
             sqlcommand.CommandText = "INSERT INTO tiles (zoom_level,tile_column,tile_row,tile_data) VALUES(" &
