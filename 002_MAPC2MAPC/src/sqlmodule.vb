@@ -31,22 +31,23 @@ Module sqlmodule
         sqlcommand = sqlconnect.CreateCommand
         If File.Exists(sqlpath) = True Then
             sqlconnect.Open()
+            sqlminzoom = 100
+            sqlmaxzoom = 0
+            Dim rd As SQLiteDataReader = Nothing
             Try
                 sqlcommand.CommandText = "SELECT * FROM info;  "
-                Dim rd As SQLiteDataReader = sqlcommand.ExecuteReader()
+                rd = sqlcommand.ExecuteReader()
                 While rd.Read()
                     sqlminzoom = rd.Item(0)
                     sqlmaxzoom = rd.Item(1)
                 End While
                 rd.Close()
-                ' The info table exists only while the file is closed: it is dropped here and
-                ' rebuilt by sqlend, so a writable session must end with sqlend(False) or the file
-                ' is left without info.
-                sqlcommand.CommandText = "DROP TABLE info;"
-                If read_only = False Then sqlcommand.ExecuteNonQuery() 'for mobac support
+                ' The zoom range is now held in memory; sqlend(False) replaces info from it, and
+                ' a read-only close leaves info as it was.
             Catch
-                ' Choosing OK carries on with the zoom values left from before; Cancel ends the
-                ' program.
+                If rd IsNot Nothing Then rd.Close()
+                ' Choosing OK carries on with an empty zoom range, as for a new file; Cancel ends
+                ' the program.
                 If MsgBox(sqlpath & " invalid, INFO table missing", MsgBoxStyle.OkCancel) = MsgBoxResult.Cancel Then End
             End Try
         Else
@@ -65,6 +66,7 @@ Module sqlmodule
             ' to info.
             sqlminzoom = 100
             sqlmaxzoom = 0
+            newdb = True
         End If
 
         sqlopen = sqlpath
@@ -173,6 +175,8 @@ Module sqlmodule
     Public Sub sqlend(ByVal read_only As Boolean)
         Dim newid As Exception
         If read_only = False Then
+            sqlcommand.CommandText = "DROP TABLE IF EXISTS info;" 'for mobac support
+            sqlcommand.ExecuteNonQuery()
             sqlcommand.CommandText = "CREATE TABLE info(minzoom,maxzoom);"
             sqlcommand.ExecuteNonQuery()
             sqlcommand.CommandText = "INSERT INTO  info  VALUES(" & sqlminzoom & "," & sqlmaxzoom & ");"
@@ -322,6 +326,7 @@ Module sqlmodule
         ' A fresh command starts with no parameters; adding @image to the shared command on every
         ' call would stack parameters. The new command also replaces the one the other routines
         ' use.
+        sqlcommand.Dispose()
         sqlcommand = sqlconnect.CreateCommand
         If wtmode = "W" Then
             sqlcommand.CommandText = "INSERT INTO tiles (x,y,z,s,image) VALUES(" & sqlx & "," & sqly & "," & 17 - sqlz & ",0,@image)"
@@ -346,6 +351,7 @@ Module sqlmodule
     Public Sub sqlputdib(ByVal dib As FIBITMAP, ByVal wtype As Char)
         Dim wh As String
         wh = "x = " & sqlx & " AND y = " & sqly & " AND z = " & 17 - sqlz & " AND s = 0"
+        sqlcommand.Dispose()
         sqlcommand = sqlconnect.CreateCommand
         If wtype = "W" Then
             sqlcommand.CommandText = "INSERT INTO tiles (x,y,z,s,image) VALUES(" & sqlx & "," & sqly & "," & 17 - sqlz & ",0,@image)"
