@@ -41,7 +41,7 @@ Module sqnmodule
                 End While
                 reader1.Close()
                 sqlcommand.CommandText = "SELECT * FROM MapInfo;  "
-                Dim reader2 As SQLiteDataReader = sqlcommand.ExecuteReader()
+                Using reader2 As SQLiteDataReader = sqlcommand.ExecuteReader()
                 While reader2.Read
                     ' The Zoom column is used directly as the array index; a zoom outside 0 to 30
                     ' throws and ends up in the Catch below.
@@ -51,11 +51,9 @@ Module sqnmodule
                     miny(sqlz) = CInt(reader2.Item(4))
                     maxy(sqlz) = CInt(reader2.Item(5))
                 End While
-                reader2.Close()
-                ' The stored bounds now live only in memory until sqnend recreates MapInfo from
-                ' them; a read-only open leaves the table in place.
-                sqlcommand.CommandText = "DROP TABLE MapInfo;"
-                If Not read_only Then sqlcommand.ExecuteNonQuery()
+                End Using
+                ' The stored bounds are now held in memory; sqnend replaces MapInfo from them
+                ' unless the close is read-only.
             Catch
                 ' Cancel ends the program; OK carries on with whatever was loaded before the
                 ' error.
@@ -78,7 +76,9 @@ Module sqnmodule
     Public Sub sqnend(ByVal read_only As Boolean)
         'close sqlite database multitile .sqn File
         If read_only = False Then
-            ' This only succeeds if sqnstart dropped MapInfo or the file was new.
+            ' Any MapInfo left from an earlier session is replaced by the bounds held in memory.
+            sqlcommand.CommandText = "DROP TABLE IF EXISTS MapInfo;"
+            sqlcommand.ExecuteNonQuery()
             sqlcommand.CommandText = "CREATE TABLE MapInfo (MapType TEXT, Zoom INTEGER NOT NULL, MinX INTEGER, MaxX INTEGER, MinY INTEGER, MaxY INTEGER);"
             sqlcommand.ExecuteNonQuery()   'write memory
             For i As Integer = 1 To 30
@@ -186,6 +186,7 @@ Module sqnmodule
         'write dib to sqlite
         Dim str As String = "x = " & sqlx & " AND y = " & sqly & " AND z = " & (17 - sqlz) & " AND s = 0"
         ' A fresh command per write keeps @Tile parameters from earlier writes from piling up.
+        sqlcommand.Dispose()
         sqlcommand = sqlconnect.CreateCommand()
         If wtype = "W" Then     'overwrite SqnMulti
             ' Bounds are widened only when a new tile is inserted.
