@@ -151,6 +151,7 @@ Module sqomodule
                 End If
             Next
         End If
+        reader3.Close()
     End Sub
 
     Public Sub sqoputtile()
@@ -164,6 +165,7 @@ Module sqomodule
         'write sqlite current tile
         Dim str As String = "key=" & sqlz * (2 ^ (sqlz + sqlz)) + sqlx * 2 ^ sqlz + sqly
         ' A fresh command per write keeps parameters from earlier writes from piling up.
+        sqlcommand.Dispose()
         sqlcommand = sqlconnect.CreateCommand()
         If wtmode = "W" Then
             ' Uses the same key formula as str.
@@ -189,6 +191,7 @@ Module sqomodule
         'write dib to sqlite
         Dim str As String = "key=" & sqlz * (2 ^ (sqlz + sqlz)) + sqlx * 2 ^ sqlz + sqly
         ' A fresh command per write keeps parameters from earlier writes from piling up.
+        sqlcommand.Dispose()
         sqlcommand = sqlconnect.CreateCommand()
         If wtype = "W" Then
             sqlcommand.CommandText = "INSERT INTO tiles (key,provider,tile) VALUES(" & (sqlz * (2 ^ (sqlz + sqlz)) + sqlx * (2 ^ sqlz) + sqly) & ",@provider,@Tile)"
@@ -197,7 +200,7 @@ Module sqomodule
             sqlcommand.ExecuteNonQuery()
         Else
             sqlcommand.CommandText = "UPDATE tiles SET tile  = @Tile  WHERE " & str
-            sqlcommand.Parameters.Add(ImageToBlob("@Tile", sqltemptile))
+            sqlcommand.Parameters.Add(DibToBlob("@Tile", dib))
             sqlcommand.ExecuteNonQuery()
         End If
     End Sub
