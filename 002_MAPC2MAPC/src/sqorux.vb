@@ -22,13 +22,15 @@ Module sqorux
         sqlcommand = sqlconnect.CreateCommand()
 
         ' On an existing file the zoom range is read from info, then info is dropped so sqxend can
-        ' write it again with the updated range. If info is missing, the Catch leaves the zoom
-        ' values unchanged.
+        ' write it again with the updated range. If info is missing, the zoom range starts empty
+        ' as for a new file.
         If IO.File.Exists(sqlpath) Then
             sqlconnect.Open()
+            sqlminzoom = 100
+            sqlmaxzoom = 0
+            Dim reader As SQLite.SQLiteDataReader = Nothing
             Try
                 sqlcommand.CommandText = "SELECT * FROM info  "
-                Dim reader As SQLite.SQLiteDataReader
                 reader = sqlcommand.ExecuteReader
                 While reader.Read()
                     sqlminzoom = reader.Item(0)
@@ -44,7 +46,7 @@ Module sqorux
                 End If
 
             Catch
-
+                If reader IsNot Nothing Then reader.Close()
             End Try
 
         Else
@@ -103,7 +105,12 @@ Module sqorux
 
         osql = "x = " & sqlx & " AND y = " & sqly & " AND z = " & sqlz
         sqlcommand.CommandText = "SELECT z FROM tiles WHERE " & osql  ' x,y,z,image
-        Return sqlcommand.ExecuteReader.HasRows
+        Dim reader As SQLite.SQLiteDataReader
+        Dim found As Boolean
+        reader = sqlcommand.ExecuteReader
+        found = reader.HasRows
+        reader.Close()
+        Return found
     End Function
 
     Function sqxgetdib() As FreeImageAPI.FIBITMAP
@@ -238,6 +245,7 @@ Module sqorux
         oex = sqxtileexists()
 
         ' A fresh command is used so its parameter list starts empty.
+        sqlcommand.Dispose()
         sqlcommand = sqlconnect.CreateCommand()
         ' The choice between insert and update follows the existence check, because (x,y,z) is the
         ' primary key and a second insert with that key would fail.
@@ -263,6 +271,7 @@ Module sqorux
         oex = sqxtileexists()
 
 
+        sqlcommand.Dispose()
         sqlcommand = sqlconnect.CreateCommand()
         If Not oex Then
             sqlcommand.CommandText = _
