@@ -28,6 +28,7 @@ Module sqtmodule
         sqtname = Replace(sqtname, "+", "")
         sqtname = Replace(sqtname, "*", "")
         sqtname = Replace(sqtname, "!", "")
+        sqtname = System.Text.RegularExpressions.Regex.Replace(sqtname, "\W", "")
         ' Unquoted table names cannot start with a digit.
         If Left(sqtname, 1) >= "0" And Left(sqtname, 1) <= "9" Then sqtname = "MAP_" & sqtname
 
@@ -45,7 +46,7 @@ Module sqtmodule
         sqlcommand = sqlconnect.CreateCommand
 
         sqlconnect.Open()
-        Dim dr As SQLite.SQLiteDataReader
+        Dim dr As SQLite.SQLiteDataReader = Nothing
 
         sqtid = 0
         sqtmid = 0
@@ -71,8 +72,13 @@ Module sqtmodule
 
                 dr.Close()
             Catch e As Exception
+                If dr IsNot Nothing Then dr.Close()
                 ' Choosing OK carries on with sqtid and sqtmid at 0.
                 If MsgBox(sqtpath & " invalid, myMAPS table missing", vbOKCancel) = vbCancel Then End
+                If read_only = False Then
+                    sqlcommand.CommandText = "CREATE TABLE IF NOT EXISTS myMAPS (id integer, mapname text, maptable text,zoomlevels text, info text); "
+                    sqlcommand.ExecuteNonQuery()
+                End If
             End Try
         Else
             sqttable = sqtmapname & "1"
@@ -81,10 +87,10 @@ Module sqtmodule
             sqttable = sqtname & sqtmid
         End If
 
-        ' Each run gets a new id and a new table. For example, with suffix 3 this gives table
-        ' "Alps4", so earlier tables are never overwritten.
+        ' Each run gets a new id. A writing run gets a new table; with suffix 3, for example, this gives table
+        ' "Alps4", so earlier tables are never overwritten. A read-only run opens "Alps3".
         sqtid = sqtid + 1
-        sqttable = sqtmapname & (sqtmid + 1)
+        If read_only Then sqttable = sqtmapname & sqtmid Else sqttable = sqtmapname & (sqtmid + 1)
         If read_only = False Then
             sqlcommand.CommandText = "SELECT tbl_name  " &
                 "FROM sqlite_master WHERE type=""table"" AND tbl_name= @tblname;  "
@@ -241,6 +247,7 @@ Module sqtmodule
             ' gives 8-1-2=5.
             sqly = CInt(2 ^ sqlz - 1 - sqly)
         End If
+        dr.Close()
     End Sub
     ''' <summary>
     ''' The table has no unique key. This existence check is what keeps one row per x, y, z.
@@ -258,6 +265,7 @@ Module sqtmodule
         Dim w = "x=" & sqlx & " AND y = " & sqly & " AND z = " & sqlz
 
         ' A new command is created so no parameters are left over from earlier calls.
+        sqlcommand.Dispose()
         sqlcommand = sqlconnect.CreateCommand
         If CStr(wtmode) = "W" Then
             'WRITE
@@ -291,6 +299,7 @@ Module sqtmodule
 
         Dim w = "x=" & sqlx & " AND y = " & sqly & " AND z = " & sqlz
 
+        sqlcommand.Dispose()
         sqlcommand = sqlconnect.CreateCommand
         If CStr(wtype) = "W" Then
             'WRITE
