@@ -68,6 +68,7 @@ Module sqvmodule
     Public Sub sqvputdib(ByVal dib As FIBITMAP)
         ' assumes sqlx set
 
+        If sqlcommand IsNot Nothing Then sqlcommand.Dispose()
         sqlcommand = sqlconnect.CreateCommand
         ' This is an insert only; storing an x that already exists violates the primary key and
         ' the call throws.
