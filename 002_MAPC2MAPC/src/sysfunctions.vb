@@ -85,6 +85,7 @@ Module sysfunctions
             FileClose(bc2)
             tifinfo = info
         Catch
+            FileClose(bc2)
             tifinfo = "Error retrieving data"
         End Try
     End Function
@@ -269,11 +270,11 @@ Module sysfunctions
         If xword = xeofword Then eog = True : Exit Function
     End Function
     Private Function getxval(ByRef inlist As String, ByRef gline As String, filenog As Integer, ByRef eog As Boolean) As String
-        Dim xwd, xval, xold As String, p As Integer = 0
+        Dim xwd, xval, xold As String, p As Integer = 0, cd As Boolean = False
         xwd = "" : Do : xwd = getxchar(inlist, gline, filenog, eog) : Loop Until xwd <> " " Or eog
         If eog Then getxval = "zzz" : Exit Function
         xval = xwd : xold = xwd
-        If Mid(gline, xpos - 1, 8) = "<![CDATA" Then xval = "" : xpos += 7
+        If Mid(gline, xpos - 1, 8) = "<![CDATA" Then xval = "" : xpos += 8 : xwd = "" : cd = True
         If Not xok Then p = InStr(xpos + 1, gline, "<")
         If p <> 0 Then
             xval += Mid(gline, xpos, p - xpos) : xpos = p : GoTo aa88
@@ -286,6 +287,7 @@ aa66:   xwd = getxchar(inlist, gline, filenog, eog)
 aa77:   If xwd <> "<" And Not eog Then GoTo aa66
         If eog Then getxval = "zzz" : Exit Function
 aa88:   xval = Replace(xval, ">", "")
+        If cd AndAlso Strings.Right(xval, 2) = "]]" Then xval = Strings.Left(xval, Len(xval) - 2)
         getxval = xval
     End Function
     Private Function getxchar(ByRef inlist As String, ByRef gline As String, filenog As Integer, ByRef eog As Boolean) As String
@@ -313,7 +315,7 @@ aa88:   xval = Replace(xval, ">", "")
     End Function
     Friend Function getline(ByRef gline As String, filenog As Integer, ByRef eog As Boolean) As String
         Dim p As Integer, xstr As String
-        If EOF(filenog) Then
+        If EOF(filenog) AndAlso gline = "" Then
             eog = True
             getline = "xzxx"
             Exit Function
