@@ -152,7 +152,7 @@ Module tiffwrite
             End If
 
             TagExtender(output)
-            output.SetField(TiffTag.SUBFILETYPE, 1)
+            output.SetField(TiffTag.SUBFILETYPE, 0)
             output.SetField(TiffTag.IMAGEWIDTH, widew)
             output.SetField(TiffTag.IMAGELENGTH, highw)
             output.SetField(TiffTag.SAMPLESPERPIXEL, palp)
@@ -166,7 +166,7 @@ Module tiffwrite
                 output.SetField(TiffTag.PHOTOMETRIC, Photometric.RGB)
             End If
             ' Extra sample value 1 marks the fourth sample as associated alpha.
-            If prefmaptrans Then output.SetField(TiffTag.EXTRASAMPLES, 1, e)
+            If prefmaptrans And pref8bit = False Then output.SetField(TiffTag.EXTRASAMPLES, 1, e)
             output.SetField(TiffTag.ROWSPERSTRIP, output.DefaultStripSize(0))
             output.SetField(TiffTag.XRESOLUTION, 100.0)
             output.SetField(TiffTag.YRESOLUTION, 100.0)
@@ -299,7 +299,7 @@ Module tiffwrite
     Friend Sub puttiftfw(ByVal tfile As String, ByVal f As Single)
         Dim tfs As String
         Dim rar As Integer
-        tfs = Replace(tfile, ".tif", ".tfw")
+        tfs = Replace(tfile, ".tif", ".tfw", 1, -1, CompareMethod.Text)
         rar = FreeFile()
         FileOpen(rar, tfs, OpenMode.Output)
         ' World file line order: x scale, two rotation terms, y scale, then origin x and y. tf4 is
