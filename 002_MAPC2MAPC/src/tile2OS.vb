@@ -61,6 +61,8 @@ Module tile2OS
         dab = Form1.warp_piece(0, pixh - 1, 0, pixh - 1, 2, 24, CType(253UI, RGBQUAD), False)
         unsharp(dab, 0.6, False)
         FreeImage.Save(FREE_IMAGE_FORMAT.FIF_PNG, dab, "d:\tile2os.png", 0)
+        FreeImage.Unload(dab)
+        FreeImage.Unload(dib)
 
     End Sub
     ''' <summary>
