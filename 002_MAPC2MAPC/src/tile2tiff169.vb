@@ -225,6 +225,10 @@ Module tile2tiff169
             Form1.puttfw()
             Form1.disptt("Done tile to tif")
         Finally
+            If Not dib.IsNull Then FreeImage.Unload(dib)
+            dib.SetNull()
+            If Not dibempty.IsNull Then FreeImage.Unload(dibempty)
+            dibempty.SetNull()
             If tif IsNot Nothing Then
                 DirectCast(tif, IDisposable).Dispose()
             End If
