@@ -125,9 +125,11 @@ Module tile2tiff200
         freeimage_clear(dob)
         ' The blank tile is quantized against the loaded palette, so missing tiles share the
         ' colour table of the loaded ones. fill256 reuses it and must never unload it.
+        If Not dibempty.IsNull Then FreeImage.Unload(dibempty)
         dibempty = FreeImage.ColorQuantizeEx(dob, FREE_IMAGE_QUANTIZE.FIQ_NNQUANT, 126, 126, pal)
         FreeImage.Unload(dob)
         yblock = 0
+        If Not dib.IsNull Then FreeImage.Unload(dib)
         dib.SetNull()
         Using image As Tiff = Tiff.Open(fstem & "\" & fname & ".tif", "w")
             image.SetField(TiffTag.IMAGEWIDTH, iwide / 1)
