@@ -60,13 +60,13 @@ Module trackmanager
         tlpoint(0) = t - 999
     End Sub
     Function tsadd() As Integer
-        If tlpoint(0) = 0 Then tsmore()
-
-
         Dim tmpoint As Integer
         ' Pops the head of the free list. The caller must set the returned entry's tspoint, which
         ' still points to the next free entry.
         tmpoint = tlpoint(0) : tlpoint(0) = tspoint(tmpoint)
+        ' The list is grown as soon as its last entry is taken, while that entry is not yet linked
+        ' by the caller, so tsmore relinks only it.
+        If tlpoint(0) = 0 Then tsmore()
         Return tmpoint
     End Function
     Function tslen(ByVal t As Integer) As Single
@@ -99,7 +99,7 @@ Module trackmanager
         tspoint(dc) = tn
         dc = 0
         For tm = 1 To tln
-            If tm <> t Then dc = dc + 1 : tlname(dc) = tlname(tm) : tlpath(dc) = tlpath(tm) : tlpoint(dc) = tlpoint(tm) : tlcolour(dc) = tlcolour(tm)
+            If tm <> t Then dc = dc + 1 : tlname(dc) = tlname(tm) : tlpath(dc) = tlpath(tm) : tlpoint(dc) = tlpoint(tm) : tlcolour(dc) = tlcolour(tm) : tlmod(dc) = tlmod(tm) : tledit(dc) = tledit(tm) : tlwide(dc) = tlwide(tm) : tldash(dc) = tldash(tm)
         Next
         tln = tln - 1
     End Sub
