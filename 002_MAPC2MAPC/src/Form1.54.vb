@@ -224,6 +224,7 @@ Partial Friend Class Form1
         For kk = 1 To kmlk
             ifile = FreeFile()
             FileOpen(ifile, kfiles(kk), OpenMode.Input)
+            Try
             xfnam1 = ""
             xadd = False
             xfl = 0
@@ -235,7 +236,7 @@ Partial Friend Class Form1
 
                 ' The image, as getkml finds it.
                 downloaded = False
-                If InStr(xvalue(1), "http:") <> 0 Then
+                If InStr(xvalue(1), "http:") <> 0 Or InStr(xvalue(1), "https:") <> 0 Then
                     xb1 = client.DownloadData(xvalue(1))
                     ipath = Path.GetTempPath() & "\img" & logno & "_" & novl & "." & Strings.Right(xvalue(1), 3)
                     File.WriteAllBytes(ipath, xb1)
@@ -346,7 +347,9 @@ Partial Friend Class Form1
                 freeimage_unload(fidib)
                 If downloaded Then Kill(ipath)
             Loop
+            Finally
             FileClose(ifile)
+            End Try
         Next
         batchmode = ""
 
