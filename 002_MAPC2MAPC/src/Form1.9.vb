@@ -152,6 +152,7 @@ Partial Friend Class Form1
 
             Do
                 pas = gutprj("PARAMETER", prjdata)
+                If pas = "" Then Exit Do
                 ldisptt(pas)
                 text_parse(pas, True, ",,", sx)
                 ' Warns when the text parses to zero but does not start with "0", which means it
@@ -172,8 +173,8 @@ Partial Friend Class Form1
                 datums(indati).da = 6378137.0# - Val(sx(2))
                 ldisptt("da " & datums(indati).da)
                 ' 0.003352811 is the WGS 84 flattening, so df is that minus 1 over the inverse
-                ' flattening in the file.
-                datums(indati).df = (0.003352811#) - 1.0# / Val(sx(3))
+                ' flattening in the file; an inverse flattening of 0 marks a sphere (flattening 0).
+                If Val(sx(3)) = 0 Then datums(indati).df = 0.003352811# Else datums(indati).df = (0.003352811#) - 1.0# / Val(sx(3))
                 ldisptt("df " & datums(indati).df)
             End If
             ' The prime meridian offset is added only after the PARAMETER loop has run.
