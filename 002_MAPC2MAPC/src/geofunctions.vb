@@ -2156,7 +2156,7 @@ Module geofunctions
       ' Stored as differences from WGS 84: a = 6378137 with 1/f = 298.257223563 gives da = 0 and
       ' df near 0.
       datums(0).da = 6378137 - Val(vs(2))
-      datums(0).df = 0.003352811 - 1 / Val(vs(3))
+      If Val(vs(3)) = 0 Then datums(0).df = 0.003352811 Else datums(0).df = 0.003352811 - 1 / Val(vs(3))
     End If
     ' Radians per angular unit, defaulting to one degree. Angles are rescaled only after the UNIT
     ' loop.
