@@ -583,6 +583,7 @@ Class form2
                 End If
             Next
             FreeImage.Save(FREE_IMAGE_FORMAT.FIF_JPEG, dib3, "C:\users\user1\dib3.jpg", FREE_IMAGE_SAVE_FLAGS.DEFAULT)
+            If PictureBox3.Image IsNot Nothing Then PictureBox3.Image.Dispose()
             PictureBox3.Image = FreeImage.GetBitmap(dib3)
             jpp = jpi
         End If
@@ -613,7 +614,10 @@ Class form2
             Else
                 FreeImage.SetDotsPerMeterY(fio, dpm)
             End If
-            If Not pmarked Then PictureBox2.Image = FreeImage.GetBitmap(fio)
+            If Not pmarked Then
+                If PictureBox2.Image IsNot Nothing Then PictureBox2.Image.Dispose()
+                PictureBox2.Image = FreeImage.GetBitmap(fio)
+            End If
             FreeImage.Unload(fio)
             FreeImage.Unload(fi)
         End If
