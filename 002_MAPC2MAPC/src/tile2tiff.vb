@@ -129,9 +129,11 @@ Module tile2tiff
         freeimage_clear(dob)
         ' The blank tile is quantized once and shared by every missing tile, so it must outlive
         ' the row loop.
+        If Not dibempty.IsNull Then FreeImage.Unload(dibempty)
         dibempty = FreeImage.ColorQuantizeEx(dob, FREE_IMAGE_QUANTIZE.FIQ_NNQUANT, 126, 126, pal)
         FreeImage.Unload(dob)
         yblock = 0
+        If Not dib.IsNull Then FreeImage.Unload(dib)
         ' A null dib tells fill256 there is nothing to unload yet.
         dib.SetNull()  ' this bitmap un-allocated
 
