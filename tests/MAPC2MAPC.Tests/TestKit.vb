@@ -75,6 +75,9 @@ Friend Module TestKit
     Friend Function Program() As MAPC2MAPC.Form1
         If form Is Nothing Then
             home = NewDir()
+            ' Mono keeps its file dialogs' last folder in ~/.mono/mwf_config (the real home, read at
+            ' start): a dialog that opens on a folder of images an earlier run left hangs on closing.
+            File.Delete(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), ".mono", "mwf_config"))
             Directory.CreateDirectory(Path.Combine(home, ".local", "share"))
             Environment.SetEnvironmentVariable("HOME", home)
             Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(home, ".local", "share"))
