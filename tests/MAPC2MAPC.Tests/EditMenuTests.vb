@@ -113,12 +113,14 @@ Public Class EditMenuTests
         Assert.Equal(before, Module1.undodib)
     End Sub
 
-    ' Warp onto UTM: the map is redrawn on the new grid over the same ground.
+    ' Warp onto UTM: the map is redrawn on the new grid over the same ground; Undo gives back the
+    ' map it read.
     <Fact>
     Public Sub WarpToUtmKeepsTheGround()
         Load()
         Dim la0, lo0, la, lo As Double
         Corner(60, 40, la0, lo0)
+        Dim c0 As RGBQUAD = Pixel(60, 40)
         Answering(Sub() Program().WarpMapToolStripMenuItem.PerformClick(),
                   FormAnswer(Of Form3)(Sub(f)
                                            f.ListBox1.SelectedIndex = 1
@@ -129,6 +131,9 @@ Public Class EditMenuTests
         Assert.True(Module1.mapchanged)
         Corner(Module1.iwide \ 2, Module1.ihigh \ 2, la, lo)
         Assert.True(Math.Abs(la - la0) < 0.02 And Math.Abs(lo - lo0) < 0.02, la & " " & lo)
+        Answering(Sub() Program().UndoToolStripMenuItem.PerformClick())
+        Assert.Equal(120UI, FreeImage.GetWidth(Module1.fidib))
+        Assert.Equal({c0.rgbRed, c0.rgbGreen, c0.rgbBlue}, {Pixel(60, 40).rgbRed, Pixel(60, 40).rgbGreen, Pixel(60, 40).rgbBlue})
     End Sub
 
     ' Warp offers no datum for latitude/longitude, which it makes WGS 84.

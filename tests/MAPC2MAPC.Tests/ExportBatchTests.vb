@@ -244,6 +244,24 @@ Public Class ExportBatchTests
         Next
     End Sub
 
+    ' An RMAP it wrote, read back: from a folder whose name has capitals it becomes a KMZ, and a
+    ' .rtmap read through virtual memory keeps its bytes (the .cal taken from it is named from
+    ' the path as given).
+    <Theory>
+    <InlineData("Maps", "test.rmap", False)>
+    <InlineData("", "test.rtmap", True)>
+    Public Sub RmapIsReadBack(folder As String, name As String, vm As Boolean)
+        Dim dir As String = MapDir(If(vm, "vmread=true", "vmread=false"))
+        RunProgram(dir, "test.map", "-tn")
+        Dim f As String = Path.Combine(dir, folder, name)
+        Directory.CreateDirectory(Path.GetDirectoryName(f))
+        File.Copy(Path.Combine(dir, "test.rmap"), f, True)
+        Dim n As Long = New FileInfo(f).Length
+        RunProgram(dir, f, "-g")
+        Assert.Equal(n, New FileInfo(f).Length)
+        If Not vm Then Assert.True(File.Exists(Path.ChangeExtension(f, ".kmz")))
+    End Sub
+
     ' OZF2 and its _ozf.map, read back by the program: a lone run on the _ozf.map writes the
     ' calibration as .gmi from the image it read.
     <Fact>

@@ -42,6 +42,26 @@ Public Class GarminBatchTests
         Assert.Equal(-1.0, v("east"), 2)
     End Sub
 
+    ' A rubber-sheet map (a fifth point, rubber sheeting on, no reprojection) still goes to KMZ
+    ' from the batch line, which asks nothing.
+    <Fact>
+    Public Sub RubberSheetMapBecomesKmzUnasked()
+        Dim dir As String = NewDir()
+        MakeMap(dir, "test", 400, 300, 52.0, -2.0, 51.5, -1.0)
+        Dim map As String = Path.Combine(dir, "test.map")
+        File.WriteAllText(map, File.ReadAllText(map).Replace("Point05,xy,     ,     ,in, deg,    ,        ,N,    ,        ,W",
+                                                             "Point05,xy,  200,  150,in, deg,  51,45.000000,N,   1,30.000000,W"))
+        Directory.CreateDirectory(Path.Combine(dir, "home", ".local", "share"))
+        File.WriteAllLines(Path.Combine(dir, "home", ".local", "share", "mapc2mapc.ini"), {"fillosm=false", "RubberSheeting=True", "KMZReproject=False"})
+        Using p As Process = Process.Start(ProgramStart(dir, {map, "-g"}))
+            p.StandardOutput.ReadToEndAsync() : p.StandardError.ReadToEndAsync()
+            Dim ended As Boolean = p.WaitForExit(60000)
+            If Not ended Then p.Kill()
+            Assert.True(ended, "the run waits on a question")
+        End Using
+        Assert.True(File.Exists(Path.Combine(dir, "test.kmz")))
+    End Sub
+
     ' JNX: header bounds (north, east, south, west as 180/2^31 units), one level, and its tile
     ' table: one 400 x 300 JPEG stored without its first marker. -jnx runs as registered, so the
     ' tile has none of the crosses an unregistered copy stamps on the map (red and white where the

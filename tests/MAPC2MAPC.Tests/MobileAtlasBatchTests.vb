@@ -218,6 +218,27 @@ Public Class MobileAtlasBatchTests
         Assert.Equal(want, Query(db, meta).Single())
     End Sub
 
+    ' An OsmAnd store written a second time: its tiles (here 1 x 1 stand-ins) are replaced by the
+    ' map's 256-pixel tiles.
+    <Fact>
+    Public Sub OsmAndStoreWrittenAgainReplacesItsTiles()
+        Dim dir As String = NewMapDir()
+        Dim db As String = Path.Combine(dir, "out.sqlite")
+        RunProgram(dir, "test.map", "-mw", "9-9", Target(dir, "out.sqlite"))
+        Dim dib As FIBITMAP = FreeImage.Allocate(1, 1, 24)
+        FreeImage.Save(FREE_IMAGE_FORMAT.FIF_PNG, dib, Path.Combine(dir, "dot.png"), FREE_IMAGE_SAVE_FLAGS.DEFAULT) : FreeImage.Unload(dib)
+        Using c As New Data.SQLite.SQLiteConnection("Data Source=" & db)
+            c.Open()
+            Using cmd As New Data.SQLite.SQLiteCommand("UPDATE tiles SET tile = @t", c)
+                cmd.Parameters.AddWithValue("@t", File.ReadAllBytes(Path.Combine(dir, "dot.png")))
+                Assert.Equal(Tiles(9, 9).Count, cmd.ExecuteNonQuery())
+            End Using
+        End Using
+        Data.SQLite.SQLiteConnection.ClearAllPools()
+        RunProgram(dir, "test.map", "-mw", "9-9", Target(dir, "out.sqlite"))
+        Assert.Equal({"00000100"}, Query(db, "SELECT DISTINCT hex(substr(tile,17,4)) FROM tiles"))
+    End Sub
+
     ' Bounds of the MBTiles metadata enclose the map (minlon,minlat,maxlon,maxlat).
     <Fact>
     Public Sub MbtilesBoundsEncloseTheMap()

@@ -103,6 +103,8 @@ Public Class TileStoreBatchTests
         WriteIni(dir, "t2pmapserver=" & db)
         Dim src As String = Path.Combine(dir, "tiles")
         Dim made = MakeTileFolder(src)
+        ' A zoom level with no tiles yet is recorded too.
+        Directory.CreateDirectory(Path.Combine(src, "10"))
         Dim listed = Function()
                          Try
                              Return File.Exists(db) AndAlso Query(db, "SELECT count(*) FROM myMAPS").Single() = "1"
@@ -111,7 +113,7 @@ Public Class TileStoreBatchTests
                          End Try
                      End Function
         Assert.True(RunToMessage(dir, listed, "tiles", "-tq", "mymap"))
-        Assert.Equal("mymap|mymap1|8,9", Query(db, "SELECT mapname, maptable, zoomlevels FROM myMAPS").Single())
+        Assert.Equal("mymap|mymap1|8,9,10", Query(db, "SELECT mapname, maptable, zoomlevels FROM myMAPS").Single())
         Assert.Equal(Sorted(made.Keys.Select(Function(k) k & "|" & BitConverter.ToString(made(k)).Replace("-", ""))),
                      Sorted(Query(db, "SELECT z, x, y, hex(image) FROM mymap1")))
     End Sub
