@@ -208,6 +208,32 @@ Public Class EditMenuTests
         Assert.Equal(lo0, lo, 6)
     End Sub
 
+    ' The track store grows once its last free entry is handed out. A track drawn point by point
+    ' (each point linked, the last ended) keeps its length when the next track starts; a track
+    ' loaded point by point (the points left chained as handed out, the last ended) runs on into
+    ' the new entries.
+    <Fact>
+    Public Sub TrackStoreGrowsWithoutJoiningOrCuttingTracks()
+        For Each linked As Boolean In {True, False}
+            trackmanager.tsinit()
+            Dim n As Integer = UBound(trackmanager.tspoint) + If(linked, 0, 500)
+            Dim first As Integer = trackmanager.tsadd(), p As Integer = first
+            For i As Integer = 2 To n
+                Dim q As Integer = trackmanager.tsadd()
+                If linked Then trackmanager.tspoint(p) = q
+                p = q
+            Next
+            trackmanager.tspoint(p) = 0
+            trackmanager.tspoint(trackmanager.tsadd()) = 0
+            Dim count As Integer = 0
+            p = first
+            While p <> 0
+                count += 1 : p = trackmanager.tspoint(p)
+            End While
+            Assert.Equal(n, count)
+        Next
+    End Sub
+
     ' Load Track/Waypoints Overlay with a thick red line chosen in Form10: the track is drawn.
     <Fact>
     Public Sub TrackOverlayIsDrawnInTheChosenColour()
