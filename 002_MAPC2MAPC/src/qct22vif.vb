@@ -388,13 +388,7 @@ Module qct22vif
             Catch ex As IndexOutOfRangeException
                 ' Corrupt or truncated tile data surfaces here as an index error. The files are
                 ' closed so the failure leaves no handles open.
-                For c = 0 To ntilex
-                    If vmtilefileopen(c) Then
-                        FileClose(vmtilefile(c))
-                        vmtilefileopen(c) = False
-                    End If
-                Next c
-                FileClose(gfile_no)
+                close_qct_files(gfile_no)
                 Form1.ProgressBar1.Visible = False
                 lmsgbox("Invalid tile data in : " & gfile)
                 Return False
@@ -423,17 +417,25 @@ Module qct22vif
 
         Return True
         Catch
-            For c = 0 To ntilex
-                If vmtilefileopen(c) Then
-                    FileClose(vmtilefile(c))
-                    vmtilefileopen(c) = False
-                End If
-            Next c
-            FileClose(gfile_no)
+            close_qct_files(gfile_no)
             Throw
         End Try
 
     End Function
+
+    ''' <summary>
+    ''' Closes the tile files still open and the chart file, so a failed conversion leaves no
+    ''' handles open.
+    ''' </summary>
+    Private Sub close_qct_files(ByVal gfile_no As Integer)
+        For c As Integer = 0 To ntilex
+            If vmtilefileopen(c) Then
+                FileClose(vmtilefile(c))
+                vmtilefileopen(c) = False
+            End If
+        Next c
+        FileClose(gfile_no)
+    End Sub
 
     ''' <summary>
     ''' For each tile column, writes 64 rows of raster as 32-bit words. The low 24 bits hold the
