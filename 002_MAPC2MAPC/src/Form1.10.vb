@@ -379,9 +379,6 @@ Partial Friend Class Form1
                                         End If
                                     Next ii2
                                 Next jj2
-                                dtile3 = FreeImageAPI.FreeImage.ConvertTo24Bits(wbitmap)
-                                freeimage_unload(wbitmap)
-                                wbitmap = dtile3
                                 bb3 = FreeImageAPI.FreeImage.Paste(dib3, wbitmap, iii, jjj, 256)
                                 freeimage_unload(wbitmap)
                             Else ' JPG image
