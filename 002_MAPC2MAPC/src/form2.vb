@@ -634,7 +634,9 @@ Class form2
 
     Private Sub SaveSnapshot()
         Try
+            Dim old As Bitmap = m_BufferBitmap
             m_BufferBitmap = FreeImage.GetBitmap(dib)
+            If old IsNot Nothing Then old.Dispose()
         Catch
             fromsnap = False
         End Try
@@ -1013,8 +1015,8 @@ Class form2
         End If
         ' Shift+click only marks the point, which is confirmed by clicking the magnifier. A plain
         ' click adds it, up to 30 points. From the third point on, the calibration is
-        ' recalculated.
-        If form2mode = 2 And mbutton = 1 Then 'more calibration points
+        ' recalculated. An Alt+click is left to the point entry below.
+        If form2mode = 2 And mbutton = 1 And Not My.Computer.Keyboard.AltKeyDown Then 'more calibration points
             If My.Computer.Keyboard.ShiftKeyDown Then
                 pmarked = True
                 mpix = pixx : mpiy = pixy
@@ -1624,14 +1626,14 @@ Class form2
                 For fj = minl - l_1 * 2 To maxl + l_1 * 2 Step l_1 / 60
                     ll2xy(fi, fj, kl, kf, p2p)
                     ix = kl : iy = kf : gcp = gcp + 1
-                    griddot(gdib, gch, (ix - srcx) * jscale / dscale, (iy - srcy) * jscale / dscale)
+                    griddot(gdib, gch, (ix - srcx) * jscale, (iy - srcy) * jscale)
                 Next
             Next
             For fj = minl - l_1 * 2 To maxl + l_1 * 2 Step l_1
                 For fi = minf - k_1 * 2 To maxf + k_1 * 2 Step k_1 / 60
                     ll2xy(fi, fj, kl, kf, p2p)
                     ix = kl : iy = kf : gcp = gcp + 1
-                    griddot(gdib, gch, (ix - srcx) * jscale / dscale, (iy - srcy) * jscale / dscale)
+                    griddot(gdib, gch, (ix - srcx) * jscale, (iy - srcy) * jscale)
                 Next
             Next
         Catch
@@ -1698,12 +1700,11 @@ Class form2
             Me.Close()
         End If
         If form2mode = 7 Then 'end and save track
-            ' Ending a track that has no points removes the empty track.
+            ' Ending a track that has no points removes the empty track; drawing ends either way.
             If tlpoint(tln) = 0 Then
                 tln = tln - 1
-            Else
-                reset_1()
             End If
+            reset_1()
         End If
         Dim s As String, a As String
         Dim i As Integer, c As Integer
@@ -1771,9 +1772,10 @@ Class form2
             tsnew = -1
         ElseIf form2mode = 7 Then 'close track
             ' Closing appends a copy of the first point after the last one, tsp, so the track ends
-            ' where it began. An empty track is removed instead.
+            ' where it began. An empty track is removed instead, and drawing ends too.
             If tlpoint(tln) = 0 Then
                 tln = tln - 1
+                reset_1()
             Else
                 tsnew = tsadd()
                 tspoint(tsp) = tsnew
@@ -2414,6 +2416,7 @@ Class form2
         ' Mono also raises a click where a drag onto the map is released outside the strip.
         If Not PictureBox3.ClientRectangle.Contains(e.Location) Then Exit Sub
         jpd = (e.Y + 10) \ 80 + jpi + 1
+        If jpd > jpn Then Exit Sub
         Try
             System.Diagnostics.Process.Start(jpfiles(jpd))
         Catch ex As Exception
@@ -2427,6 +2430,7 @@ Class form2
     Private Sub PictureBox3_MouseDown(sender As Object, e As MouseEventArgs) Handles PictureBox3.MouseDown
         m_button = -8
         jpd = (e.Y + 1) \ 80 + jpi + 1
+        If jpd > jpn Then m_button = 0
     End Sub
 
 
