@@ -179,9 +179,12 @@ Module Module1
 
             For x = 0 To nw - 1
                 For y = 0 To nh - 1
-                    If by_square Then pixelsquare(dib, x / ((nw - 1) / (wide - 1)), height - (y / ((nh - 1) / (height - 1))), pc)
-                    pixel_colour(dib, x / ((nw - 1) / (wide - 1)), height - (y / ((nh - 1) / (height - 1))), pc)
-                    FreeImageAPI.FreeImage.SetPixelColor(rdib, x, nh - y, pc)
+                    If by_square Then
+                        pixelsquare(dib, x / ((nw - 1) / (wide - 1)), height - 1 - (y / ((nh - 1) / (height - 1))), pc)
+                    Else
+                        pixel_colour(dib, x / ((nw - 1) / (wide - 1)), height - 1 - (y / ((nh - 1) / (height - 1))), pc)
+                    End If
+                    FreeImageAPI.FreeImage.SetPixelColor(rdib, x, nh - 1 - y, pc)
                 Next y
             Next x
 
