@@ -975,8 +975,8 @@ Module geofunctions
           ' numerator.
           Dim dis As Double = (p2p.gdiag / Math.Sqrt((e - plon(j)) ^ 2 + (n - plat(j)) ^ 2))
           dist = dist + dis
-          x = x + (pix(j) + w.tf3 * (plat(j) - n) - (w.tf4 * (plon(j) - e) / temp1)) * dis
-          y = y + (piy(j) + w.tf2 * (plon(j) - e) - (w.tf1 * (plat(j) - n) / temp1)) * dis
+          x = x + (pix(j) + (w.tf3 * (plat(j) - n) - w.tf4 * (plon(j) - e)) / temp1) * dis
+          y = y + (piy(j) + (w.tf2 * (plon(j) - e) - w.tf1 * (plat(j) - n)) / temp1) * dis
         Next
 
         ' With jpts = 0, dist stays 0 and the division gives NaN pixel coordinates.
