@@ -260,9 +260,9 @@ skip:
         Dim ivar As Long
         Dim ix As Integer
 
-        ' A path containing a dot is used as the file name. Otherwise the .map goes inside that
-        ' folder.
-        If InStr(mmpath, ".") > 0 Then
+        ' A path that is not an existing folder is used as the file name. Otherwise the .map goes
+        ' inside that folder.
+        If Not Directory.Exists(mmpath) Then
             llmapOS = mmpath
         Else
             llmapOS = mmpath & "\" & fname & ".map"
