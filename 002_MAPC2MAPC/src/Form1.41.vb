@@ -38,7 +38,7 @@ Partial Friend Class Form1
     Private Sub ConvertKMZToMobileAtlasToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ConvertKMZToMobileAtlasToolStripMenuItem.Click
         If dont_load() Then Exit Sub
         Dim kmzfile As String
-        kmzfile = getfile("Open KMZ File", "*.kmz", "Google Earth Overlays|(*.kmz", map_dir)
+        kmzfile = getfile("Open KMZ File", "*.kmz", "Google Earth Overlays|*.kmz", map_dir)
         If kmzfile = "" Then Exit Sub
         kmz2mobat(kmzfile)
     End Sub
