@@ -430,8 +430,9 @@ Public Class Form49
                 FileOpen(filenoc, cfile, OpenMode.Output)
                 PrintLine(filenoc, avlat)
                 PrintLine(filenoc, -avlon)
-                ' Derived from the longitude span: a span of 0.5 degrees gives CInt(10) = 10.
-                PrintLine(filenoc, CInt(5 / (maxlon - minlon)))
+                ' Derived from the longitude span: a span of 0.5 degrees gives CInt(10) = 10. With no
+                ' span (all points on one longitude) it is 0, as for a span over 10 degrees.
+                PrintLine(filenoc, If(maxlon > minlon, CInt(5 / (maxlon - minlon)), 0))
                 'line style
                 PrintLine(filenoc, "0")
 
