@@ -113,6 +113,36 @@ Public Class CalibrationRuleTests
         Near(561.45, y, 0.05)
     End Sub
 
+    ' Rubber sheeting on a turned grid: a grid position between the pick points goes back to its
+    ' pixel, each point reaching it through the inverse of the turned slopes.
+    <Fact>
+    Public Sub RubberSheetTakesGridPositionsBackToTheirPixels()
+        Program()
+        Dim w As New geofunctions.world()
+        w.Initialize()
+        w.rubber = True
+        w.x0 = 1000 : w.y0 = 5000
+        w.tf1 = 2 : w.tf3 = 0.5 : w.tf2 = -0.4 : w.tf4 = -2
+        Dim keep As geofunctions.world = Module1.p2p, kept As Integer = Module1.jpts
+        Try
+            Module1.p2p.gdiag = 100
+            Dim px() As Integer = {0, 10, 200, 50}, py() As Integer = {0, 20, 40, 180}
+            Module1.jpts = 3
+            For i As Integer = 1 To 3
+                Module1.pix(i) = px(i) : Module1.piy(i) = py(i)
+                Module1.plon(i) = w.x0 + px(i) * w.tf1 + py(i) * w.tf3
+                Module1.plat(i) = w.y0 + px(i) * w.tf2 + py(i) * w.tf4
+            Next
+            Dim x, y As Single
+            geofunctions.g2xy(w.y0 + 90 * w.tf2 + 70 * w.tf4, w.x0 + 90 * w.tf1 + 70 * w.tf3, x, y, w)
+            Near(90, x, 0.01)
+            Near(70, y, 0.01)
+        Finally
+            Module1.p2p = keep
+            Module1.jpts = kept
+        End Try
+    End Sub
+
     ' Two points give scale and rotation alone; both points then map back exactly.
     <Fact>
     Public Sub TwoPointCalibrationMapsBothPoints()

@@ -37,11 +37,16 @@ Public Class EditMenuTests
         Assert.True(Module1.mapchanged)
     End Sub
 
+    ' The copy also runs to the map's last row, and takes x 20 from between columns 40 and 41
+    ' (made white here) rather than from column 40 alone.
     <Fact>
     Public Sub RescaleHalvesTheMapOverTheSameGround()
         Load()
         Dim la0, lo0, la, lo As Double
         Corner(120, 80, la0, lo0)
+        For y As Integer = 0 To 79
+            FreeImage.SetPixelColor(Module1.fidib, 41UI, CUInt(y), New RGBQUAD(Drawing.Color.White))
+        Next
         Answering(Sub() Program().RescaleMapToolStripMenuItem.PerformClick(),
                   FormAnswer(Of Form6)(Sub(f)
                                            f.TextBox1.Text = "50"
@@ -52,6 +57,8 @@ Public Class EditMenuTests
         Corner(60, 40, la, lo)
         Assert.Equal(la0, la, 5)
         Assert.Equal(lo0, lo, 5)
+        Assert.True(Pixel(59, 39).rgbRed > 200, "red in the last row " & Pixel(59, 39).rgbRed)
+        Assert.InRange(CInt(Pixel(20, 20).rgbBlue), 129, 254)
     End Sub
 
     ' Undo after a crop puts back the map, its size and its calibration, and is then disabled.

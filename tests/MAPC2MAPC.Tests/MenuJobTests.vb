@@ -352,6 +352,25 @@ Public Class MenuJobTests
         Assert.Equal(la, Double.Parse(se(3), Globalization.CultureInfo.InvariantCulture), 0.00001)
     End Sub
 
+    ' --- Mobile atlas › As Simple Set ------------------------------------------------------
+
+    ' A map of Great Britain in a folder with a dot in its name: the OS format .map asked for is
+    ' written into the tiles folder.
+    <Fact>
+    Public Sub SimpleSetOfABritishMapGetsItsOsMap()
+        Dim dir As String = Path.Combine(NewDir(), "my.maps")
+        Directory.CreateDirectory(dir)
+        LoadMap(dir, "gb", 120, 80, 52.0, -2.0, 51.0, -1.0)
+        Answering(Sub() Program().AsSimpleSetToolStripMenuItem.PerformClick(),
+                  Function(f As Form)
+                      If Not Said(f).Contains("Write OS format") Then Return False
+                      f.DialogResult = DialogResult.Yes
+                      Return True
+                  End Function)
+        Dim map() As String = File.ReadAllLines(Path.Combine(dir, "gb_tiles", "gb.map"))
+        Assert.Equal("Ord Srvy Grt Britn,WGS 84,   0.0000,   0.0000,WGS 84", map(4))
+    End Sub
+
     ' --- Calibration readers without a batch test: Glopus .kal, KMZ overlay -----------------
 
     <Fact>
