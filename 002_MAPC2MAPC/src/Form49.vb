@@ -430,9 +430,10 @@ Public Class Form49
                 FileOpen(filenoc, cfile, OpenMode.Output)
                 PrintLine(filenoc, avlat)
                 PrintLine(filenoc, -avlon)
-                ' Derived from the longitude span: a span of 0.5 degrees gives CInt(10) = 10. With no
-                ' span (all points on one longitude) it is 0, as for a span over 10 degrees.
-                PrintLine(filenoc, If(maxlon > minlon, CInt(5 / (maxlon - minlon)), 0))
+                ' Derived from the longitude span: a span of 0.5 degrees gives CInt(10) = 10. A span
+                ' too small for an Integer (all points on one longitude) gives 0, as one over 10
+                ' degrees does.
+                PrintLine(filenoc, If(5 / (maxlon - minlon) <= Integer.MaxValue, CInt(5 / (maxlon - minlon)), 0))
                 'line style
                 PrintLine(filenoc, "0")
 
