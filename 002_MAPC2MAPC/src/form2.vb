@@ -1015,8 +1015,8 @@ Class form2
         End If
         ' Shift+click only marks the point, which is confirmed by clicking the magnifier. A plain
         ' click adds it, up to 30 points. From the third point on, the calibration is
-        ' recalculated. An Alt+click is left to the point entry below.
-        If form2mode = 2 And mbutton = 1 And Not My.Computer.Keyboard.AltKeyDown Then 'more calibration points
+        ' recalculated.
+        If form2mode = 2 And mbutton = 1 Then 'more calibration points
             If My.Computer.Keyboard.ShiftKeyDown Then
                 pmarked = True
                 mpix = pixx : mpiy = pixy
@@ -1147,11 +1147,12 @@ Class form2
                 load_picture()
             End If
         End If
-        ' A middle click in mode 1, or Alt+left click in any mode, adds a point. Without Shift it
+        ' A middle click in mode 1, or Alt+left click in any mode but 2 (where the calibration
+        ' points above take every left click), adds a point. Without Shift it
         ' goes through addpoint. When caltype is 0, Form3 is shown first and repeated through
         ' Form12 while caltype is 4 and form12OK is false. With Shift, the position from the
         ' current calibration is stored and opened in Form7.
-        If (form2mode = 1 AndAlso mbutton = 4) Or mbutton = 1 And My.Computer.Keyboard.AltKeyDown Then 'more waypoint
+        If (form2mode = 1 AndAlso mbutton = 4) Or mbutton = 1 And My.Computer.Keyboard.AltKeyDown And form2mode <> 2 Then 'more waypoint
             If Not My.Computer.Keyboard.ShiftKeyDown Then
                 If caltype = 0 Then
                     form3mode = 1
