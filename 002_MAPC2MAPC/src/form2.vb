@@ -344,6 +344,10 @@ Class form2
         pdib.SetNull()
         ToolTip1.Active = False
         ToolTip3.Active = False
+        ' The window is shown again for each job: the buttons GEOCode (mode 8) turned off come
+        ' back on for the others.
+        Button4.Enabled = True
+        Button5.Enabled = True
         If form2mode = 1 Then
             Button4.Visible = True
             Button4.Text = "Track Manager"

@@ -1,3 +1,4 @@
+Imports System.Reflection
 Imports System.Windows.Forms
 Imports MAPC2MAPC
 Imports MAPC2MAPC.Tests.MenuJobTests
@@ -241,6 +242,54 @@ Public Class EditMenuTests
         Next
     End Sub
 
+    ' The points of track t, along its chain.
+    Private Shared Function Points(t As Integer) As Integer
+        Dim n As Integer = 0, p As Integer = trackmanager.tlpoint(t)
+        While p <> 0
+            n += 1 : p = trackmanager.tspoint(p)
+        End While
+        Return n
+    End Function
+
+    ' View: after a track of two points, Draw New Track ended (End track, then Close and end track)
+    ' before any point drops the new track and ends drawing, so a later click adds no point.
+    <Fact>
+    Public Sub EndingAnEmptyNewTrackEndsDrawing()
+        Load()
+        Dim mouse As Action(Of Control, String, Object) = Sub(c, ev, e) GetType(Control).GetMethod(ev, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, New Object() {e})
+        Dim click As Action(Of form2, Integer) = Sub(f, x)
+                                                     Dim e As New MouseEventArgs(MouseButtons.Left, 1, x, x, 0)
+                                                     mouse(f.PictureBox1, "OnMouseDown", e)
+                                                     mouse(f.PictureBox1, "OnMouseUp", e)
+                                                 End Sub
+        Dim modes As New List(Of Integer), lengths As New List(Of Integer)
+        ' A new viewer: one left from GEOCode Photographs keeps its buttons disabled.
+        Answering(Sub() MAPC2MAPC.My.MyProject.Forms.form2 = Nothing)
+        For Each b As Integer In {4, 5}
+            trackmanager.tsinit()
+            trackmanager.tln = 0
+            Answering(Sub() Program().ViewToolStripMenuItem.PerformClick(),
+                      FormAnswer(Of form2)(Sub(f)
+                                               f.Button5.PerformClick()
+                                               click(f, 100) : click(f, 200)
+                                               f.Button4.PerformClick()
+                                               f.Button5.PerformClick()
+                                               Dim stopper As Button = If(b = 4, f.Button4, f.Button5)
+                                               stopper.PerformClick()
+                                               click(f, 300)
+                                               modes.Add(Module1.form2mode)
+                                               lengths.Add(Points(1))
+                                               f.Close()
+                                           End Sub),
+                      FormAnswer(Of Form10)(Sub(d) d.Button1.PerformClick()),
+                      FormAnswer(Of Form10)(Sub(d) d.Button1.PerformClick()))
+            Assert.Equal(1, trackmanager.tln)
+        Next
+        trackmanager.tln = 0
+        Assert.Equal({2, 2}, lengths)
+        Assert.Equal({1, 1}, modes)
+    End Sub
+
     ' Load Track/Waypoints Overlay with a thick red line chosen in Form10: the track is drawn.
     <Fact>
     Public Sub TrackOverlayIsDrawnInTheChosenColour()
@@ -346,6 +395,36 @@ Public Class EditMenuTests
         Next
         Assert.True(black > 100, "black pixels on the 49 28' line: " & black)
         Assert.True(Module1.mapchanged)
+    End Sub
+
+    ' View with the grid on a 128 dpi screen (dscale 0.75, jscale scaled with it, as form2 sets
+    ' them): a grid dot, on its whole source pixel, is drawn at that pixel times jscale.
+    <Fact>
+    Public Sub ViewerGridDotsLieOnTheMapOnAHighDpiScreen()
+        Load()
+        Dim x, y As Single
+        geofunctions.ll2xy(49.5, 2.1, x, y, Module1.p2p)
+        Dim found As Boolean = False
+        Module1.prefgrid = True
+        Try
+            Answering(Sub() Program().ViewToolStripMenuItem.PerformClick(),
+                      FormAnswer(Of form2)(Sub(f)
+                                               f.dscale = 0.75F : f.jscale *= 0.75F
+                                               GetType(form2).GetMethod("reset_picture", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, Nothing)
+                                               Dim b As Drawing.Bitmap = DirectCast(GetType(form2).GetField("m_BufferBitmap", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), Drawing.Bitmap)
+                                               ' The dot of the 49 30' latitude (lines 15' apart here) at 2 6' E, within 2 pixels.
+                                               Dim cx As Integer = CInt((CInt(x) - f.srcx) * f.jscale), cy As Integer = CInt((CInt(y) - f.srcy) * f.jscale)
+                                               For c As Integer = cx - 2 To cx + 2
+                                                   For r As Integer = cy - 2 To cy + 2
+                                                       If b.GetPixel(c, r).ToArgb() = Drawing.Color.FromArgb(1, 0, 0).ToArgb() Then found = True
+                                                   Next
+                                               Next
+                                               f.Close()
+                                           End Sub))
+        Finally
+            Module1.prefgrid = False
+        End Try
+        Assert.True(found, "no grid dot where the 49 30' latitude crosses 2 6' E")
     End Sub
 
     ' Load SRTM Contours: the downloaded OSM contour file goes through srtm2plt and its tracks are

@@ -160,6 +160,8 @@ Public Class MenuJobTests
         Module1.prefcropmap = False
         Module1.prefdmult = 0
         Module1.preffillosm = False
+        ' A tile store viewed before leaves the viewer on tiles.
+        Module1.mapsource = 0
     End Sub
 
     ' A field of the main window, private too.

@@ -315,15 +315,25 @@ Public Class UtilityMenuTests
         SaveTile(Path.Combine(dir, "9", "270", "181.png"), Drawing.Color.Yellow)
         Reset()
         Dim shown As New List(Of Integer)
+        Dim snapshot As FieldInfo = GetType(form2).GetField("m_BufferBitmap", BindingFlags.Instance Or BindingFlags.NonPublic)
+        Dim before As Drawing.Bitmap = Nothing, after As Drawing.Bitmap = Nothing
         Answering(Sub() Program().ViewSQLITEDBToolStripMenuItem.PerformClick(),
                   FileAnswer(Program().dlgFileOpen, Path.Combine(dir, "9", "270", "180.png")),
                   FormAnswer(Of form2)(Sub(f)
                                            Application.DoEvents()
-                                           Dim b As Drawing.Bitmap = DirectCast(GetType(form2).GetField("m_BufferBitmap", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), Drawing.Bitmap)
+                                           Dim b As Drawing.Bitmap = DirectCast(snapshot.GetValue(f), Drawing.Bitmap)
                                            shown.AddRange({b.GetPixel(10, 10).ToArgb(), b.GetPixel(300, 10).ToArgb(), b.GetPixel(10, 300).ToArgb()})
+                                           before = b
+                                           f.Width -= 20
+                                           after = DirectCast(snapshot.GetValue(f), Drawing.Bitmap)
                                            f.Close()
                                        End Sub))
         Assert.Equal({Drawing.Color.Red.ToArgb(), Drawing.Color.Blue.ToArgb(), Drawing.Color.Yellow.ToArgb()}, shown)
+        ' The window resized draws a new snapshot and frees the one it replaces (Mono: a freed
+        ' bitmap has no size).
+        Assert.NotSame(before, after)
+        Assert.Throws(Of ArgumentException)(Function() before.Width)
+        Assert.True(after.Width > 0)
     End Sub
 
     ' Utilities › Create numbered map pins: pins 1 to N saved as N.png in the folder chosen.
@@ -373,6 +383,44 @@ Public Class UtilityMenuTests
         Assert.Equal(2, Module1.form47count)
     End Sub
 
+    ' Utilities › Convert lines to Portable Navigator chart: a KML line running due north-south
+    ' saved as .cht (the second filter) gives its .cfg the average latitude and, with no span of
+    ' longitude to scale by, zoom 0. Both dialogs are the default main form's.
+    <Fact>
+    Public Sub LineOnOneLongitudeBecomesAChartWithZoomZero()
+        Dim dir As String = NewDir()
+        File.WriteAllLines(Path.Combine(dir, "ns.kml"), {"<?xml version=""1.0"" encoding=""UTF-8""?>", "<kml xmlns=""http://www.opengis.net/kml/2.2""><Document>",
+            "<Placemark><name>ns</name><LineString>", "<coordinates>2.0,49.0 2.0,49.5</coordinates>", "</LineString></Placemark>", "</Document></kml>"})
+        Reset()
+        Dim failed As String = ""
+        Answering(Sub() Program().ConvertLinesToPNChartToolStripMenuItem.PerformClick(),
+                  FormAnswer(Of Form49)(Sub(f)
+                                            f.ListBox1.SelectedIndex = 0
+                                            f.ListBox2.SelectedIndex = Module1.wgs84 - 1
+                                            f.ListBox3.SelectedIndex = 0
+                                            f.Button3.PerformClick()
+                                            Try
+                                                f.Button2.PerformClick()
+                                            Catch ex As Exception
+                                                failed = ex.Message
+                                            End Try
+                                            f.Button1.PerformClick()
+                                        End Sub),
+                  Function(f As Form) FileAnswer(MAPC2MAPC.My.MyProject.Forms.Form1.dlgFileOpen, Path.Combine(dir, "ns.kml"))(f),
+                  Function(f As Form)
+                      Dim dlg As FileDialog = MAPC2MAPC.My.MyProject.Forms.Form1.DlgFileSave
+                      If Not FileAnswer(dlg, Path.Combine(dir, "ns.cht"))(f) Then Return False
+                      ' The second file type, *.cht, chosen in the dialog's type box.
+                      DirectCast(GetType(FileDialog).GetField("fileTypeComboBox", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(dlg), ComboBox).SelectedIndex = 1
+                      Return True
+                  End Function)
+        Assert.Equal("", failed)
+        Assert.True(File.Exists(Path.Combine(dir, "ns.cht")))
+        Dim cfg() As String = File.ReadAllLines(Path.Combine(dir, "ns.cfg"))
+        Assert.Equal(49.25, Double.Parse(cfg(0), Globalization.CultureInfo.InvariantCulture), 6)
+        Assert.Equal("0", cfg(2).Trim())
+    End Sub
+
     ' Utilities › GEOCode Photographs: a photo dragged from the strip onto the track point of its
     ' time, with the events Mono gives (a click and a release at x < 0 and y -1, the pointer over
     ' the map), places the photos; Apply GEOCode writes each the point of its own time.
@@ -394,14 +442,22 @@ Public Class UtilityMenuTests
         Answering(Sub() tm = MAPC2MAPC.My.MyProject.Forms.Form29)
         Answering(Sub() tm.load_track_table(False), FileAnswer(tm.dlgfileopent, Path.Combine(dir, "t.gpx")))
         Dim mouse As Action(Of Control, String, Object) = Sub(c, ev, e) GetType(Control).GetMethod(ev, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, New Object() {e})
+        Dim placedFromBelow As Boolean = True
         Answering(Sub() Program().GEOCodePhotographsToolStripMenuItem.PerformClick(),
                   FileAnswer(Program().dlgFileOpen, Path.Combine(dir, "p2.jpg")),
                   FormAnswer(Of form2)(Sub(f)
                                            Dim m As Integer = If(trackmanager.jpfiles(1).EndsWith("p2.jpg"), 2, 5), x, y As Single
                                            geofunctions.ll2xy(49.3 + 0.04 * m, 1.2 + 0.16 * m, x, y, Module1.p2p)
                                            Cursor.Position = f.PictureBox1.PointToScreen(New Drawing.Point(CInt((x - f.srcx) * f.jscale / f.dscale), CInt((y - f.srcy) * f.jscale / f.dscale)))
-                                           mouse(f.PictureBox3, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 40, 30, 0))
                                            Dim up As New MouseEventArgs(MouseButtons.Left, 1, f.PictureBox3.PointToClient(Cursor.Position).X, -1, 0)
+                                           ' Below the last photo a click opens nothing, and a drag onto the map places nothing.
+                                           Dim below As New MouseEventArgs(MouseButtons.Left, 1, 40, 80 * trackmanager.jpn + 40, 0)
+                                           mouse(f.PictureBox3, "OnMouseClick", below)
+                                           mouse(f.PictureBox3, "OnMouseDown", below)
+                                           mouse(f.PictureBox3, "OnMouseUp", up)
+                                           mouse(f.PictureBox1, "OnMouseEnter", EventArgs.Empty)
+                                           placedFromBelow = f.Button5.Enabled
+                                           mouse(f.PictureBox3, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 40, 30, 0))
                                            mouse(f.PictureBox3, "OnMouseClick", up)
                                            mouse(f.PictureBox3, "OnMouseUp", up)
                                            mouse(f.PictureBox1, "OnMouseEnter", EventArgs.Empty)
@@ -409,6 +465,7 @@ Public Class UtilityMenuTests
                                            f.Close()
                                        End Sub))
         trackmanager.tln = 0
+        Assert.False(placedFromBelow, "A drag from below the last photo enabled Apply GEOCode")
         For Each m As Integer In {2, 5}
             Dim p As Process = Process.Start(New ProcessStartInfo("exiftool", "-n -s3 -GPSLatitude -GPSLongitude " & Path.Combine(dir, "p" & m & ".jpg")) With {.UseShellExecute = False, .RedirectStandardOutput = True})
             Assert.Equal(String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.####}" & vbLf & "{1:0.####}" & vbLf, 49.3 + 0.04 * m, 1.2 + 0.16 * m), p.StandardOutput.ReadToEnd())
