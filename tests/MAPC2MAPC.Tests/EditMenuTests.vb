@@ -263,8 +263,6 @@ Public Class EditMenuTests
                                                      mouse(f.PictureBox1, "OnMouseUp", e)
                                                  End Sub
         Dim modes As New List(Of Integer), lengths As New List(Of Integer)
-        ' A new viewer: one left from GEOCode Photographs keeps its buttons disabled.
-        Answering(Sub() MAPC2MAPC.My.MyProject.Forms.form2 = Nothing)
         For Each b As Integer In {4, 5}
             trackmanager.tsinit()
             trackmanager.tln = 0

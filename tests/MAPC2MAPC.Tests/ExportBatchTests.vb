@@ -94,11 +94,12 @@ Public Class ExportBatchTests
     <Fact>
     Public Sub KapHeaderHoldsScaleSizeAndCorners()
         Dim dir As String = MapDir()
-        ' The map's first row red and its last six rows green (FreeImage rows count from the bottom).
+        ' The map's first six rows red and its last six rows green (FreeImage rows count from the
+        ' bottom), enough of each to keep its own colour in the KAP's seven-colour palette.
         Dim png As FIBITMAP = FreeImage.Load(FREE_IMAGE_FORMAT.FIF_PNG, Path.Combine(dir, "test.png"))
         For x As Integer = 0 To 399
-            FreeImage.SetPixelColor(png, CUInt(x), 299UI, New RGBQUAD(Drawing.Color.Red))
             For y As Integer = 0 To 5
+                FreeImage.SetPixelColor(png, CUInt(x), CUInt(299 - y), New RGBQUAD(Drawing.Color.Red))
                 FreeImage.SetPixelColor(png, CUInt(x), CUInt(y), New RGBQUAD(Drawing.Color.Lime))
             Next
         Next

@@ -470,6 +470,14 @@ Public Class UtilityMenuTests
             Dim p As Process = Process.Start(New ProcessStartInfo("exiftool", "-n -s3 -GPSLatitude -GPSLongitude " & Path.Combine(dir, "p" & m & ".jpg")) With {.UseShellExecute = False, .RedirectStandardOutput = True})
             Assert.Equal(String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.####}" & vbLf & "{1:0.####}" & vbLf, 49.3 + 0.04 * m, 1.2 + 0.16 * m), p.StandardOutput.ReadToEnd())
         Next
+        ' View opened afterwards offers its track buttons again.
+        Dim offered As Boolean = False
+        Answering(Sub() Program().ViewToolStripMenuItem.PerformClick(),
+                  FormAnswer(Of form2)(Sub(f)
+                                           offered = f.Button4.Enabled And f.Button5.Enabled
+                                           f.Close()
+                                       End Sub))
+        Assert.True(offered, "View after GEOCode has its track buttons off")
     End Sub
 
     ' Settings › Preferences: what OK takes is written to the ini and read back on loading.
