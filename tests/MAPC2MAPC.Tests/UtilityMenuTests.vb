@@ -258,6 +258,34 @@ Public Class UtilityMenuTests
                End Function
     End Function
 
+    ' Utilities › Convert KMZ to Mobile Atlas: the KMZ, picked from those its file dialog lists,
+    ' becomes tiles of its overlay in the folder chosen.
+    <Fact>
+    Public Sub KmzPickedFromTheListBecomesTiles()
+        Dim dir As String = NewDir()
+        MakeMap(dir, "ov", 100, 50, 0, 0, 0, 0)
+        File.WriteAllText(Path.Combine(dir, "doc.kml"),
+            "<?xml version=""1.0"" encoding=""UTF-8""?><kml xmlns=""http://www.opengis.net/kml/2.2""><Document><GroundOverlay><name>ov</name>" &
+            "<Icon><href>ov.png</href></Icon><LatLonBox><north>47</north><south>46.5</south><east>11.5</east><west>10.5</west></LatLonBox>" &
+            "</GroundOverlay></Document></kml>")
+        Using z As New Ionic.Zip.ZipFile()
+            z.AddFile(Path.Combine(dir, "doc.kml"), "")
+            z.AddFile(Path.Combine(dir, "ov.png"), "")
+            z.Save(Path.Combine(dir, "ov.kmz"))
+        End Using
+        Reset()
+        Module1.map_dir = dir
+        Dim dlg As FileDialog = Program().dlgFileOpen
+        Answering(Sub() Program().ConvertKMZToMobileAtlasToolStripMenuItem.PerformClick(),
+                  Function(f As Form)
+                      Dim view As ListView = DirectCast(GetType(FileDialog).GetField("mwfFileView", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(dlg), ListView)
+                      If Not view.Items.Cast(Of ListViewItem)().Any(Function(i) i.Text = "ov.kmz") Then Return False
+                      Return FileAnswer(dlg, Path.Combine(dir, "ov.kmz"))(f)
+                  End Function,
+                  FolderAnswer(Path.Combine(dir, "out")))
+        Assert.NotEmpty(Directory.GetFiles(Path.Combine(dir, "out"), "*.png", SearchOption.AllDirectories))
+    End Sub
+
     ' Utilities › Convert Mobile Atlas to Time2Place: a z/x/y folder becomes a table named after
     ' the folder in the Time2Place database.
     <Fact>
