@@ -256,11 +256,10 @@ Public Class EditMenuTests
     <Fact>
     Public Sub EndingAnEmptyNewTrackEndsDrawing()
         Load()
-        Dim mouse As Action(Of Control, String, Object) = Sub(c, ev, e) GetType(Control).GetMethod(ev, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, New Object() {e})
         Dim click As Action(Of form2, Integer) = Sub(f, x)
                                                      Dim e As New MouseEventArgs(MouseButtons.Left, 1, x, x, 0)
-                                                     mouse(f.PictureBox1, "OnMouseDown", e)
-                                                     mouse(f.PictureBox1, "OnMouseUp", e)
+                                                     Mouse(f.PictureBox1, "OnMouseDown", e)
+                                                     Mouse(f.PictureBox1, "OnMouseUp", e)
                                                  End Sub
         Dim modes As New List(Of Integer), lengths As New List(Of Integer)
         For Each b As Integer In {4, 5}
@@ -409,7 +408,7 @@ Public Class EditMenuTests
                       FormAnswer(Of form2)(Sub(f)
                                                f.dscale = 0.75F : f.jscale *= 0.75F
                                                GetType(form2).GetMethod("reset_picture", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, Nothing)
-                                               Dim b As Drawing.Bitmap = DirectCast(GetType(form2).GetField("m_BufferBitmap", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), Drawing.Bitmap)
+                                               Dim b As Drawing.Bitmap = Snapshot(f)
                                                ' The dot of the 49 30' latitude (lines 15' apart here) at 2 6' E, within 2 pixels.
                                                Dim cx As Integer = CInt((CInt(x) - f.srcx) * f.jscale), cy As Integer = CInt((CInt(y) - f.srcy) * f.jscale)
                                                For c As Integer = cx - 2 To cx + 2

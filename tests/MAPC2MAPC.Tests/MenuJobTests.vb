@@ -164,6 +164,31 @@ Public Class MenuJobTests
         Module1.mapsource = 0
     End Sub
 
+    ' A mouse event (OnMouseDown, OnMouseClick, ...) raised on a control as Mono raises it.
+    Friend Shared Sub Mouse(c As Control, ev As String, e As Object)
+        GetType(Control).GetMethod(ev, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, New Object() {e})
+    End Sub
+
+    ' The composed view the viewer last drew.
+    Friend Shared Function Snapshot(f As form2) As Drawing.Bitmap
+        Return DirectCast(GetType(form2).GetField("m_BufferBitmap", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f), Drawing.Bitmap)
+    End Function
+
+    ' A KMZ in dir: ov.png (100 x 50) as a ground overlay from 47N 10.5E to 46.5N 11.5E.
+    Friend Shared Function OverlayKmz(dir As String) As String
+        MakeMap(dir, "ov", 100, 50, 0, 0, 0, 0)
+        File.WriteAllText(Path.Combine(dir, "doc.kml"),
+            "<?xml version=""1.0"" encoding=""UTF-8""?><kml xmlns=""http://www.opengis.net/kml/2.2""><Document><GroundOverlay><name>ov</name>" &
+            "<Icon><href>ov.png</href></Icon><LatLonBox><north>47</north><south>46.5</south><east>11.5</east><west>10.5</west></LatLonBox>" &
+            "</GroundOverlay></Document></kml>")
+        Using z As New Ionic.Zip.ZipFile()
+            z.AddFile(Path.Combine(dir, "doc.kml"), "")
+            z.AddFile(Path.Combine(dir, "ov.png"), "")
+            z.Save(Path.Combine(dir, "ov.kmz"))
+        End Using
+        Return Path.Combine(dir, "ov.kmz")
+    End Function
+
     ' A field of the main window, private too.
     Friend Shared Function Field(name As String) As Object
         Return GetType(Form1).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(Program())
@@ -401,20 +426,10 @@ Public Class MenuJobTests
 
     <Fact>
     Public Sub KmzGroundOverlayLoads()
-        Dim dir As String = NewDir()
-        MakeMap(dir, "ov", 100, 50, 0, 0, 0, 0)
-        File.WriteAllText(Path.Combine(dir, "doc.kml"),
-            "<?xml version=""1.0"" encoding=""UTF-8""?><kml xmlns=""http://www.opengis.net/kml/2.2""><Document><GroundOverlay><name>ov</name>" &
-            "<Icon><href>ov.png</href></Icon><LatLonBox><north>47</north><south>46.5</south><east>11.5</east><west>10.5</west></LatLonBox>" &
-            "</GroundOverlay></Document></kml>")
-        Using z As New Ionic.Zip.ZipFile()
-            z.AddFile(Path.Combine(dir, "doc.kml"), "")
-            z.AddFile(Path.Combine(dir, "ov.png"), "")
-            z.Save(Path.Combine(dir, "ov.kmz"))
-        End Using
+        Dim kmz As String = OverlayKmz(NewDir())
         Reset()
         Answering(Sub()
-                      Run("loadcal", Path.Combine(dir, "ov.kmz"))
+                      Run("loadcal", kmz)
                       Run("calccal", True)
                   End Sub)
         Assert.Equal(100, Module1.iwide)

@@ -263,16 +263,7 @@ Public Class UtilityMenuTests
     <Fact>
     Public Sub KmzPickedFromTheListBecomesTiles()
         Dim dir As String = NewDir()
-        MakeMap(dir, "ov", 100, 50, 0, 0, 0, 0)
-        File.WriteAllText(Path.Combine(dir, "doc.kml"),
-            "<?xml version=""1.0"" encoding=""UTF-8""?><kml xmlns=""http://www.opengis.net/kml/2.2""><Document><GroundOverlay><name>ov</name>" &
-            "<Icon><href>ov.png</href></Icon><LatLonBox><north>47</north><south>46.5</south><east>11.5</east><west>10.5</west></LatLonBox>" &
-            "</GroundOverlay></Document></kml>")
-        Using z As New Ionic.Zip.ZipFile()
-            z.AddFile(Path.Combine(dir, "doc.kml"), "")
-            z.AddFile(Path.Combine(dir, "ov.png"), "")
-            z.Save(Path.Combine(dir, "ov.kmz"))
-        End Using
+        Dim kmz As String = OverlayKmz(dir)
         Reset()
         Module1.map_dir = dir
         Dim dlg As FileDialog = Program().dlgFileOpen
@@ -280,7 +271,7 @@ Public Class UtilityMenuTests
                   Function(f As Form)
                       Dim view As ListView = DirectCast(GetType(FileDialog).GetField("mwfFileView", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(dlg), ListView)
                       If Not view.Items.Cast(Of ListViewItem)().Any(Function(i) i.Text = "ov.kmz") Then Return False
-                      Return FileAnswer(dlg, Path.Combine(dir, "ov.kmz"))(f)
+                      Return FileAnswer(dlg, kmz)(f)
                   End Function,
                   FolderAnswer(Path.Combine(dir, "out")))
         Assert.NotEmpty(Directory.GetFiles(Path.Combine(dir, "out"), "*.png", SearchOption.AllDirectories))
@@ -343,17 +334,16 @@ Public Class UtilityMenuTests
         SaveTile(Path.Combine(dir, "9", "270", "181.png"), Drawing.Color.Yellow)
         Reset()
         Dim shown As New List(Of Integer)
-        Dim snapshot As FieldInfo = GetType(form2).GetField("m_BufferBitmap", BindingFlags.Instance Or BindingFlags.NonPublic)
         Dim before As Drawing.Bitmap = Nothing, after As Drawing.Bitmap = Nothing
         Answering(Sub() Program().ViewSQLITEDBToolStripMenuItem.PerformClick(),
                   FileAnswer(Program().dlgFileOpen, Path.Combine(dir, "9", "270", "180.png")),
                   FormAnswer(Of form2)(Sub(f)
                                            Application.DoEvents()
-                                           Dim b As Drawing.Bitmap = DirectCast(snapshot.GetValue(f), Drawing.Bitmap)
+                                           Dim b As Drawing.Bitmap = Snapshot(f)
                                            shown.AddRange({b.GetPixel(10, 10).ToArgb(), b.GetPixel(300, 10).ToArgb(), b.GetPixel(10, 300).ToArgb()})
                                            before = b
                                            f.Width -= 20
-                                           after = DirectCast(snapshot.GetValue(f), Drawing.Bitmap)
+                                           after = Snapshot(f)
                                            f.Close()
                                        End Sub))
         Assert.Equal({Drawing.Color.Red.ToArgb(), Drawing.Color.Blue.ToArgb(), Drawing.Color.Yellow.ToArgb()}, shown)
@@ -469,7 +459,6 @@ Public Class UtilityMenuTests
         Dim tm As Form29 = Nothing
         Answering(Sub() tm = MAPC2MAPC.My.MyProject.Forms.Form29)
         Answering(Sub() tm.load_track_table(False), FileAnswer(tm.dlgfileopent, Path.Combine(dir, "t.gpx")))
-        Dim mouse As Action(Of Control, String, Object) = Sub(c, ev, e) GetType(Control).GetMethod(ev, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, New Object() {e})
         Dim placedFromBelow As Boolean = True
         Answering(Sub() Program().GEOCodePhotographsToolStripMenuItem.PerformClick(),
                   FileAnswer(Program().dlgFileOpen, Path.Combine(dir, "p2.jpg")),
@@ -480,15 +469,15 @@ Public Class UtilityMenuTests
                                            Dim up As New MouseEventArgs(MouseButtons.Left, 1, f.PictureBox3.PointToClient(Cursor.Position).X, -1, 0)
                                            ' Below the last photo a click opens nothing, and a drag onto the map places nothing.
                                            Dim below As New MouseEventArgs(MouseButtons.Left, 1, 40, 80 * trackmanager.jpn + 40, 0)
-                                           mouse(f.PictureBox3, "OnMouseClick", below)
-                                           mouse(f.PictureBox3, "OnMouseDown", below)
-                                           mouse(f.PictureBox3, "OnMouseUp", up)
-                                           mouse(f.PictureBox1, "OnMouseEnter", EventArgs.Empty)
+                                           Mouse(f.PictureBox3, "OnMouseClick", below)
+                                           Mouse(f.PictureBox3, "OnMouseDown", below)
+                                           Mouse(f.PictureBox3, "OnMouseUp", up)
+                                           Mouse(f.PictureBox1, "OnMouseEnter", EventArgs.Empty)
                                            placedFromBelow = f.Button5.Enabled
-                                           mouse(f.PictureBox3, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 40, 30, 0))
-                                           mouse(f.PictureBox3, "OnMouseClick", up)
-                                           mouse(f.PictureBox3, "OnMouseUp", up)
-                                           mouse(f.PictureBox1, "OnMouseEnter", EventArgs.Empty)
+                                           Mouse(f.PictureBox3, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 40, 30, 0))
+                                           Mouse(f.PictureBox3, "OnMouseClick", up)
+                                           Mouse(f.PictureBox3, "OnMouseUp", up)
+                                           Mouse(f.PictureBox1, "OnMouseEnter", EventArgs.Empty)
                                            f.Button5.PerformClick()
                                            f.Close()
                                        End Sub))
